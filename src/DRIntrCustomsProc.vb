@@ -186,6 +186,7 @@ Public Class DRIntrCustomsProc
             'SetError
             mData.Attributes(ISAFObjectAttributeEnum.ISAF_OA_HASERROR) = False
             mData.Attributes(ISAFObjectAttributeEnum.ISAF_OA_ERRORDESCRIPTION) = errs
+            mErrorDescription = errs
             Return False
         End If
 

@@ -167,7 +167,7 @@ Partial Public Class DRIntrTermDelivery
 
         mData.Query = "SELECT * FROM DRINTRTERMDELIVERY"
     End Sub
-    Private ReadOnly Property ISAFObject_SAFType() As String Implements ISAFObject.SAFType
+    Private ReadOnly Property SAFType() As String Implements ISAFObject.SAFType
         Get
             ' This name is also used as the table name in the audit query of AggregateRecords.
             Return "DRIntrTermDelivery"
@@ -206,6 +206,7 @@ Partial Public Class DRIntrTermDelivery
             ISAFObject_CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.saJustErrorDescription) = False
             mData.Attributes(ISAFObjectAttributeEnum.saErrorDescription) = strErrors
+            mErrorDescription = strErrors
             Return False
         End If
 

@@ -178,9 +178,9 @@ Implements ISAFObject
             ISAFObject_CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.sfcCanAddNew) = False
             ' This object's own Attributes getter returns mErrorDescription for
-            ' sfcLastErrorDescription. This message reaches it only when IsValid copies it from
-            ' the inner object.
+            ' sfcLastErrorDescription, so the message is kept there too.
             mData.Attributes(ISAFObjectAttributeEnum.sfcLastErrorDescription) = result
+            mErrorDescription = result
             Return False
         End If
         res = mData.Update()

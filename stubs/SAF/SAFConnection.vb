@@ -1,0 +1,165 @@
+' Stand-in for the SAF server's connection (ISAFConnect): one SQLite database in place of SQL
+' Server, the server's own procedures, options, audit settings and log.
+Imports System.Globalization
+Imports System.Text.RegularExpressions
+Imports Microsoft.Data.Sqlite
+Imports Mellaria.SAF.SAFParamsTypeLib
+
+Namespace Mellaria.SAF.SAFTypeLibNET
+
+    Public Class SAFConnection
+        Implements ISAFConnect
+
+        Public ReadOnly Db As SqliteConnection
+        Private ReadOnly mServer As SAFServer
+
+        Public Sub New(ByVal file As String)
+            Db = New SqliteConnection("Data Source=" & file)
+            Db.Open()
+            mServer = New SAFServer(Me)
+            Exec("CREATE TABLE IF NOT EXISTS SAFOption (UserID INTEGER NOT NULL DEFAULT 0, Section TEXT NOT NULL, Name TEXT NOT NULL, Value TEXT)")
+        End Sub
+
+        ''' <summary>Dates are stored as ISO text: the date alone at midnight, else with the time.</summary>
+        Public Shared Function FormatDate(ByVal d As Date) As String
+            Return If(d.TimeOfDay = TimeSpan.Zero, d.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture), d.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture))
+        End Function
+
+        Private Shared ReadOnly IsoDate As New Regex("^\d{4}-\d{2}-\d{2}( \d{2}:\d{2}:\d{2})?$")
+
+        ''' <summary>A value read from SQLite as the business objects expect it: NULL as Nothing,
+        ''' ISO date text as a Date.</summary>
+        Public Shared Function FromDb(ByVal v As Object) As Object
+            If v Is Nothing OrElse TypeOf v Is DBNull Then Return Nothing
+            If TypeOf v Is String AndAlso IsoDate.IsMatch(CStr(v)) Then Return Date.Parse(CStr(v), CultureInfo.InvariantCulture)
+            Return v
+        End Function
+
+        Public Shared Function ToDb(ByVal v As Object) As Object
+            If v Is Nothing Then Return DBNull.Value
+            If TypeOf v Is Date Then Return FormatDate(CDate(v))
+            If TypeOf v Is Decimal Then Return CDbl(v)
+            If TypeOf v Is Boolean Then Return If(CBool(v), 1, 0)
+            If TypeOf v Is Guid Then Return v.ToString()
+            Return v
+        End Function
+
+        ''' <summary>The T-SQL of the business objects in SQLite's dialect, one rule an idiom.</summary>
+        Public Shared Function MapSql(ByVal sql As String) As String
+            Dim s = sql
+            s = Regex.Replace(s, "\s+WITH\s*\(\s*NOLOCK\s*\)", "", RegexOptions.IgnoreCase)
+            s = Regex.Replace(s, "\bdbo\.", "", RegexOptions.IgnoreCase)
+            s = Regex.Replace(s, "\bISNULL\s*\(", "IFNULL(", RegexOptions.IgnoreCase)
+            s = Regex.Replace(s, "(?<![\w'])N'", "'")
+            Return s
+        End Function
+
+        Private Function Command(ByVal sql As String, ByVal args() As Object) As SqliteCommand
+            Dim cmd = Db.CreateCommand()
+            cmd.CommandText = sql
+            For i = 0 To args.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, ToDb(args(i)))
+            Next
+            Return cmd
+        End Function
+
+        ''' <summary>Runs SQL (given in SQLite's dialect) with @p0, @p1 … taken from args.</summary>
+        Public Function Exec(ByVal sql As String, ByVal ParamArray args() As Object) As Integer
+            Using cmd = Command(sql, args)
+                Return cmd.ExecuteNonQuery()
+            End Using
+        End Function
+
+        Public Function Scalar(ByVal sql As String, ByVal ParamArray args() As Object) As Object
+            Using cmd = Command(sql, args)
+                Return FromDb(cmd.ExecuteScalar())
+            End Using
+        End Function
+
+        ''' <summary>The rows of a query, each a case-insensitive map of column to value.</summary>
+        Public Function Rows(ByVal sql As String, ByVal ParamArray args() As Object) As List(Of Dictionary(Of String, Object))
+            Dim result As New List(Of Dictionary(Of String, Object))
+            Using cmd = Command(sql, args), r = cmd.ExecuteReader()
+                Do
+                    While r.Read()
+                        Dim row As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+                        For i = 0 To r.FieldCount - 1
+                            If Not row.ContainsKey(r.GetName(i)) Then row(r.GetName(i)) = FromDb(r.GetValue(i))
+                        Next
+                        result.Add(row)
+                    End While
+                Loop While r.NextResult()
+            End Using
+            Return result
+        End Function
+
+        ''' <summary>The columns of a table with their declared types; empty when there is no table.</summary>
+        Public Function TableColumns(ByVal table As String) As Dictionary(Of String, String)
+            Dim cols As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+            For Each r In Rows("SELECT name, type FROM pragma_table_info(@p0)", table)
+                cols(CStr(r("name"))) = CStr(If(r("type"), ""))
+            Next
+            Return cols
+        End Function
+
+        Public ReadOnly Property Parent() As SAFServer Implements ISAFConnect.Parent
+            Get
+                Return mServer
+            End Get
+        End Property
+
+        Public Function GetISAFObjectImpl() As ISAFObject Implements ISAFConnect.GetISAFObjectImpl
+            Return New SAFData(Me)
+        End Function
+
+        Public Function ExecuteSQL(ByVal sql As String, Optional ByVal options As Object = Nothing) As Object Implements ISAFConnect.ExecuteSQL
+            Return Exec(MapSql(sql))
+        End Function
+
+        ''' <summary>The server's own procedures: each is logged on the console and answers success.</summary>
+        Public Function Execute(ByVal name As String, Optional ByVal params As ISAFParams = Nothing) As Object Implements ISAFConnect.Execute
+            Console.WriteLine("[server] " & name & If(params Is Nothing, "", " " & DirectCast(params, SAFParams).Dump().Replace(vbCrLf, "; ").Replace(vbLf, "; ")))
+            Return True
+        End Function
+
+        ''' <summary>The option stored for the user (else for user 0), or the default.</summary>
+        Public Function GetUserOption(ByVal userID As Object, ByVal section As String, ByVal key As String, Optional ByVal defaultValue As Object = Nothing, Optional ByVal flag As Object = Nothing) As Object Implements ISAFConnect.GetUserOption
+            Dim r = Rows("SELECT Value FROM SAFOption WHERE Section = @p0 AND Name = @p1 AND UserID IN (@p2, 0) ORDER BY UserID DESC LIMIT 1", section, key, CLng(If(userID, 0)))
+            If r.Count = 0 Then Return defaultValue
+            Dim v = CStr(If(r(0)("Value"), ""))
+            Dim l As Long, d As Double
+            If Long.TryParse(v, NumberStyles.Integer, CultureInfo.InvariantCulture, l) Then Return l
+            If Double.TryParse(v, NumberStyles.Float, CultureInfo.InvariantCulture, d) Then Return d
+            Return v
+        End Function
+
+        Public Function GetOption(ByVal userID As Object, ByVal section As String, ByVal key As String, Optional ByVal defaultValue As Object = Nothing, Optional ByVal flag As Object = Nothing) As Object Implements ISAFConnect.GetOption
+            Return GetUserOption(0, section, key, defaultValue)
+        End Function
+
+        ''' <summary>The audit level set for the object type: option section "Audit", name
+        ''' "SECTION.TYPE" (e.g. REGISTER.DRIntrTermDelivery = 4).</summary>
+        Public Function GetAudit(ByVal userID As Object, ByVal section As String, ByVal objType As String, Optional ByVal defaultValue As Object = 0, Optional ByVal level As Object = Nothing) As Object Implements ISAFConnect.GetAudit
+            Return GetUserOption(userID, "Audit", section & "." & objType, defaultValue)
+        End Function
+
+        Public Function WriteLog(ByVal action As LogActionEnum, ByVal objType As String, ByVal recID As Object, ByVal description As String, ByVal name As Object, Optional ByVal docDate As Object = Nothing) As Boolean Implements ISAFConnect.WriteLog
+            Exec("INSERT INTO SAFLog (TS, Action, Description, SAFType, RecID, Name, DocDate, IDSAFUser) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7)",
+                 Now, CInt(action), description, objType, recID, name, docDate, UserID)
+            Return True
+        End Function
+
+        Public ReadOnly Property UserID() As Integer Implements ISAFConnect.UserID
+            Get
+                Return 1
+            End Get
+        End Property
+
+        Public ReadOnly Property DBType() As DBTypeEnum Implements ISAFConnect.DBType
+            Get
+                Return DBTypeEnum.DBType_SQLServer
+            End Get
+        End Property
+    End Class
+
+End Namespace

@@ -1,0 +1,54 @@
+' Stand-in for the SAF framework's params library: a tree of named values, each node holding a
+' value of its own and ordered children.
+Namespace Mellaria.SAF.SAFParamsTypeLib
+
+    Public Interface ISAFParams
+        Inherits IEnumerable
+        Function Exists(ByVal key As String) As Boolean
+    End Interface
+
+    Public Class SAFParams
+        Implements ISAFParams
+
+        Public Value As Object
+        Public ReadOnly Names As New List(Of String)
+        Private ReadOnly mChildren As New Dictionary(Of String, SAFParams)(StringComparer.OrdinalIgnoreCase)
+
+        Public Function Exists(ByVal key As String) As Boolean Implements ISAFParams.Exists
+            Return mChildren.ContainsKey(key)
+        End Function
+
+        ''' <summary>The child named key; with create, it is added when missing.</summary>
+        Public Function Child(ByVal key As String, ByVal create As Boolean) As SAFParams
+            Dim c As SAFParams = Nothing
+            If mChildren.TryGetValue(key, c) Then Return c
+            If Not create Then Return Nothing
+            c = New SAFParams
+            mChildren(key) = c
+            Names.Add(key)
+            Return c
+        End Function
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return Names.Select(Function(n) mChildren(n)).GetEnumerator()
+        End Function
+
+        ''' <summary>The tree as text, one "path=value" a line (for the console).</summary>
+        Public Function Dump(Optional ByVal prefix As String = "") As String
+            Dim sb As New System.Text.StringBuilder
+            For Each n In Names
+                Dim c = mChildren(n)
+                Dim path = If(prefix = "", n, prefix & "/" & n)
+                If c.Value IsNot Nothing Then sb.AppendLine(path & "=" & DescribeValue(c.Value))
+                sb.Append(c.Dump(path))
+            Next
+            Return sb.ToString()
+        End Function
+
+        Private Shared Function DescribeValue(ByVal v As Object) As String
+            If TypeOf v Is String OrElse v.GetType().IsPrimitive OrElse TypeOf v Is Decimal OrElse TypeOf v Is Date Then Return CStr(v)
+            Return "<" & v.GetType().Name & ">"
+        End Function
+    End Class
+
+End Namespace

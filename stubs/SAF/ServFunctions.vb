@@ -1,0 +1,125 @@
+' Stand-in for the SAF framework's helper library (Mellaria.SAF.ServFunctions): the members that the
+' business objects call, doing their work on the stand-in's SQLite database.
+Imports Mellaria.SAF.SAFTypeLibNET
+Imports Mellaria.SAF.SAFParamsTypeLib
+
+Namespace Mellaria.SAF.ServFunctions
+
+    Public Module SAFServFunctions
+
+        ''' <summary>The value at the path of keys under p ("" is p's own value). A key may be a
+        ''' string, a number or an array of keys.</summary>
+        Public Property ParamsValue(ByVal p As ISAFParams, ByVal ParamArray keys() As Object) As Object
+            Get
+                Dim node = Navigate(p, keys, False)
+                Return If(node Is Nothing, Nothing, node.Value)
+            End Get
+            Set(ByVal value As Object)
+                Navigate(p, keys, True).Value = value
+            End Set
+        End Property
+
+        ''' <summary>The children of the node at key, each a params of its own.</summary>
+        Public Function ParamsObject(ByVal p As ISAFParams, ByVal ParamArray keys() As Object) As IEnumerable
+            Dim node = Navigate(p, keys, False)
+            If node Is Nothing Then Return New List(Of ISAFParams)
+            Return node
+        End Function
+
+        Public Function ParamsCount(ByVal p As ISAFParams, ByVal ParamArray keys() As Object) As Integer
+            Dim node = Navigate(p, keys, False)
+            Return If(node Is Nothing, 0, node.Names.Count)
+        End Function
+
+        Private Function Navigate(ByVal p As ISAFParams, ByVal keys() As Object, ByVal create As Boolean) As SAFParams
+            Dim node = DirectCast(p, SAFParams)
+            For Each k In Flatten(keys)
+                If k = "" Then Continue For
+                node = node.Child(k, create)
+                If node Is Nothing Then Return Nothing
+            Next
+            Return node
+        End Function
+
+        Private Iterator Function Flatten(ByVal keys As IEnumerable) As IEnumerable(Of String)
+            For Each k In keys
+                If TypeOf k Is Array Then
+                    For Each s In Flatten(DirectCast(k, Array)) : Yield s : Next
+                Else
+                    Yield CStr(k)
+                End If
+            Next
+        End Function
+
+        ''' <summary>A new exchange code: the seed when one is given, else a new GUID.</summary>
+        Public Function GetDXCode(ByVal obj As ISAFObject, Optional ByVal seed As String = "") As String
+            If seed <> "" Then Return seed
+            Return Guid.NewGuid().ToString("N").ToUpperInvariant()
+        End Function
+
+        ''' <summary>Checks the unique indexes that the object's owner declares (index definitions
+        ''' attribute, entries with Unique=True) against the table; "" when none clashes, else the
+        ''' message.</summary>
+        Public Function CheckUniqueFields(ByVal obj As ISAFObject) As String
+            Dim data = DirectCast(obj, SAFData)
+            Dim owner As ISAFObject = If(obj.Parent, obj)
+            Dim defs = TryCast(owner.Attributes(ISAFObjectAttributeEnum.sfcTableUserDefinedINFO), SAFParams)
+            If defs Is Nothing Then Return ""
+            Dim errs As String = ""
+            For Each idx As SAFParams In defs
+                If Not CBool(If(ParamsValue(idx, "Unique"), False)) Then Continue For
+                Dim conds As New List(Of String), args As New List(Of Object), names As New List(Of String)
+                Dim i = 1
+                Do While idx.Exists("Field_" & i)
+                    Dim f = CStr(ParamsValue(idx, "Field_" & i))
+                    Dim v = obj.Field(f)
+                    If v Is Nothing OrElse CStr(v) = "" Then Exit Do
+                    conds.Add(f & " = @p" & args.Count) : args.Add(v) : names.Add(f)
+                    i += 1
+                Loop
+                If conds.Count = 0 OrElse conds.Count < i - 1 Then Continue For
+                Dim sql = "SELECT COUNT(*) FROM " & data.TableName & " WHERE " & String.Join(" AND ", conds)
+                Dim id = obj.Field("ID")
+                If id IsNot Nothing Then sql &= " AND ID <> @p" & args.Count : args.Add(id)
+                If CLng(data.Connection.Scalar(sql, args.ToArray())) > 0 Then
+                    errs &= String.Join(", ", names) & ": " & data.Connection.Parent.Translate("Err_NotUniqueValue") & vbCrLf
+                End If
+            Next
+            Return errs.TrimEnd()
+        End Function
+
+        ''' <summary>Merges record id into the record ParamsValue(params, "TargetID"): the
+        ''' referring columns that the owner's referring-tables attribute lists are pointed at the
+        ''' target, then the record is deleted.</summary>
+        Public Function AggrRec(ByVal obj As ISAFObject, ByVal id As Integer, ByVal params As ISAFParams) As Boolean
+            Dim data = DirectCast(obj, SAFData)
+            Dim target = CLng(Val(CStr(ParamsValue(params, "TargetID"))))
+            If target = 0 OrElse target = id Then Return False
+            Dim conn = data.Connection
+            If CLng(conn.Scalar("SELECT COUNT(*) FROM " & data.TableName & " WHERE ID = @p0", target)) = 0 Then Return False
+            Dim owner As ISAFObject = If(obj.Parent, obj)
+            Dim refs = TryCast(owner.Attributes(ISAFObjectAttributeEnum.sfcTableUserDefinedGROUP_ACCESS_RIGHT), Object(,))
+            If refs IsNot Nothing Then
+                For i = 0 To refs.GetUpperBound(0)
+                    Dim tbl = CStr(refs(i, 0)), col = CStr(refs(i, 1))
+                    If conn.TableColumns(tbl).ContainsKey(col) Then
+                        conn.Exec("UPDATE " & tbl & " SET " & col & " = @p0 WHERE " & col & " = @p1", target, id)
+                    End If
+                Next
+            End If
+            conn.Exec("DELETE FROM " & data.TableName & " WHERE ID = @p0", id)
+            Return True
+        End Function
+
+        ''' <summary>A date as a SQL literal.</summary>
+        Public Function SQLDate(ByVal value As Object, Optional ByVal withTime As Boolean = False, Optional ByVal flag As Boolean = False) As String
+            Return "'" & SAFConnection.FormatDate(CDate(value)) & "'"
+        End Function
+
+        Public Function Round(ByVal value As Object, Optional ByVal digits As Integer = 0) As Decimal
+            Return Math.Round(CDec(If(value, 0)), digits, MidpointRounding.AwayFromZero)
+        End Function
+
+    End Module
+
+End Namespace

@@ -1105,7 +1105,7 @@ Public Class DDStoreDRow
         End Get
     End Property
 
-    Private Property Item(ByVal pIndex As String) As Object Implements SAFTypeLibNET.ISAFObject.Item
+    Private Property Item(ByVal pIndex As String) As Object Implements SAFTypeLibNET.ISAFObject.Field
         Get
             Return mData.Field(pIndex)
         End Get
@@ -1217,10 +1217,12 @@ Public Class DDStoreDRow
                 "SR.IDDDStoreDRow = " & CInt(mData.Field("ID")) & " AND " & _
                 "REL.IDDDStoreDRow <> " & CInt(mData.Field("ID")),,,, SAFRecordSetType.sdtDynamicReadOnly)
 
-        ' On refusal, the error and the non-deleteable flag go on the inner object, not into
-        ' mErrorDescription, and nothing is removed. OnDelete has already run by this point.
+        ' On refusal, the error and the non-deleteable flag go on the inner object, and the error
+        ' into mErrorDescription, which oaErrorDescription returns; nothing is removed. OnDelete
+        ' has already run by this point.
         If Not Obj.EOF Then
             mData.let_Attributes(ISAFObjectAttributeEnum.oaErrorDescription, mSAFConnect.Parent.Translate("Err_DeleteSeries"))
+            mErrorDescription = mSAFConnect.Parent.Translate("Err_DeleteSeries")
             mData.let_Attributes(ISAFObjectAttributeEnum.oaDeleteable, False)
             Return False
         Else

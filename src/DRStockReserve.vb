@@ -68,9 +68,10 @@ Public Class DRStockReserve
         oTemp = mSAFConnect.Parent.InitObject("SELECT * FROM DRStockReserveRel WHERE IDDRStockReserve=" & CStr(mData.Field("ID")) & _
                          " AND IDDDStoreDRow<>" & CStr(mData.Field("IDDDStoreDRow")), "", "", "", 1)
         If Not oTemp.EOF() Then
-            ' The refusal is reported through mData's error and success attributes, not through
-            ' mErrorDescription.
+            ' The refusal is reported through mData's error and success attributes, and through
+            ' mErrorDescription, which this object's sdSAFAttrError returns.
             mData.let_Attributes(ISAFObjectAttributeEnum.sdSAFAttrError, mSAFConnect.Parent.Translate("Err_DeleteSeries"))
+            mErrorDescription = mSAFConnect.Parent.Translate("Err_DeleteSeries")
             mData.let_Attributes(ISAFObjectAttributeEnum.sdSAFAttrSuccess, False)
             ISAFObject_Delete = False
         Else
@@ -84,7 +85,7 @@ Public Class DRStockReserve
         ' DXCODE is required and has a unique index. A blank code is therefore filled from a fresh
         ' GUID before the record is saved.
         If CStr(mData.Field("DXCode")) = "" Then mData.let_Field("DXCode", GetDXCode(mData, System.Guid.NewGuid.ToString()))
-        mData.Update()
+        Return mData.Update()
     End Function
 
     ''' <summary>
@@ -94,7 +95,7 @@ Public Class DRStockReserve
     Public Function reduct_SO_amount(ByRef params As ISAFParams)
         Dim oTemp As ISAFObject
         oTemp = mSAFConnect.Parent.InitObject("SELECT SUM(quantity*relation) AS summ FROM Goods_SO, Unit, Stockres " & _
-                    "WHERE Goods_SO.IDArticle=" & CStr(mData.Field("IDArticle")) & " AND sent=0 AND Unit.ID=Goods_SO.IDUnit " & _
+                    "WHERE Goods_SO.IDArticle=" & CStr(mData.Field("IDGRArticle")) & " AND sent=0 AND Unit.ID=Goods_SO.IDUnit " & _
                     "AND Goods_SO.TS>fix_date AND Stockres.ID=" & CStr(mData.Field("ID")), "", "", "", 4)
         mData.Field("SO_amount") = oTemp.Field("summ")
         mData.Update()
@@ -218,6 +219,11 @@ Public Class DRStockReserve
                 .FType = SAFDataType.sdSAFNUMERIC
                 .Attributes(ISAFFieldAttributeEnum.sdSAFFldNoTransfer) = True
             End With
+            .Add(Field)
+            ' The open sales-order quantity that reduct_SO_amount writes.
+            Field = .newField()
+            Field.Name = "SO_AMOUNT"
+            Field.FType = SAFDataType.sdSAFNUMERIC
             .Add(Field)
 
             ' The three foreign keys must be non-null and cannot be modified. A reservation stays

@@ -32,6 +32,22 @@ Public Class TestDb
         Return If(TypeOf v Is Date, SAFConnection.FormatDate(CDate(v)), CStr(v))
     End Function
 
+    ''' <summary>Runs SQL (SQLite) to seed data.</summary>
+    Public Sub Sql(ByVal sql As String, ByVal ParamArray args() As Object)
+        Conn.Exec(sql, args)
+    End Sub
+
+    ''' <summary>Articles NAIL (1) and BOLT (2), type G; stores MAIN (1) and SHOP (2).</summary>
+    Public Sub SeedArticlesAndStores()
+        Sql("INSERT INTO GRArticle (ID, Code, Name, ArticleType) VALUES (1, 'NAIL', 'Nail', 'G'), (2, 'BOLT', 'Bolt', 'G')")
+        Sql("INSERT INTO DRStore (ID, Code) VALUES (1, 'MAIN'), (2, 'SHOP')")
+    End Sub
+
+    ''' <summary>Stock of an article in a store from an earlier posted receipt.</summary>
+    Public Sub SeedStock(ByVal article As Integer, ByVal store As Integer, ByVal quantity As Decimal)
+        Sql("INSERT INTO DDStoreDRow (IDDoc, IDGRArticle, IDReceiverStore, Quantity, BaseQuantity, ArticleType, DealState, DocDate) VALUES (999, @p0, @p1, @p2, @p2, 'G', '', '2026-01-01')", article, store, quantity)
+    End Sub
+
     Public Sub SetOption(ByVal section As String, ByVal name As String, ByVal value As Object)
         Conn.Exec("INSERT INTO SAFOption (UserID, Section, Name, Value) VALUES (0, @p0, @p1, @p2)", section, name, value)
     End Sub

@@ -51,6 +51,26 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             s = Regex.Replace(s, "\bdbo\.", "", RegexOptions.IgnoreCase)
             s = Regex.Replace(s, "\bISNULL\s*\(", "IFNULL(", RegexOptions.IgnoreCase)
             s = Regex.Replace(s, "(?<![\w'])N'", "'")
+            s = Regex.Replace(s, "^\s*TRUNCATE\s+TABLE\s+", "DELETE FROM ", RegexOptions.IgnoreCase)
+            ' DELETE a FROM T a … → DELETE FROM T AS a …
+            s = Regex.Replace(s, "^\s*DELETE\s+(\w+)\s+FROM\s+(\w+)\s+(?:AS\s+)?\1\b", "DELETE FROM $2 AS $1", RegexOptions.IgnoreCase)
+            ' UPDATE a SET … FROM T a [, U u | INNER JOIN U u ON c] WHERE w → UPDATE T AS a SET … [FROM U u] WHERE [c AND] w
+            Dim m = Regex.Match(s, "^\s*UPDATE\s+(\w+)\s+SET\s+(.*?)\s+FROM\s+(\w+)\s+(?:AS\s+)?\1\b(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            If m.Success Then
+                Dim head = "UPDATE " & m.Groups(3).Value & " AS " & m.Groups(1).Value & " SET " & m.Groups(2).Value
+                Dim tail = m.Groups(4).Value
+                Dim j = Regex.Match(tail, "^\s*INNER\s+JOIN\s+(\w+\s+\w+)\s+ON\s+(.*?)\s+WHERE\s+(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                If j.Success Then
+                    s = head & " FROM " & j.Groups(1).Value & " WHERE (" & j.Groups(2).Value & ") AND (" & j.Groups(3).Value & ")"
+                ElseIf tail.TrimStart().StartsWith(",") Then
+                    s = head & " FROM " & tail.TrimStart().Substring(1)
+                Else
+                    s = head & tail
+                End If
+            End If
+            ' SELECT TOP n … → SELECT … LIMIT n
+            m = Regex.Match(s, "^(\s*SELECT\s+(?:DISTINCT\s+)?)TOP\s+(\d+)\s+(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            If m.Success Then s = m.Groups(1).Value & m.Groups(3).Value.TrimEnd().TrimEnd(";"c) & " LIMIT " & m.Groups(2).Value
             Return s
         End Function
 
@@ -91,6 +111,14 @@ Namespace Mellaria.SAF.SAFTypeLibNET
                 Loop While r.NextResult()
             End Using
             Return result
+        End Function
+
+        ''' <summary>For a view over one table, that table; else the name given.</summary>
+        Public Function BaseTable(ByVal name As String) As String
+            Dim sql = Scalar("SELECT sql FROM sqlite_master WHERE type = 'view' AND name = @p0 COLLATE NOCASE", name)
+            If sql Is Nothing Then Return name
+            Dim m = Regex.Match(CStr(sql), "\bFROM\s+(\w+)", RegexOptions.IgnoreCase)
+            Return If(m.Success, m.Groups(1).Value, name)
         End Function
 
         ''' <summary>The columns of a table with their declared types; empty when there is no table.</summary>

@@ -106,6 +106,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Private ReadOnly mAttributes As New Dictionary(Of ISAFObjectAttributeEnum, Object)
         Private mTag As Object
         Private mColumns As Dictionary(Of String, String)
+        Private Shared mSavepoints As Integer
         Private ReadOnly mLinkProperty As New SAFProperty
         ''' <summary>The type a plain object was made for (NewObject of a type with no class).</summary>
         Public TypeName As String = ""
@@ -126,6 +127,14 @@ Namespace Mellaria.SAF.SAFTypeLibNET
                 Dim m = Regex.Match(mQuery, "^\s*SELECT\s+\*\s+FROM\s+\[?(\w+)\]?\s*$", RegexOptions.IgnoreCase)
                 If m.Success Then Return m.Groups(1).Value
                 Return TypeName
+            End Get
+        End Property
+
+        ''' <summary>The table that saves go to: the table read, or for a view over one table
+        ''' (a document type over GDocument) that table.</summary>
+        Public ReadOnly Property WriteTable As String
+            Get
+                Return mConn.BaseTable(TableName)
             End Get
         End Property
 
@@ -178,24 +187,62 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             Dim key = If(f.LinkProperty.Value Is Nothing, "", CStr(f.LinkProperty.Value))
             Dim v = If(key = "", Nothing, Field(key))
             Dim q = If(f.LinkQuery = "", If(f.LinkProperty.Name = "", "ID", f.LinkProperty.Name) & "=<?>", f.LinkQuery)
-            Return mConn.Parent.InitObject(f.LinkObject, "", q.Replace("<?>", If(v Is Nothing, "NULL", CStr(SAFConnection.ToDb(v)))))
+            Dim o = mConn.Parent.InitObject(f.LinkObject, "", q.Replace("<?>", If(v Is Nothing, "NULL", CStr(SAFConnection.ToDb(v)))))
+            o.Parent = If(mParent, Me)
+            Return o
         End Function
 
         Public Function Execute(ByVal name As String, Optional ByRef params As ISAFParams = Nothing, Optional ByVal pID As Integer = 0) As Object Implements ISAFObject.Execute
             If String.Equals(name, "UpdateTableStruc", StringComparison.OrdinalIgnoreCase) Then Return UpdateTableStruc()
+            If String.Equals(name, "DocUpdate", StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(TypeName, "GDocument", StringComparison.OrdinalIgnoreCase) Then Return DocUpdate(params)
             Console.WriteLine("[" & If(SAFType = "", "object", SAFType) & "] " & name & If(params Is Nothing, "", " " & DirectCast(params, SAFParams).Dump().Replace(vbCrLf, "; ").Replace(vbLf, "; ")))
+            Return True
+        End Function
+
+        ''' <summary>GDocument's DocUpdate: writes the header row of the document DocObj into
+        ''' GDocument (the columns that DocObj has), inserting it under a new ID (given back to DocObj's
+        ''' ID and IDREF) or updating it; an empty DocGUID is given one.</summary>
+        Private Function DocUpdate(ByVal params As ISAFParams) As Boolean
+            Dim doc = TryCast(ServFunctions.SAFServFunctions.ParamsValue(params, "DocObj"), ISAFObject)
+            If doc Is Nothing Then Return False
+            Dim hasFields = doc.Fields.Count > 0
+            Dim names As New List(Of String), args As New List(Of Object)
+            For Each c In mConn.TableColumns("GDocument").Keys
+                If c.Equals("ID", StringComparison.OrdinalIgnoreCase) Then Continue For
+                Dim f = If(hasFields, TryCast(doc.Fields(c), SAFField), Nothing)
+                Dim v = doc.Field(c)
+                If (hasFields AndAlso (f Is Nothing OrElse Not f.IsColumn)) Then Continue For
+                If c.Equals("DocGUID", StringComparison.OrdinalIgnoreCase) AndAlso CStr(If(v, "")) = "" Then
+                    v = Guid.NewGuid().ToString()
+                    doc.Field(c) = v
+                End If
+                If v IsNot Nothing Then names.Add(c) : args.Add(v)
+            Next
+            Dim id = doc.Field("ID")
+            If id IsNot Nothing AndAlso CLng(mConn.Scalar("SELECT COUNT(*) FROM GDocument WHERE ID = @p0", id)) > 0 Then
+                args.Add(id)
+                mConn.Exec("UPDATE GDocument SET " & String.Join(", ", names.Select(Function(n, i) n & " = @p" & i)) & " WHERE ID = @p" & names.Count, args.ToArray())
+            Else
+                If id IsNot Nothing Then names.Add("ID") : args.Add(id)
+                mConn.Exec("INSERT INTO GDocument (" & String.Join(", ", names) & ") VALUES (" & String.Join(", ", names.Select(Function(n, i) "@p" & i)) & ")", args.ToArray())
+                If id Is Nothing Then
+                    id = mConn.Scalar("SELECT last_insert_rowid()")
+                    doc.Field("ID") = id
+                End If
+            End If
+            If Not hasFields OrElse doc.Fields("IDREF") IsNot Nothing Then doc.Field("IDREF") = id
             Return True
         End Function
 
         ''' <summary>Creates the table from Fields, or adds the columns it lacks.</summary>
         Private Function UpdateTableStruc() As Boolean
-            Dim table = TableName
+            Dim table = WriteTable
             If table = "" Then Return False
             Dim existing = mConn.TableColumns(table)
             Dim defs As New List(Of String)
             For Each f As SAFField In mFields
                 If Not f.IsColumn OrElse existing.ContainsKey(f.Name) OrElse defs.Any(Function(d) d.StartsWith(f.Name & " ", StringComparison.OrdinalIgnoreCase)) Then Continue For
-                Dim type = {"TEXT", "INTEGER", "NUMERIC", "TEXT", "DATETIME", "BOOLEAN", "TEXT", "TEXT", "TEXT"}(Math.Min(Math.Max(f.Kind, 0), 8))
+                Dim type = {"TEXT", "INTEGER", "NUMERIC", "TEXT DEFAULT ''", "DATETIME", "BOOLEAN", "TEXT", "TEXT", "TEXT"}(Math.Min(Math.Max(f.Kind, 0), 8))
                 If String.Equals(f.Name, "ID", StringComparison.OrdinalIgnoreCase) AndAlso existing.Count = 0 Then type = "INTEGER PRIMARY KEY"
                 defs.Add(f.Name & " " & type)
             Next
@@ -223,7 +270,9 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Public Function Requery(Optional ByVal memberQuery As Boolean = True, Optional ByVal deep As Boolean = False, Optional ByVal localQuery As Boolean = False) As Boolean Implements ISAFObject.Requery
             mEdit = Nothing
             mIsNew = False
-            mRows = If(mQuery = "", New List(Of Dictionary(Of String, Object)), mConn.Rows(SAFConnection.MapSql(ReadSql)))
+            ' An object over a table this database lacks has no records.
+            Dim missing = mQuery = "" OrElse (TableName <> "" AndAlso mConn.TableColumns(TableName).Count = 0)
+            mRows = If(missing, New List(Of Dictionary(Of String, Object)), mConn.Rows(SAFConnection.MapSql(ReadSql)))
             mPos = 0
             Return True
         End Function
@@ -233,6 +282,9 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             For Each f As SAFField In mFields
                 If f.DefaultValue IsNot Nothing Then mEdit(f.Name) = f.DefaultValue
             Next
+            ' The new record's ID is given out now, so the owner's rules can use it before the save.
+            Dim table = WriteTable
+            If mConn.TableColumns(table).ContainsKey("ID") Then mEdit("ID") = CLng(mConn.Scalar("SELECT IFNULL(MAX(ID), 0) + 1 FROM " & table))
             mIsNew = True
             Return True
         End Function
@@ -245,35 +297,51 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             mIsNew = False
         End Sub
 
-        ''' <summary>Saves the edit buffer after the owner's rules (Parent.IsValid) and the
-        ''' fields' own check pass: INSERT for a new record (a new ID given out), else UPDATE.</summary>
+        ''' <summary>Saves the edit buffer: after the fields' own check, the record is written
+        ''' (INSERT for a new record, else UPDATE) inside a savepoint, and the owner's rules
+        ''' (Parent.IsValid) are asked, as a database server validates a written record; when they
+        ''' refuse, the write is rolled back and the edit is kept.</summary>
         Public Function Update() As Boolean Implements ISAFObject.Update
             If mEdit Is Nothing Then Return True
-            If mParent IsNot Nothing AndAlso Not mParent.IsValid Then Return False
             If Not IsValid Then Return False
-            Dim table = TableName
+            Dim table = WriteTable
             Dim columns = mConn.TableColumns(table)
             mColumns = columns
+            Dim id As Object = If(mEdit.ContainsKey("ID"), mEdit("ID"), Nothing)
+            ' A new record whose ID is already there (a document header written by DocUpdate) is updated.
+            Dim insert = mIsNew AndAlso Not (id IsNot Nothing AndAlso CLng(mConn.Scalar("SELECT COUNT(*) FROM " & table & " WHERE ID = @p0", id)) > 0)
             Dim names As New List(Of String), args As New List(Of Object)
             For Each kv In mEdit
                 If Not columns.ContainsKey(kv.Key) Then Continue For
                 Dim f = TryCast(mFields(kv.Key), SAFField)
                 If f IsNot Nothing AndAlso Not f.IsColumn Then Continue For
-                If mIsNew AndAlso kv.Value Is Nothing Then Continue For
+                If insert AndAlso kv.Value Is Nothing Then Continue For
                 names.Add(kv.Key) : args.Add(kv.Value)
             Next
-            Dim id As Object
-            If mIsNew Then
-                mConn.Exec("INSERT INTO " & table & " (" & String.Join(", ", names) & ") VALUES (" & String.Join(", ", names.Select(Function(n, i) "@p" & i)) & ")", args.ToArray())
-                id = If(mEdit.ContainsKey("ID") AndAlso mEdit("ID") IsNot Nothing, mEdit("ID"), mConn.Scalar("SELECT last_insert_rowid()"))
-            Else
-                id = mEdit("ID")
-                args.Add(id)
-                mConn.Exec("UPDATE " & table & " SET " & String.Join(", ", names.Select(Function(n, i) n & " = @p" & i)) & " WHERE ID = @p" & names.Count, args.ToArray())
-            End If
+            Dim savepoint = "sp" & Threading.Interlocked.Increment(mSavepoints)
+            mConn.Exec("SAVEPOINT " & savepoint)
+            Try
+                If insert Then
+                    mConn.Exec("INSERT INTO " & table & " (" & String.Join(", ", names) & ") VALUES (" & String.Join(", ", names.Select(Function(n, i) "@p" & i)) & ")", args.ToArray())
+                    If id Is Nothing Then id = mConn.Scalar("SELECT last_insert_rowid()")
+                ElseIf names.Count > 0 Then
+                    args.Add(id)
+                    mConn.Exec("UPDATE " & table & " SET " & String.Join(", ", names.Select(Function(n, i) n & " = @p" & i)) & " WHERE ID = @p" & names.Count, args.ToArray())
+                End If
+                If mParent IsNot Nothing AndAlso Not mParent.IsValid Then
+                    mConn.Exec("ROLLBACK TO " & savepoint)
+                    mConn.Exec("RELEASE " & savepoint)
+                    Return False
+                End If
+                mConn.Exec("RELEASE " & savepoint)
+            Catch
+                mConn.Exec("ROLLBACK TO " & savepoint)
+                mConn.Exec("RELEASE " & savepoint)
+                Throw
+            End Try
             Dim saved = mConn.Rows("SELECT * FROM " & table & " WHERE ID = @p0", id)
             If saved.Count > 0 Then
-                If mIsNew OrElse Current Is Nothing Then
+                If Current Is Nothing OrElse Not Equals(CStr(Current("ID")), CStr(id)) Then
                     mRows.Add(saved(0))
                     mPos = mRows.Count - 1
                 Else
@@ -291,10 +359,19 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             Return True
         End Function
 
+        ''' <summary>Deletes the current record; first the records of its links that cascade
+        ''' deletes, each through its own object's Delete.</summary>
         Public Function Delete() As Boolean Implements ISAFObject.Delete
             Dim row = Current
             If row Is Nothing Then Return False
-            mConn.Exec("DELETE FROM " & TableName & " WHERE ID = @p0", row("ID"))
+            For Each f As SAFField In mFields
+                If f.LinkObject = "" OrElse (f.LinkAttributes And LinkAttributeEnum.cascadeDelete) = 0 Then Continue For
+                Dim children = LinkedObject(f)
+                Do While Not children.EOF
+                    If Not children.Delete() Then Return False
+                Loop
+            Next
+            mConn.Exec("DELETE FROM " & WriteTable & " WHERE ID = @p0", row("ID"))
             mRows.RemoveAt(mPos)
             mEdit = Nothing
             Return True
@@ -390,7 +467,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             End Get
             Set(ByVal value As Object)
                 BeginEdit()
-                If mColumns Is Nothing Then mColumns = mConn.TableColumns(TableName)
+                If mColumns Is Nothing Then mColumns = mConn.TableColumns(WriteTable)
                 mEdit(pIndex) = If(IsReference(value) AndAlso Not TypeOf value Is String, value, Convert(value, KindOf(pIndex, mColumns)))
             End Set
         End Property

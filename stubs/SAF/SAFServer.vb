@@ -113,15 +113,20 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         End Function
     End Class
 
-    ''' <summary>The callback of a console session: messages are printed, dialogs keep their
-    ''' defaults and answer OK. Log keeps what was printed.</summary>
+    ''' <summary>The callback of a console session: messages are printed, dialogs answer OK with
+    ''' each entry's default as its value. Log keeps what was printed.</summary>
     Public Class ConsoleCallback
         Implements ISAFCallback
         Public ReadOnly Log As New List(Of String)
+        Private ReadOnly mOutput As IO.TextWriter
+
+        Public Sub New(Optional ByVal output As IO.TextWriter = Nothing)
+            mOutput = If(output, Console.Out)
+        End Sub
 
         Private Sub Print(ByVal text As String)
             Log.Add(text)
-            Console.WriteLine(text)
+            mOutput.WriteLine(text)
         End Sub
 
         Public Function MsgBox(ByVal userID As Object, ByVal text As String, Optional ByVal style As SAFMsgBoxStyle = SAFMsgBoxStyle.saflInformation) As Object Implements ISAFCallback.MsgBox
@@ -137,7 +142,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Public Function InputBox(ByVal userID As Object, ByRef params As ISAFParams, Optional ByVal style As SAFMsgBoxStyle = SAFMsgBoxStyle.saflOkCancel) As Boolean Implements ISAFCallback.InputBox
             Dim p = DirectCast(params, SAFParams)
             For Each c As SAFParams In p
-                If c.Value Is Nothing AndAlso c.Exists("DefaultValue") Then c.Value = c.Child("DefaultValue", False).Value
+                If c.Exists("DefaultValue") Then c.Value = c.Child("DefaultValue", False).Value
             Next
             Print("[InputBox] " & p.Dump().Replace(vbCrLf, "; ").Replace(vbLf, "; "))
             Return True

@@ -89,63 +89,85 @@ Namespace Mellaria.SAF.SAFTypeLibNET
     ''' 4 date, 5 yes/no, 6 GUID, 7 linked object, 8 memo.</summary>
     Public Enum SAFDataType
         sfcLong = 100 : sfcInt = 100 : ISAF_FIELD_Integer = 100 : ISAF_FIELD_Long = 100 : SAFInteger = 100 : SAFDWord = 100
-        sfcstring = 300 : ISAF_FIELD_String = 300 : SAFString = 300
-        sfcDateTime = 400 : ISAF_FIELD_DateTime = 400 : SAFDateTime = 400
+        SAFInt32 = 100 : sdtLong = 100 : sdtByte = 100
+        SAFCurrency = 200 : SAFDouble = 200 : SAFPercent = 200 : sdtCurrency = 200 : sdtDouble = 200
+        sfcstring = 300 : ISAF_FIELD_String = 300 : SAFString = 300 : sdtVarChar = 300
+        sfcDateTime = 400 : ISAF_FIELD_DateTime = 400 : SAFDateTime = 400 : sdtDate = 400
+        SAFBoolean = 500
+        SAFGUID = 600
+        Obj = 700 : sdtObject = 700
+        SAFText = 800 : sdtBlob = 800
+        FTypeInteger = 100 : FTypeLong = 100 : sdSAFINTEGER = 100 : sdSAFFLAGS = 100 : [Double] = 100 : [Integer] = 100 : FTypeCurrency = 200 : sdSAFNUMERIC = 200 : [Currency] = 200 : sdSAFSTRING = 300 : [String] = 300 : sdSAFTIMESTAMP = 400 : FTypeObject = 700 : sdSAFOBJECT = 700 : LinkObject = 700 : sdSAFMEMO = 800
     End Enum
 
     Public Enum ISAFFieldAttributeEnum
-        sfcfldNoUpdate = 1 : ISAF_FA_UNIQUE = 1 : SAFAutoincrementField = 1
-        sfcfldNoDisplay = 2 : ISAF_FA_CASESENSITIVE = 2 : SAFReadOnly = 2
-        sfcfldSysInternalUse = 3 : ISAF_FA_SYSTEM = 3 : SAFSys = 3
-        sfcfldMustHaveValue = 4 : ISAF_FA_MUSTENTER = 4 : SAFMandatory = 4
-        ISAF_FA_SHOWNULL = 5
+        sfcfldNoUpdate = 1 : ISAF_FA_UNIQUE = 1 : SAFAutoincrementField = 1 : SAFAutoInc = 1 : sfaAutoIncrement = 1
+        sfcfldNoDisplay = 2 : ISAF_FA_CASESENSITIVE = 2 : SAFReadOnly = 2 : sfaKey = 2
+        sfcfldSysInternalUse = 3 : ISAF_FA_SYSTEM = 3 : SAFSys = 3 : SAFIsSystem = 3
+        sfcfldMustHaveValue = 4 : ISAF_FA_MUSTENTER = 4 : SAFMandatory = 4 : SAFNotNull = 4 : sfaRequired = 4
+        ISAF_FA_SHOWNULL = 5 : sfaNullable = 5
+        SAFIsAggregate = 6 : SAFIsAggregateKey = 7 : SAFIsCached = 8 : SAFIsSHD = 9 : SAFTransparent = 10 : sfaUpdatable = 11
+        FieldAttributeKey = 21 : FieldAttributeRequired = 22 : FieldAttributeComputed = 23 : FieldAttributeNotNull = 24 : sdSAFFldPrimary = 25 : sdSAFFldCannotModify = 26 : sdSAFFldRequired = 27 : sdSAFFldNoTransfer = 28 : sdSAFFldNotNull = 29 : BrowseOnly = 30 : Mandatory = 31 : [ReadOnly] = 32 : CascadeUpdate = 33
     End Enum
 
     Public Enum IndexTypeEnum
-        sfcindexUnique = 1 : ISAF_IDX_Ascending = 1 : IndexUnique = 1
-        sfcindexFast = 2 : ISAF_IDX_NonUnique = 2 : Index = 2
+        sfcindexUnique = 1 : ISAF_IDX_Ascending = 1 : IndexUnique = 1 : sitPrimary = 1
+        sfcindexFast = 2 : ISAF_IDX_NonUnique = 2 : Index = 2 : SAFIndex = 2 : sitIndexed = 2
+        SAFIndex2 = 3
+        IndexTypePrimaryKey = 1 : sdSAFINDEXPRIMARY = 1 : sdSAFINDEXUNIQUE = 1 : Increasing = 1 : IndexTypePrimary = 2 : sdSAFINDEXREL = 2 : Normal = 2
     End Enum
 
     Public Enum LinkAttributeEnum
-        None = 0
+        None = 0 : laDefault = 0
+        oneToOne = 1 : ManyToOne = 2 : Aggregate = 4 : cascadeDelete = 8 : noCascadeDelete = 16 : SAFGenerateIndex = 32 : SAFBigCSV = 64
+        laUpdate = 128 : laOneCollection = 256 : laDelete = 8 : laAddNew = 1024
+        LinkAttributeEnforceIntegrity = 2048 : sdSAFLinkRecords = 4096 : sdSAFLinkMany = 8192 : sdSAFLinkFields = 16384 : LinkFieldMustExist = 32768
     End Enum
 
     ''' <summary>Object attributes. Roles: 1 index definitions, 2 referring tables, 3 last error,
-    ''' 6 set before a dotted field write, 7 cleared on a failed save, 8 the current record is new.</summary>
+    ''' 6 set before a dotted field write, 7 cleared on a failed save, 8 the current record is new,
+    ''' 10 and 11 two that the classes answer False.</summary>
     Public Enum ISAFObjectAttributeEnum
-        sfcTableUserDefinedINFO = 1 : ISAF_OA_DEFAULTINDEXFIELDS = 1 : saUniqueClause = 1
-        sfcTableUserDefinedGROUP_ACCESS_RIGHT = 2 : ISAF_OA_BINDINGRELATIONS = 2 : saInverseChkField = 2
-        sfcLastErrorDescription = 3 : ISAF_OA_DESCRIPTION = 3 : ISAF_OA_ERRORDESCRIPTION = 3 : saErrorDescription = 3
-        sfcObjFlattenFields = 6 : ISAF_OA_FIELDMODE = 6 : saDoNotUpdateParams = 6
-        sfcCanAddNew = 7 : saJustErrorDescription = 7
-        sfcObjMustHaveValue = 10 : ISAF_OA_HASERROR = 10 : saPersistent = 10
-        sfcObjCreateRecord = 11 : ISAF_OA_CHECKDEPENDFIELDS = 11 : saWithLog = 11
+        sfcTableUserDefinedINFO = 1 : ISAF_OA_DEFAULTINDEXFIELDS = 1 : saUniqueClause = 1 : SAFOBJECT_CLUSTERING = 1 : oaClusteredIndexes = 1
+        sfcTableUserDefinedGROUP_ACCESS_RIGHT = 2 : ISAF_OA_BINDINGRELATIONS = 2 : saInverseChkField = 2 : SAFOBJECT_RULES = 2 : oaCascadeDelete = 2
+        sfcLastErrorDescription = 3 : ISAF_OA_DESCRIPTION = 3 : ISAF_OA_ERRORDESCRIPTION = 3 : saErrorDescription = 3 : SAFOBJECT_LASTERROR = 3 : oaErrorDescription = 3
+        sfcObjFlattenFields = 6 : ISAF_OA_FIELDMODE = 6 : saDoNotUpdateParams = 6 : SAFOBJECT_AUTOEXPAND = 6 : oaUpdatable = 6
+        sfcCanAddNew = 7 : saJustErrorDescription = 7 : saIsModified = 7 : oaDeleteable = 7
+        saIsNew = 8
+        sfcObjMustHaveValue = 10 : ISAF_OA_HASERROR = 10 : saPersistent = 10 : SAFOBJECT_READONLY = 10 : oaPrintable = 10
+        sfcObjCreateRecord = 11 : ISAF_OA_CHECKDEPENDFIELDS = 11 : saWithLog = 11 : SAFOBJECT_REQUERYFAILEDREC = 11 : oaSecurityUpdatable = 11
+        SAFCustomModule = 101 : SAFSQLQuery = 102 : SAFOBJECT_TABLEID = 103 : oaMaxResultSetLimit = 104
+        oaMoveNext = 201 : oaMovePrevious = 202 : oaMoveable = 203
         sfcobjModal = 3077 : ISAF_OA_INTERNALVERSION = 3075 : saAccessType = 3076
+        ObjectAttributeJoinStruc = 1 : sdSAFAttrIndexes = 1 : SAFFilterParams = 1 : sdSAFAttrDependents = 2 : ObjectAttributeErrorDescription = 3 : sdSAFAttrError = 3 : ErrorDescription = 3 : ObjectAttributeForceSetting = 6 : sdSAFAttrForceRec = 6 : IncludeLinkedObjects = 6 : sdSAFAttrSuccess = 7 : ObjectAttributeChangingEF = 10 : sdSAFAttrCalculated = 10 : InView = 10 : ObjectAttributeChangingFF = 11 : sdSAFAttrCalcFields = 11 : AllowNull = 11 : sdSAFAttrErrorNo = 301 : ObjectState = 302
     End Enum
 
     Public Enum SAFFindDirectionEnum
-        FIND_NEXT = 0 : sfcfindBiDirectional = 0 : ISAF_FIND_NEXT = 0 : SAFFindDirectionNone = 0
+        FIND_NEXT = 0 : sfdNext = 0 : sdSAFFindDirectionDown = 0 : FindDirectionNext = 0 : sfcfindBiDirectional = 0 : ISAF_FIND_NEXT = 0 : SAFFindDirectionNone = 0
     End Enum
 
     Public Enum SQLExecuteEnum
-        SQLExecuteNoRecords = 1
+        SQLExecuteNoRecords = 1 : SQLExecute_Default = 0 : SQLExecute_NoDTCConnect = 2 : soUpdate = 4 : sqlRefreshViewColumns = 8
     End Enum
 
     Public Enum DBTypeEnum
         DBType_SQLServer = 1
+        DBTypeVIEW = 1
     End Enum
 
     Public Enum SAFLanguageEnum
-        sfclngUser = 1 : ISAF_LAN_EN = 1
-        sfclngDefault = 2 : ISAF_LAN_LC = 2
+        sfclngUser = 1 : ISAF_LAN_EN = 1 : slCurrent = 1
+        sfclngDefault = 2 : ISAF_LAN_LC = 2 : slInternational = 2
+        Italian = 3 : Spanish = 4
+        Slovak = 5 : Czech = 6
     End Enum
 
     Public Enum LogActionEnum
-        UDPATE = 2
+        UDPATE = 2 : LogAction_DealStateChanged = 3
     End Enum
 
     Public Enum SAFRecordSetType
-        saftStatic = 1
+        saftStatic = 1 : saRSReadOnly = 1 : srtObject = 2 : SAFRecordSet_ForwardOnly = 3 : SAFRecordSet_Information = 1 : SAFRecordSet_DbBrowser = 1 : sdtDynamicReadOnly = 1
     End Enum
 
     Public Enum SAFMsgBoxStyle
@@ -153,7 +175,179 @@ Namespace Mellaria.SAF.SAFTypeLibNET
     End Enum
 
     Public Enum enuSAFNotifies
-        saflNotifyProgress = 2
+        Notifies_StartProgress = 1 : saflNotifyProgress = 2 : Notifies_Progress = 2 : Notifies_EndProgress = 3
     End Enum
+
+    Public Enum SAFErrorEnum
+        saDeleteFailure = -2147220892
+    End Enum
+
+    ''' <summary>Names of fields and objects, as the framework's constants give them.</summary>
+    Public Module SAFFieldNames
+        Public Const SAF_ID As String = "ID"
+        Public Const SAFModuleL_DDMOVEMENT As String = "L_DDMOVEMENT"
+        Public Const SAFObjBDBOOKINGORDER As String = "BDBOOKINGO"
+        Public Const SAFObjBBOOKING As String = "BBOOKING"
+        Public Const SAFObjBTBOOKING As String = "BTBOOKING"
+        Public Const SAFObjDRSTORE As String = "DRSTORE"
+        Public Const SAFObjEREMPLOYEE As String = "EREMPLOYEE"
+        Public Const SAFObjGAREGISTER1 As String = "GAREGISTER1"
+        Public Const SAFObjGAREGISTER2 As String = "GAREGISTER2"
+        Public Const SAFObjGAREGISTER3 As String = "GAREGISTER3"
+        Public Const SAFObjGAREGISTER4 As String = "GAREGISTER4"
+        Public Const SAFObjGAREGISTER5 As String = "GAREGISTER5"
+        Public Const SAFObjGBREGISTER1 As String = "GBREGISTER1"
+        Public Const SAFObjGBREGISTER2 As String = "GBREGISTER2"
+        Public Const SAFObjGBREGISTER3 As String = "GBREGISTER3"
+        Public Const SAFObjGBREGISTER4 As String = "GBREGISTER4"
+        Public Const SAFObjGBREGISTER5 As String = "GBREGISTER5"
+        Public Const SAFObjGDCONTRACT As String = "GDCONTRACT"
+        Public Const SAFObjGDDRAFT As String = "GDDRAFT"
+        Public Const SAFObjGDOCREL As String = "GDOCREL"
+        Public Const SAFObjGDOCUMENT As String = "GDOCUMENT"
+        Public Const SAFObjGRBANKACCOUNT As String = "GRBANKACCOUNT"
+        Public Const SAFObjGRCOMPANY As String = "GRCOMPANY"
+        Public Const SAFObjGRCURRENCY As String = "GRCURRENCY"
+        Public Const SAFObjGRDEPARTMENT As String = "GRDEPARTMENT"
+        Public Const SAFObjGRDOCSERIES As String = "GRDOCSERIES"
+        Public Const SAFObjGRDOCTYPE As String = "GRDOCTYPE"
+        Public Const SAFObjGRPROJECT As String = "GRPROJECT"
+        Public Const SAFObjGRTAX As String = "GRTAX"
+        Public Const SAFObjPDORDER As String = "PDORDER"
+        Public Const SAFObjSAFBTRANSACTION As String = "SAFBTRANSACTION"
+        Public Const SAFObjSAFUSER As String = "SAFUSER"
+        Public Const SAFObjVDVOUCHERROW As String = "VDVOUCHERROW"
+        Public Const SafObjBRACCOUNT As String = "BRACCOUNT"
+        Public Const SafObjDDSTOREDROW As String = "DDSTOREDROW"
+        Public Const SafObjGDTAX As String = "GDTAX"
+        Public Const SafObjGRCOMMENT As String = "GRCOMMENT"
+        Public Const SafObjSAFFILE As String = "SAFFILE"
+        Public Const SafObjSAFNOTEROW As String = "SAFNOTEROW"
+        Public Const _APPROXDIFFERENCE As String = "APPROXDIFFERENCE"
+        Public Const _APPROXDIFFERENCEBASE As String = "APPROXDIFFERENCEBASE"
+        Public Const _APPROXDIFFERENCEREF As String = "APPROXDIFFERENCEREF"
+        Public Const _BDBOOKINGORDER As String = "BDBOOKINGORDER"
+        Public Const _BOOKSTATE As String = "BOOKSTATE"
+        Public Const _BRACCOUNT As String = "BRACCOUNT"
+        Public Const _DDSTOREDROW As String = "DDSTOREDROW"
+        Public Const _DEALDATE As String = "DEALDATE"
+        Public Const _DEALSTATE As String = "DEALSTATE"
+        Public Const _DESCRIPTION As String = "DESCRIPTION"
+        Public Const _DESCRIPTION2 As String = "DESCRIPTION2"
+        Public Const _DOC1DRAFT As String = "DOC1DRAFT"
+        Public Const _DOC2DRAFT As String = "DOC2DRAFT"
+        Public Const _DOCDATE As String = "DOCDATE"
+        Public Const _DOCDDSDROW As String = "DOCDDSDROW"
+        Public Const _DOCGUID As String = "DOCGUID"
+        Public Const _DOCNAME As String = "DOCNAME"
+        Public Const _DOCNO As String = "DOCNO"
+        Public Const _DOCSTATE As String = "DOCSTATE"
+        Public Const _DRSTORE As String = "DRSTORE"
+        Public Const _EREMPLOYEE As String = "EREMPLOYEE"
+        Public Const _EXCHANGERATE As String = "EXCHANGERATE"
+        Public Const _EXCHANGERATEREF As String = "EXCHANGERATEREF"
+        Public Const _EXPLANATION As String = "EXPLANATION"
+        Public Const _EXTERNALID As String = "EXTERNALID"
+        Public Const _FILESOURCE As String = "FILESOURCE"
+        Public Const _GAREGISTER1 As String = "GAREGISTER1"
+        Public Const _GAREGISTER2 As String = "GAREGISTER2"
+        Public Const _GAREGISTER3 As String = "GAREGISTER3"
+        Public Const _GAREGISTER4 As String = "GAREGISTER4"
+        Public Const _GAREGISTER5 As String = "GAREGISTER5"
+        Public Const _GBREGISTER1 As String = "GBREGISTER1"
+        Public Const _GBREGISTER2 As String = "GBREGISTER2"
+        Public Const _GBREGISTER3 As String = "GBREGISTER3"
+        Public Const _GBREGISTER4 As String = "GBREGISTER4"
+        Public Const _GBREGISTER5 As String = "GBREGISTER5"
+        Public Const _GDCONTRACT As String = "GDCONTRACT"
+        Public Const _GDOCUMENT As String = "GDOCUMENT"
+        Public Const _GDTAX As String = "GDTAX"
+        Public Const _GRCOMMENT As String = "GRCOMMENT"
+        Public Const _GRCOMPANY As String = "GRCOMPANY"
+        Public Const _GRCURRENCY As String = "GRCURRENCY"
+        Public Const _GRDEPARTMENT As String = "GRDEPARTMENT"
+        Public Const _GRDOCTYPE As String = "GRDOCTYPE"
+        Public Const _GRPROJECT As String = "GRPROJECT"
+        Public Const _GRTAX As String = "GRTAX"
+        Public Const _IDBRACCOUNT As String = "IDBRACCOUNT"
+        Public Const _IDCREATEDDOC1 As String = "IDCREATEDDOC1"
+        Public Const _IDCREATEDDOC2 As String = "IDCREATEDDOC2"
+        Public Const _IDDOC As String = "IDDOC"
+        Public Const _IDDRSTORE As String = "IDDRSTORE"
+        Public Const _IDEREMPLOYEE As String = "IDEREMPLOYEE"
+        Public Const _IDGAREGISTER1 As String = "IDGAREGISTER1"
+        Public Const _IDGAREGISTER2 As String = "IDGAREGISTER2"
+        Public Const _IDGAREGISTER3 As String = "IDGAREGISTER3"
+        Public Const _IDGAREGISTER4 As String = "IDGAREGISTER4"
+        Public Const _IDGAREGISTER5 As String = "IDGAREGISTER5"
+        Public Const _IDGBREGISTER1 As String = "IDGBREGISTER1"
+        Public Const _IDGBREGISTER2 As String = "IDGBREGISTER2"
+        Public Const _IDGBREGISTER3 As String = "IDGBREGISTER3"
+        Public Const _IDGBREGISTER4 As String = "IDGBREGISTER4"
+        Public Const _IDGBREGISTER5 As String = "IDGBREGISTER5"
+        Public Const _IDGDCONTRACT As String = "IDGDCONTRACT"
+        Public Const _IDGDOCUMENT As String = "IDGDOCUMENT"
+        Public Const _IDGRCOMPANY As String = "IDGRCOMPANY"
+        Public Const _IDGRCURRENCY As String = "IDGRCURRENCY"
+        Public Const _IDGRDEPARTMENT As String = "IDGRDEPARTMENT"
+        Public Const _IDGRDOCSERIES As String = "IDGRDOCSERIES"
+        Public Const _IDGRDOCTYPE As String = "IDGRDOCTYPE"
+        Public Const _IDGRPROJECT As String = "IDGRPROJECT"
+        Public Const _IDGRTAX As String = "IDGRTAX"
+        Public Const _IDNEXTDOC As String = "IDNEXTDOC"
+        Public Const _IDOWNER As String = "IDOWNER"
+        Public Const _IDOWNERBACC As String = "IDOWNERBACC"
+        Public Const _IDPARTNER As String = "IDPARTNER"
+        Public Const _IDPARTNERBACC As String = "IDPARTNERBACC"
+        Public Const _IDPDORDER As String = "IDPDORDER"
+        Public Const _IDPREVDOC As String = "IDPREVDOC"
+        Public Const _IDREF As String = "IDREF"
+        Public Const _IDSAFFILE As String = "IDSAFFILE"
+        Public Const _IDSAFUSER As String = "IDSAFUSER"
+        Public Const _IDSENDERSTORE As String = "IDSENDERSTORE"
+        Public Const _IDSOURCEDOC As String = "IDSOURCEDOC"
+        Public Const _IDWORKER As String = "IDWORKER"
+        Public Const _ISAPPROXIMATED As String = "ISAPPROXIMATED"
+        Public Const _ISCERTIFIED As String = "ISCERTIFIED"
+        Public Const _ISCHANGED As String = "ISCHANGED"
+        Public Const _JOURNALENTRY As String = "JOURNALENTRY"
+        Public Const _NEXTDOCREL As String = "NEXTDOCREL"
+        Public Const _OWNER As String = "OWNER"
+        Public Const _OWNERBACC As String = "OWNERBACC"
+        Public Const _PARTNER As String = "PARTNER"
+        Public Const _PARTNERBACC As String = "PARTNERBACC"
+        Public Const _PDORDER As String = "PDORDER"
+        Public Const _PENALTYPERCENT As String = "PENALTYPERCENT"
+        Public Const _PREVDOCREL As String = "PREVDOCREL"
+        Public Const _PROMPTDATE As String = "PROMPTDATE"
+        Public Const _REFERENCENO As String = "REFERENCENO"
+        Public Const _REFTYPE As String = "REFTYPE"
+        Public Const _REXCHANGERATE As String = "REXCHANGERATE"
+        Public Const _REXCHANGERATEREF As String = "REXCHANGERATEREF"
+        Public Const _SAFBTRANSACTION As String = "SAFBTRANSACTION"
+        Public Const _SAFFILE As String = "SAFFILE"
+        Public Const _SAFNOTEROW As String = "SAFNOTEROW"
+        Public Const _SAFUSER As String = "SAFUSER"
+        Public Const _SENDERSTORE As String = "SENDERSTORE"
+        Public Const _SOURCEDOCNO As String = "SOURCEDOCNO"
+        Public Const _SOURCEDOCSAFBT As String = "SOURCEDOCSAFBT"
+        Public Const _SOURCEDOCVDVROW As String = "SOURCEDOCVDVROW"
+        Public Const _SYS_FLAGS As String = "SYS_FLAGS"
+        Public Const _TAXAMOUNT As String = "TAXAMOUNT"
+        Public Const _TAXAMOUNTBASE As String = "TAXAMOUNTBASE"
+        Public Const _TAXAMOUNTREF As String = "TAXAMOUNTREF"
+        Public Const _TJOURNALENTRY As String = "TJOURNALENTRY"
+        Public Const _TOTALAMOUNT As String = "TOTALAMOUNT"
+        Public Const _TOTALAMOUNTBASE As String = "TOTALAMOUNTBASE"
+        Public Const _TOTALAMOUNTREF As String = "TOTALAMOUNTREF"
+        Public Const _TS As String = "TS"
+        Public Const _USEPACKAGE As String = "USEPACKAGE"
+        Public Const _WORKER As String = "WORKER"
+    End Module
+
+    Public Module SAFCommon
+        ''' <summary>The link query of a link by ID.</summary>
+        Public Const IDStr As String = "ID=<?>"
+    End Module
 
 End Namespace

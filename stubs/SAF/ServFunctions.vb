@@ -116,6 +116,45 @@ Namespace Mellaria.SAF.ServFunctions
             Return "'" & SAFConnection.FormatDate(CDate(value)) & "'"
         End Function
 
+        ''' <summary>A number as a SQL literal.</summary>
+        Public Function SQLDouble(ByVal value As Object) As String
+            Return CDbl(If(value, 0)).ToString(Globalization.CultureInfo.InvariantCulture)
+        End Function
+
+        ''' <summary>The stock of an article in a store from DDStoreDRow: receiver rows add their
+        ''' BaseQuantity, sender rows subtract it; rows with a DealState (pre-reserved, reserved)
+        ''' do not count. A date other than 0 counts the rows up to that date. Every caller passes
+        ''' False for the three flags, and the stand-in has no other rows to count for them.</summary>
+        Public Function CountStockBalance(ByVal conn As ISAFConnect, ByVal articleID As Object, ByVal storeID As Object, Optional ByVal toDate As Object = 0, Optional ByVal flag1 As Boolean = False, Optional ByVal flag2 As Boolean = False, Optional ByVal flag3 As Boolean = False) As Decimal
+            Dim sql = "SELECT SUM(CASE WHEN IDReceiverStore = @p1 THEN BaseQuantity ELSE 0 END) - SUM(CASE WHEN IDSenderStore = @p1 THEN BaseQuantity ELSE 0 END) FROM DDStoreDRow " &
+                      "WHERE IDGRArticle = @p0 AND (IDReceiverStore = @p1 OR IDSenderStore = @p1) AND IFNULL(DealState, '') = ''"
+            Dim args As New List(Of Object) From {articleID, storeID}
+            If TypeOf toDate Is Date Then sql &= " AND DocDate <= @p2" : args.Add(toDate)
+            Return CDec(If(DirectCast(conn, SAFConnection).Scalar(sql, args.ToArray()), 0))
+        End Function
+
+        ''' <summary>Moves a row one place in its record set: "OB" is the record set (positioned on
+        ''' the row, or the row is the one whose ID is ID/1), "Direction" is oaMovePrevious (or
+        ''' Up/Previous) for up, anything else for down. The row swaps SortNo with its neighbour.</summary>
+        Public Function MoveRecord(ByVal params As ISAFParams) As Boolean
+            Dim ob = TryCast(ParamsValue(params, "OB"), ISAFObject)
+            If ob Is Nothing Then Return False
+            Dim id = ParamsValue(params, "ID", "1")
+            If id IsNot Nothing AndAlso Not ob.Find("ID=" & CLng(id)) Then Return False
+            If ob.EOF OrElse ob.BOF Then Return False
+            Dim dir = CStr(If(ParamsValue(params, "Direction"), ""))
+            Dim up = dir = CStr(CInt(ISAFObjectAttributeEnum.oaMovePrevious)) OrElse
+                     {"up", "previous", "oamoveprevious"}.Contains(dir.ToLowerInvariant())
+            Dim rowID = ob.Field("ID"), rowSort = ob.Field("SortNo")
+            If Not (If(up, ob.PrevRec(), ob.NextRec())) Then Return False
+            Dim otherSort = ob.Field("SortNo")
+            ob.Field("SortNo") = rowSort
+            If Not ob.Update() Then Return False
+            ob.Find("ID=" & CLng(rowID))
+            ob.Field("SortNo") = otherSort
+            Return ob.Update()
+        End Function
+
         Public Function Round(ByVal value As Object, Optional ByVal digits As Integer = 0) As Decimal
             Return Math.Round(CDec(If(value, 0)), digits, MidpointRounding.AwayFromZero)
         End Function

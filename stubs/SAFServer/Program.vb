@@ -44,9 +44,13 @@ Public Module Program
                 Loop
                 Return 0
             Case "add"
+                ' A row of a document is added to the document's rows.
+                Dim doc = rest.FirstOrDefault(Function(kv) kv.StartsWith("IDGDocument=", StringComparison.OrdinalIgnoreCase))
+                If doc IsNot Nothing AndAlso obj.Fields("IDGDocument") IsNot Nothing Then obj.Filter = "IDGDocument=" & CLng(doc.Substring(12))
                 obj.Init()
                 obj.AddNew()
                 SetFields(obj, rest)
+                HandOnDocument(conn, obj)
                 If Not obj.Update() Then Return Refused(obj, output)
                 output.WriteLine("ID=" & Show(obj.Field("ID")))
                 Return 0
@@ -56,6 +60,7 @@ Public Module Program
                 If Not obj.Find("ID=" & CLng(rest(0))) Then output.WriteLine("not found: " & rest(0)) : Return 1
                 If command = "edit" Then
                     SetFields(obj, rest.Skip(1))
+                    HandOnDocument(conn, obj)
                     If Not obj.Update() Then Return Refused(obj, output)
                     output.WriteLine(Describe(obj))
                 Else
@@ -73,7 +78,7 @@ Public Module Program
             Case "exec"
                 If rest.Count = 0 Then output.WriteLine(Usage) : Return 2
                 Dim p = New SAFParams
-                ParamsValue(p, "CallBack") = New ConsoleCallback
+                ParamsValue(p, "CallBack") = New ConsoleCallback(output)
                 For Each kv In rest.Skip(1)
                     Dim i = kv.IndexOf("="c)
                     Dim key = kv.Substring(0, i), value = kv.Substring(i + 1)
@@ -83,10 +88,17 @@ Public Module Program
                             ParamsValue(p, "ID", CStr(n)) = id.Trim()
                             n += 1
                         Next
+                    ElseIf value.StartsWith("@") AndAlso value.Contains(":"c) Then
+                        ' @TYPE:FILTER passes that object, read with the filter.
+                        Dim c = value.IndexOf(":"c)
+                        ParamsValue(p, key.Split("."c)) = conn.Parent.InitObject(value.Substring(1, c - 1), "", value.Substring(c + 1))
                     Else
                         ParamsValue(p, key.Split("."c)) = value
                     End If
                 Next
+                ' The object is opened on its records, on the first one the ID list names.
+                obj.Init()
+                If ParamsValue(p, "ID", "1") IsNot Nothing Then obj.Find("ID=" & CLng(Val(ParamsValue(p, "ID", "1"))))
                 Dim ip As ISAFParams = p
                 Dim result = obj.Execute(rest(0), ip)
                 output.WriteLine("result: " & Show(result))
@@ -102,6 +114,18 @@ Public Module Program
             Dim i = kv.IndexOf("="c)
             obj.Field(kv.Substring(0, i)) = kv.Substring(i + 1)
         Next
+    End Sub
+
+    ''' <summary>A row of a document (a record with IDGDocument) is edited as a child of its
+    ''' document, as in a document session of the server: the document, opened by its class
+    ''' (GDocument.DocName), becomes the row's Parent.</summary>
+    Private Sub HandOnDocument(ByVal conn As SAFConnection, ByVal obj As ISAFObject)
+        If obj.Fields("IDGDocument") Is Nothing Then Return
+        Dim docID = obj.Field("IDGDocument")
+        If docID Is Nothing Then Return
+        Dim docName = conn.Scalar("SELECT DocName FROM GDocument WHERE ID = @p0", docID)
+        If docName Is Nothing OrElse SAFServer.FindType(CStr(docName)) Is Nothing Then Return
+        obj.Parent = conn.Parent.InitObject(CStr(docName), "", "ID=" & CLng(docID))
     End Sub
 
     ''' <summary>The error text the object reports under its last-error attribute.</summary>

@@ -20,7 +20,24 @@ Imports Mellaria.SAF.ServFunctions
     Private mParent As ISAFObject
     Dim mErrorDescription As String = ""
 
+    ''' <summary>
+    ''' The balance that the snapshots hold for the store and article of Params IDDRStore and
+    ''' IDGRArticle: their debit less their credit flows, up to Params "Date" when it is given. It is
+    ''' returned and written into Params "Balance".
+    ''' </summary>
     Public Function GetBalance(ByRef Params As ISAFParams)
+        Dim rs As ISAFObject = mSAFConnect.Parent.InitObject("DBalanceStore")
+        Dim balance As Decimal = 0
+        Do While Not rs.EOF
+            If CLng(rs("IDDRStore")) = CLng(ParamsValue(Params, "IDDRStore")) And CLng(rs("IDGRArticle")) = CLng(ParamsValue(Params, "IDGRArticle")) Then
+                If IsNothing(ParamsValue(Params, "Date")) OrElse CDate(rs("DocDate")) <= CDate(ParamsValue(Params, "Date")) Then
+                    balance = balance + CDec(rs("DebitQFlow")) - CDec(rs("CreditQFlow"))
+                End If
+            End If
+            rs.NextRec()
+        Loop
+        ParamsValue(Params, "Balance") = balance
+        Return balance
     End Function
 
     ''' <summary>
@@ -108,7 +125,14 @@ Imports Mellaria.SAF.ServFunctions
 EndProc:
     End Function
 
+    ''' <summary>
+    ''' The date of the latest snapshot (Nothing when there is none), returned and written into
+    ''' Params "Date".
+    ''' </summary>
     Public Function GetLastDate(ByRef Params As ISAFParams)
+        Dim rs As ISAFObject = mSAFConnect.Parent.InitObject("SELECT max(DocDate) AS D FROM DBalanceStore")
+        ParamsValue(Params, "Date") = rs("D")
+        Return rs("D")
     End Function
 
     Private Function ISAFObject_Execute(ByVal name As String, Optional ByRef params As ISAFParams = Nothing, Optional ByVal pID As Integer = 0) As Object Implements ISAFObject.Execute

@@ -52,6 +52,9 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             s = Regex.Replace(s, "\bISNULL\s*\(", "IFNULL(", RegexOptions.IgnoreCase)
             s = Regex.Replace(s, "(?<![\w'])N'", "'")
             s = Regex.Replace(s, "^\s*TRUNCATE\s+TABLE\s+", "DELETE FROM ", RegexOptions.IgnoreCase)
+            s = Regex.Replace(s, "^\s*IF\s+OBJECT_ID\s*\([^)]*\)\s+IS\s+NOT\s+NULL\s+DROP\s+TABLE\s+", "DROP TABLE IF EXISTS ", RegexOptions.IgnoreCase)
+            ' Index names are per table in SQL Server, per database in SQLite.
+            s = Regex.Replace(s, "^\s*CREATE\s+(UNIQUE\s+)?INDEX\s+(\w+)\s+ON\s+(\w+)", "CREATE $1INDEX $3_$2 ON $3", RegexOptions.IgnoreCase)
             ' DELETE a FROM T a … → DELETE FROM T AS a …
             s = Regex.Replace(s, "^\s*DELETE\s+(\w+)\s+FROM\s+(\w+)\s+(?:AS\s+)?\1\b", "DELETE FROM $2 AS $1", RegexOptions.IgnoreCase)
             ' UPDATE a SET … FROM T a [, U u | INNER JOIN U u ON c] WHERE w → UPDATE T AS a SET … [FROM U u] WHERE [c AND] w
@@ -144,8 +147,14 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             Return Exec(MapSql(sql))
         End Function
 
-        ''' <summary>The server's own procedures: each is logged on the console and answers success.</summary>
+        ''' <summary>The server's own procedures: each is logged on the console and answers success;
+        ''' BalanceMode answers the mode that SetBalanceMode last stored (option Database/BalanceMode).</summary>
         Public Function Execute(ByVal name As String, Optional ByVal params As ISAFParams = Nothing) As Object Implements ISAFConnect.Execute
+            If String.Equals(name, "BalanceMode", StringComparison.OrdinalIgnoreCase) Then Return GetOption(0, "Database", "BalanceMode", 0)
+            If String.Equals(name, "SetBalanceMode", StringComparison.OrdinalIgnoreCase) Then
+                Exec("DELETE FROM SAFOption WHERE UserID = 0 AND Section = 'Database' AND Name = 'BalanceMode'")
+                Exec("INSERT INTO SAFOption (UserID, Section, Name, Value) VALUES (0, 'Database', 'BalanceMode', @p0)", ServFunctions.SAFServFunctions.ParamsValue(params, "Mode"))
+            End If
             Console.WriteLine("[server] " & name & If(params Is Nothing, "", " " & DirectCast(params, SAFParams).Dump().Replace(vbCrLf, "; ").Replace(vbLf, "; ")))
             Return True
         End Function

@@ -46,7 +46,8 @@ Namespace Mellaria.SAF.SAFParamsTypeLib
         End Function
 
         Private Shared Function DescribeValue(ByVal v As Object) As String
-            If TypeOf v Is String OrElse v.GetType().IsPrimitive OrElse TypeOf v Is Decimal OrElse TypeOf v Is Date Then Return CStr(v)
+            If TypeOf v Is Date Then Return Mellaria.SAF.SAFTypeLibNET.SAFConnection.FormatDate(CDate(v))
+            If TypeOf v Is String OrElse v.GetType().IsPrimitive OrElse TypeOf v Is Decimal Then Return CStr(v)
             Return "<" & v.GetType().Name & ">"
         End Function
     End Class

@@ -17,7 +17,41 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         <Extension()> Public Sub let_Attributes(ByVal obj As ISAFObject, ByVal index As ISAFObjectAttributeEnum, ByVal value As Object)
             obj.Attributes(index) = value
         End Sub
+
+        ''' <summary>The property form obj.LetField(name) = value.</summary>
+        <Extension()> Public Function LetField(ByVal obj As ISAFObject) As FieldLetter
+            Return New FieldLetter(obj)
+        End Function
+
+        ''' <summary>The property form obj.LetAttributes(index) = value.</summary>
+        <Extension()> Public Function LetAttributes(ByVal obj As ISAFObject) As AttributeLetter
+            Return New AttributeLetter(obj)
+        End Function
     End Module
+
+    Public Class FieldLetter
+        Private ReadOnly mObj As ISAFObject
+        Public Sub New(ByVal obj As ISAFObject)
+            mObj = obj
+        End Sub
+        Default Public WriteOnly Property Item(ByVal name As String) As Object
+            Set(ByVal value As Object)
+                mObj.Field(name) = value
+            End Set
+        End Property
+    End Class
+
+    Public Class AttributeLetter
+        Private ReadOnly mObj As ISAFObject
+        Public Sub New(ByVal obj As ISAFObject)
+            mObj = obj
+        End Sub
+        Default Public WriteOnly Property Item(ByVal index As ISAFObjectAttributeEnum) As Object
+            Set(ByVal value As Object)
+                mObj.Attributes(index) = value
+            End Set
+        End Property
+    End Class
 
     ''' <summary>The server object (ISAFConnect.Parent).</summary>
     Public Class SAFServer

@@ -98,6 +98,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Obj = 700 : sdtObject = 700
         SAFText = 800 : sdtBlob = 800
         FTypeInteger = 100 : FTypeLong = 100 : sdSAFINTEGER = 100 : sdSAFFLAGS = 100 : [Double] = 100 : [Integer] = 100 : FTypeCurrency = 200 : sdSAFNUMERIC = 200 : [Currency] = 200 : sdSAFSTRING = 300 : [String] = 300 : sdSAFTIMESTAMP = 400 : FTypeObject = 700 : sdSAFOBJECT = 700 : LinkObject = 700 : sdSAFMEMO = 800
+        adBigInt = 100 : adSmallInt = 100 : SAFLong = 100 : adNumeric = 200 : adDBMoney = 200 : adDBTimeStamp = 400 : SAFDate = 400 : adInteger = 700 : SAFObject = 700
     End Enum
 
     Public Enum ISAFFieldAttributeEnum
@@ -108,6 +109,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         ISAF_FA_SHOWNULL = 5 : sfaNullable = 5
         SAFIsAggregate = 6 : SAFIsAggregateKey = 7 : SAFIsCached = 8 : SAFIsSHD = 9 : SAFTransparent = 10 : sfaUpdatable = 11
         FieldAttributeKey = 21 : FieldAttributeRequired = 22 : FieldAttributeComputed = 23 : FieldAttributeNotNull = 24 : sdSAFFldPrimary = 25 : sdSAFFldCannotModify = 26 : sdSAFFldRequired = 27 : sdSAFFldNoTransfer = 28 : sdSAFFldNotNull = 29 : BrowseOnly = 30 : Mandatory = 31 : [ReadOnly] = 32 : CascadeUpdate = 33
+        Required = 40 : Indexed = 41 : ForeignKey = 42 : SAFIsPrimary = 43 : SAFRequired = 44 : SAFCopy = 45 : SAFIsForeign = 46
     End Enum
 
     Public Enum IndexTypeEnum
@@ -115,6 +117,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         sfcindexFast = 2 : ISAF_IDX_NonUnique = 2 : Index = 2 : SAFIndex = 2 : sitIndexed = 2
         SAFIndex2 = 3
         IndexTypePrimaryKey = 1 : sdSAFINDEXPRIMARY = 1 : sdSAFINDEXUNIQUE = 1 : Increasing = 1 : IndexTypePrimary = 2 : sdSAFINDEXREL = 2 : Normal = 2
+        CLUSTERED = 1 : SAFUniqueIndex = 1 : NONCLUSTERED = 2 : SAFNormalIndex = 2
     End Enum
 
     Public Enum LinkAttributeEnum
@@ -122,6 +125,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         oneToOne = 1 : ManyToOne = 2 : Aggregate = 4 : cascadeDelete = 8 : noCascadeDelete = 16 : SAFGenerateIndex = 32 : SAFBigCSV = 64
         laUpdate = 128 : laOneCollection = 256 : laDelete = 8 : laAddNew = 1024
         LinkAttributeEnforceIntegrity = 2048 : sdSAFLinkRecords = 4096 : sdSAFLinkMany = 8192 : sdSAFLinkFields = 16384 : LinkFieldMustExist = 32768
+        CASCADEORDER = 65536 : SAFSystemLinkMask = 131072
     End Enum
 
     ''' <summary>Object attributes. Roles: 1 index definitions, 2 referring tables, 3 last error,
@@ -140,14 +144,16 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         oaMoveNext = 201 : oaMovePrevious = 202 : oaMoveable = 203
         sfcobjModal = 3077 : ISAF_OA_INTERNALVERSION = 3075 : saAccessType = 3076
         ObjectAttributeJoinStruc = 1 : sdSAFAttrIndexes = 1 : SAFFilterParams = 1 : sdSAFAttrDependents = 2 : ObjectAttributeErrorDescription = 3 : sdSAFAttrError = 3 : ErrorDescription = 3 : ObjectAttributeForceSetting = 6 : sdSAFAttrForceRec = 6 : IncludeLinkedObjects = 6 : sdSAFAttrSuccess = 7 : ObjectAttributeChangingEF = 10 : sdSAFAttrCalculated = 10 : InView = 10 : ObjectAttributeChangingFF = 11 : sdSAFAttrCalcFields = 11 : AllowNull = 11 : sdSAFAttrErrorNo = 301 : ObjectState = 302
+        OBJECT_INDEX_DEFS = 1 : SAFPrimaryKeyProperty = 1 : OBJECT_LAST_ERROR = 3 : SAF_OBJ_UPDATABLE_CHILDREN = 6 : SAFDirtyLocalFields = 6 : OBJECT_ATTRIBUTES = 10 : SAFIsTree = 10 : OBJECT_LOADED = 11 : SAFHasMembers = 11 : OBJECT_DEFAULT_ORDER = 303 : OBJECT_SYSTEM = 304 : SAFNumericKey = 305
     End Enum
 
     Public Enum SAFFindDirectionEnum
-        FIND_NEXT = 0 : sfdNext = 0 : sdSAFFindDirectionDown = 0 : FindDirectionNext = 0 : sfcfindBiDirectional = 0 : ISAF_FIND_NEXT = 0 : SAFFindDirectionNone = 0
+        FIND_NEXT = 0 : sfdNext = 0 : SAFFirst = 0 : saxFindFirstBased = 0 : sdSAFFindDirectionDown = 0 : FindDirectionNext = 0 : sfcfindBiDirectional = 0 : ISAF_FIND_NEXT = 0 : SAFFindDirectionNone = 0
     End Enum
 
     Public Enum SQLExecuteEnum
         SQLExecuteNoRecords = 1 : SQLExecute_Default = 0 : SQLExecute_NoDTCConnect = 2 : soUpdate = 4 : sqlRefreshViewColumns = 8
+        OBJECT_FLAG_USER_TABLE = 16
     End Enum
 
     Public Enum DBTypeEnum

@@ -155,6 +155,18 @@ Namespace Mellaria.SAF.ServFunctions
             Return ob.Update()
         End Function
 
+        ''' <summary>Clears the ID fields (IDxxx, integer) of the edited record that hold 0, so that
+        ''' an unset reference is saved as no reference (NULL).</summary>
+        Public Sub CheckIDFields(ByVal obj As ISAFObject)
+            If obj.EOF Then Return
+            For Each f As SAFField In obj.Fields
+                If f.IsColumn AndAlso f.Kind = 1 AndAlso f.Name.Length > 2 AndAlso f.Name.StartsWith("ID", StringComparison.OrdinalIgnoreCase) Then
+                    Dim v = obj.Field(f.Name)
+                    If v IsNot Nothing AndAlso IsNumeric(v) AndAlso CDec(v) = 0 Then obj.Field(f.Name) = Nothing
+                End If
+            Next
+        End Sub
+
         Public Function Round(ByVal value As Object, Optional ByVal digits As Integer = 0) As Decimal
             Return Math.Round(CDec(If(value, 0)), digits, MidpointRounding.AwayFromZero)
         End Function

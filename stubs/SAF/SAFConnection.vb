@@ -11,6 +11,8 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Implements ISAFConnect
 
         Public ReadOnly Db As SqliteConnection
+        ''' <summary>The server's log: where its procedures and the plain objects' commands are printed.</summary>
+        Public Log As IO.TextWriter = Console.Out
         Private ReadOnly mServer As SAFServer
 
         Public Sub New(ByVal file As String)
@@ -155,7 +157,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
                 Exec("DELETE FROM SAFOption WHERE UserID = 0 AND Section = 'Database' AND Name = 'BalanceMode'")
                 Exec("INSERT INTO SAFOption (UserID, Section, Name, Value) VALUES (0, 'Database', 'BalanceMode', @p0)", ServFunctions.SAFServFunctions.ParamsValue(params, "Mode"))
             End If
-            Console.WriteLine("[server] " & name & If(params Is Nothing, "", " " & DirectCast(params, SAFParams).Dump().Replace(vbCrLf, "; ").Replace(vbLf, "; ")))
+            Log.WriteLine("[server] " & name & If(params Is Nothing, "", " " & DirectCast(params, SAFParams).Dump().Replace(vbCrLf, "; ").Replace(vbLf, "; ")))
             Return True
         End Function
 

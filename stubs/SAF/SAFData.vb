@@ -195,7 +195,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Public Function Execute(ByVal name As String, Optional ByRef params As ISAFParams = Nothing, Optional ByVal pID As Integer = 0) As Object Implements ISAFObject.Execute
             If String.Equals(name, "UpdateTableStruc", StringComparison.OrdinalIgnoreCase) Then Return UpdateTableStruc()
             If String.Equals(name, "DocUpdate", StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(TypeName, "GDocument", StringComparison.OrdinalIgnoreCase) Then Return DocUpdate(params)
-            Console.WriteLine("[" & If(SAFType = "", "object", SAFType) & "] " & name & If(params Is Nothing, "", " " & DirectCast(params, SAFParams).Dump().Replace(vbCrLf, "; ").Replace(vbLf, "; ")))
+            mConn.Log.WriteLine("[" & If(SAFType = "", "object", SAFType) & "] " & name & If(params Is Nothing, "", " " & DirectCast(params, SAFParams).Dump().Replace(vbCrLf, "; ").Replace(vbLf, "; ")))
             Return True
         End Function
 

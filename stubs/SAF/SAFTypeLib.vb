@@ -99,6 +99,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFText = 800 : sdtBlob = 800
         FTypeInteger = 100 : FTypeLong = 100 : sdSAFINTEGER = 100 : sdSAFFLAGS = 100 : [Double] = 100 : [Integer] = 100 : FTypeCurrency = 200 : sdSAFNUMERIC = 200 : [Currency] = 200 : sdSAFSTRING = 300 : [String] = 300 : sdSAFTIMESTAMP = 400 : FTypeObject = 700 : sdSAFOBJECT = 700 : LinkObject = 700 : sdSAFMEMO = 800
         adBigInt = 100 : adSmallInt = 100 : SAFLong = 100 : adNumeric = 200 : adDBMoney = 200 : adDBTimeStamp = 400 : SAFDate = 400 : adInteger = 700 : SAFObject = 700
+        saftInteger = 100 : saftSmallInt = 100 : saftMoney = 200 : saftFloat = 200 : saftDecimal = 200 : saftString = 300 : saftTime = 400 : saftBoolean = 500 : saftGUID = 600 : saftClass = 700 : saftMemo = 800
     End Enum
 
     Public Enum ISAFFieldAttributeEnum
@@ -110,6 +111,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFIsAggregate = 6 : SAFIsAggregateKey = 7 : SAFIsCached = 8 : SAFIsSHD = 9 : SAFTransparent = 10 : sfaUpdatable = 11
         FieldAttributeKey = 21 : FieldAttributeRequired = 22 : FieldAttributeComputed = 23 : FieldAttributeNotNull = 24 : sdSAFFldPrimary = 25 : sdSAFFldCannotModify = 26 : sdSAFFldRequired = 27 : sdSAFFldNoTransfer = 28 : sdSAFFldNotNull = 29 : BrowseOnly = 30 : Mandatory = 31 : [ReadOnly] = 32 : CascadeUpdate = 33
         Required = 40 : Indexed = 41 : ForeignKey = 42 : SAFIsPrimary = 43 : SAFRequired = 44 : SAFCopy = 45 : SAFIsForeign = 46
+        safoNotForEdit = 50 : safoSystem = 51 : saifNoDSDesign = 52 : safoNotEmpty = 53 : safoNotSaveable = 54 : safoNotNull = 55 : safoLinkField = 56
     End Enum
 
     Public Enum IndexTypeEnum
@@ -118,6 +120,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFIndex2 = 3
         IndexTypePrimaryKey = 1 : sdSAFINDEXPRIMARY = 1 : sdSAFINDEXUNIQUE = 1 : Increasing = 1 : IndexTypePrimary = 2 : sdSAFINDEXREL = 2 : Normal = 2
         CLUSTERED = 1 : SAFUniqueIndex = 1 : NONCLUSTERED = 2 : SAFNormalIndex = 2
+        saixUnique = 1 : saixIndex = 2
     End Enum
 
     Public Enum LinkAttributeEnum
@@ -126,6 +129,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         laUpdate = 128 : laOneCollection = 256 : laDelete = 8 : laAddNew = 1024
         LinkAttributeEnforceIntegrity = 2048 : sdSAFLinkRecords = 4096 : sdSAFLinkMany = 8192 : sdSAFLinkFields = 16384 : LinkFieldMustExist = 32768
         CASCADEORDER = 65536 : SAFSystemLinkMask = 131072
+        saflkDeleteCascade = 8 : saflkOneToOne = 262144 : saflkOneToMany = 524288 : saflkReadOnly = 1048576 : saflkRecursive = 2097152
     End Enum
 
     ''' <summary>Object attributes. Roles: 1 index definitions, 2 referring tables, 3 last error,
@@ -145,6 +149,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         sfcobjModal = 3077 : ISAF_OA_INTERNALVERSION = 3075 : saAccessType = 3076
         ObjectAttributeJoinStruc = 1 : sdSAFAttrIndexes = 1 : SAFFilterParams = 1 : sdSAFAttrDependents = 2 : ObjectAttributeErrorDescription = 3 : sdSAFAttrError = 3 : ErrorDescription = 3 : ObjectAttributeForceSetting = 6 : sdSAFAttrForceRec = 6 : IncludeLinkedObjects = 6 : sdSAFAttrSuccess = 7 : ObjectAttributeChangingEF = 10 : sdSAFAttrCalculated = 10 : InView = 10 : ObjectAttributeChangingFF = 11 : sdSAFAttrCalcFields = 11 : AllowNull = 11 : sdSAFAttrErrorNo = 301 : ObjectState = 302
         OBJECT_INDEX_DEFS = 1 : SAFPrimaryKeyProperty = 1 : OBJECT_LAST_ERROR = 3 : SAF_OBJ_UPDATABLE_CHILDREN = 6 : SAFDirtyLocalFields = 6 : OBJECT_ATTRIBUTES = 10 : SAFIsTree = 10 : OBJECT_LOADED = 11 : SAFHasMembers = 11 : OBJECT_DEFAULT_ORDER = 303 : OBJECT_SYSTEM = 304 : SAFNumericKey = 305
+        safoajPersonalizationDefaultQuery = 1 : saoaAuditColumns = 2 : safoaErrorInfoText = 3 : safoaLinkedFieldChanged = 6 : safoaDuringFieldsAssignment = 7 : safoaIsNewRec = 8 : saoaReadOnly = 10 : saoaWriteOnFetch = 11 : saoaObjectSaveMask = 306 : safoajRefDoc = 307
     End Enum
 
     Public Enum SAFFindDirectionEnum
@@ -154,11 +159,13 @@ Namespace Mellaria.SAF.SAFTypeLibNET
     Public Enum SQLExecuteEnum
         SQLExecuteNoRecords = 1 : SQLExecute_Default = 0 : SQLExecute_NoDTCConnect = 2 : soUpdate = 4 : sqlRefreshViewColumns = 8
         OBJECT_FLAG_USER_TABLE = 16
+        sqlexeCommand = 32 : sqlSilentExec = 64
     End Enum
 
     Public Enum DBTypeEnum
         DBType_SQLServer = 1
         DBTypeVIEW = 1
+        saftMSQL = 1
     End Enum
 
     Public Enum SAFLanguageEnum
@@ -166,22 +173,27 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         sfclngDefault = 2 : ISAF_LAN_LC = 2 : slInternational = 2
         Italian = 3 : Spanish = 4
         Slovak = 5 : Czech = 6
+        saflgMTLocalized = 7
     End Enum
 
     Public Enum LogActionEnum
         UDPATE = 2 : LogAction_DealStateChanged = 3
+        saflgaChangeDoc = 4
     End Enum
 
     Public Enum SAFRecordSetType
         saftStatic = 1 : saRSReadOnly = 1 : srtObject = 2 : SAFRecordSet_ForwardOnly = 3 : SAFRecordSet_Information = 1 : SAFRecordSet_DbBrowser = 1 : sdtDynamicReadOnly = 1
+        saftDynamic = 4 : saftForwardOnly = 3
     End Enum
 
     Public Enum SAFMsgBoxStyle
         saflInformation = 64 : saflOkCancel = 1
+        saflExclamation = 48
     End Enum
 
     Public Enum enuSAFNotifies
         Notifies_StartProgress = 1 : saflNotifyProgress = 2 : Notifies_Progress = 2 : Notifies_EndProgress = 3
+        saflNotifyOpenProgressBar = 1 : saflNotifyComplete = 3
     End Enum
 
     Public Enum SAFErrorEnum

@@ -22,6 +22,7 @@ Public Module Program
     ''' <summary>Runs one command of the start; the output goes to output. 0 on success, 1 when
     ''' the object refused, 2 on a usage error.</summary>
     Public Function Run(ByVal conn As SAFConnection, ByVal type As String, ByVal command As String, ByVal rest As List(Of String), ByVal output As IO.TextWriter) As Integer
+        conn.Log = output
         If command = "sql" Then
             Dim sql = String.Join(" ", rest)
             If sql.TrimStart().StartsWith("SELECT", StringComparison.OrdinalIgnoreCase) Then

@@ -5,7 +5,7 @@ Partial Public Class PDReceiptD
     Implements ISAFObject, ISAFCallback
 
 
-    Private ReadOnly Property iSAFObjectType() As String Implements ISAFObject.SAFType
+    Private ReadOnly Property SAFType() As String Implements ISAFObject.SAFType
         Get
             Return "PDReceiptD"
         End Get

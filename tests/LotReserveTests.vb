@@ -80,7 +80,7 @@ Public Class LotReserveTests
             Assert.Equal(1D, db.Number("SELECT COUNT(*) FROM sqlite_master WHERE name='DCURDRSTOCKRESERVE'"))
             Assert.Equal(1D, db.Number("SELECT COUNT(*) FROM DCurBalanceStore"))
 
-            db.Sql("UPDATE SAFOption SET Value='38000' WHERE Name='LastStrucChange'")
+            db.Sql("UPDATE SAFOption SET OptValue='38000' WHERE Name='LastStrucChange'")
             db.Run("DCurDRStockReserve", "exec", "UpdateTableStruc", "Action=Update_View")
             Assert.Equal(0D, db.Number("SELECT COUNT(*) FROM DCurBalanceStore"))
         End Using

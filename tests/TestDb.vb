@@ -49,7 +49,7 @@ Public Class TestDb
     End Sub
 
     Public Sub SetOption(ByVal section As String, ByVal name As String, ByVal value As Object)
-        Conn.Exec("INSERT INTO SAFOption (UserID, Section, Name, Value) VALUES (0, @p0, @p1, @p2)", section, name, value)
+        Conn.Exec("INSERT INTO SAFOption (UserID, Category, Name, OptValue) VALUES (0, @p0, @p1, @p2)", section, name, value)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -19,7 +19,9 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             Db = New SqliteConnection("Data Source=" & file)
             Db.Open()
             mServer = New SAFServer(Me)
-            Exec("CREATE TABLE IF NOT EXISTS SAFOption (UserID INTEGER NOT NULL DEFAULT 0, Section TEXT NOT NULL, Name TEXT NOT NULL, Value TEXT)")
+            ' SQL Server functions that the business objects' SQL calls.
+            Db.CreateFunction("isnumeric", Function(v As Object) If(v IsNot Nothing AndAlso Not TypeOf v Is DBNull AndAlso IsNumeric(v), 1, 0))
+            Exec("CREATE TABLE IF NOT EXISTS SAFOption (UserID INTEGER NOT NULL DEFAULT 0, Category TEXT NOT NULL, Name TEXT NOT NULL, OptValue TEXT)")
         End Sub
 
         ''' <summary>Dates are stored as ISO text: the date alone at midnight, else with the time.</summary>
@@ -55,6 +57,8 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             s = Regex.Replace(s, "(?<![\w'])N'", "'")
             s = Regex.Replace(s, "^\s*TRUNCATE\s+TABLE\s+", "DELETE FROM ", RegexOptions.IgnoreCase)
             s = Regex.Replace(s, "^\s*IF\s+OBJECT_ID\s*\([^)]*\)\s+IS\s+NOT\s+NULL\s+DROP\s+TABLE\s+", "DROP TABLE IF EXISTS ", RegexOptions.IgnoreCase)
+            ' SQL Server's exact numbers divide as decimals: in SQLite they are REAL.
+            If Regex.IsMatch(s, "^\s*CREATE\s+TABLE", RegexOptions.IgnoreCase) Then s = Regex.Replace(s, "\b(money|smallmoney|(decimal|numeric)\s*\(\s*\d+\s*(,\s*\d+\s*)?\))", "REAL", RegexOptions.IgnoreCase)
             ' Index names are per table in SQL Server, per database in SQLite.
             s = Regex.Replace(s, "^\s*CREATE\s+(UNIQUE\s+)?INDEX\s+(\w+)\s+ON\s+(\w+)", "CREATE $1INDEX $3_$2 ON $3", RegexOptions.IgnoreCase)
             ' DELETE a FROM T a … → DELETE FROM T AS a …
@@ -73,13 +77,29 @@ Namespace Mellaria.SAF.SAFTypeLibNET
                     s = head & tail
                 End If
             End If
-            ' SELECT TOP n … → SELECT … LIMIT n
-            m = Regex.Match(s, "^(\s*SELECT\s+(?:DISTINCT\s+)?)TOP\s+(\d+)\s+(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            If m.Success Then s = m.Groups(1).Value & m.Groups(3).Value.TrimEnd().TrimEnd(";"c) & " LIMIT " & m.Groups(2).Value
+            ' SELECT TOP n … → SELECT … LIMIT n, at the end of the (sub)query that holds it.
+            Dim top = New Regex("\bSELECT\s+(DISTINCT\s+)?TOP\s+(\d+)\s+", RegexOptions.IgnoreCase)
+            m = top.Match(s)
+            Do While m.Success
+                Dim depth = 0, i = m.Index + m.Length
+                Do While i < s.Length
+                    If s(i) = "("c Then depth += 1
+                    If s(i) = ")"c Then
+                        If depth = 0 Then Exit Do
+                        depth -= 1
+                    End If
+                    i += 1
+                Loop
+                Dim body = s.Substring(m.Index + m.Length, i - m.Index - m.Length).TrimEnd()
+                Dim semicolon = body.EndsWith(";")
+                s = s.Substring(0, m.Index) & "SELECT " & m.Groups(1).Value & body.TrimEnd(";"c) & " LIMIT " & m.Groups(2).Value & If(semicolon, ";", "") & s.Substring(i)
+                m = top.Match(s)
+            Loop
             Return s
         End Function
 
         Private Function Command(ByVal sql As String, ByVal args() As Object) As SqliteCommand
+            If Environment.GetEnvironmentVariable("SAF_TRACE") = "1" Then Log.WriteLine("[sql] " & sql)
             Dim cmd = Db.CreateCommand()
             cmd.CommandText = sql
             For i = 0 To args.Length - 1
@@ -91,7 +111,12 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         ''' <summary>Runs SQL (given in SQLite's dialect) with @p0, @p1 … taken from args.</summary>
         Public Function Exec(ByVal sql As String, ByVal ParamArray args() As Object) As Integer
             Using cmd = Command(sql, args)
-                Return cmd.ExecuteNonQuery()
+                Try
+                    Return cmd.ExecuteNonQuery()
+                Catch ex As SqliteException
+                    If Environment.GetEnvironmentVariable("SAF_TRACE") = "1" Then Log.WriteLine("[sql error] " & ex.Message)
+                    Throw
+                End Try
             End Using
         End Function
 
@@ -135,7 +160,13 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             Return cols
         End Function
 
-        Public ReadOnly Property Parent() As SAFServer Implements ISAFConnect.Parent
+        Public ReadOnly Property Server() As SAFServer
+            Get
+                Return mServer
+            End Get
+        End Property
+
+        Public ReadOnly Property Parent() As ISAFServer Implements ISAFConnect.Parent
             Get
                 Return mServer
             End Get
@@ -146,7 +177,14 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         End Function
 
         Public Function ExecuteSQL(ByVal sql As String, Optional ByVal options As Object = Nothing) As Object Implements ISAFConnect.ExecuteSQL
-            Return Exec(MapSql(sql))
+            Dim s = MapSql(sql)
+            ' A write to a view over one table (L_PDReceiptD, …) goes to that table.
+            Dim m = Regex.Match(s, "^(\s*(?:UPDATE|DELETE\s+FROM|INSERT\s+INTO)\s+)(\w+)", RegexOptions.IgnoreCase)
+            If m.Success Then
+                Dim table = BaseTable(m.Groups(2).Value)
+                If table <> m.Groups(2).Value Then s = m.Groups(1).Value & table & s.Substring(m.Length)
+            End If
+            Return Exec(s)
         End Function
 
         ''' <summary>The server's own procedures: each is logged on the console and answers success;
@@ -154,8 +192,8 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Public Function Execute(ByVal name As String, Optional ByVal params As ISAFParams = Nothing) As Object Implements ISAFConnect.Execute
             If String.Equals(name, "BalanceMode", StringComparison.OrdinalIgnoreCase) Then Return GetOption(0, "Database", "BalanceMode", 0)
             If String.Equals(name, "SetBalanceMode", StringComparison.OrdinalIgnoreCase) Then
-                Exec("DELETE FROM SAFOption WHERE UserID = 0 AND Section = 'Database' AND Name = 'BalanceMode'")
-                Exec("INSERT INTO SAFOption (UserID, Section, Name, Value) VALUES (0, 'Database', 'BalanceMode', @p0)", ServFunctions.SAFServFunctions.ParamsValue(params, "Mode"))
+                Exec("DELETE FROM SAFOption WHERE UserID = 0 AND Category = 'Database' AND Name = 'BalanceMode'")
+                Exec("INSERT INTO SAFOption (UserID, Category, Name, OptValue) VALUES (0, 'Database', 'BalanceMode', @p0)", ServFunctions.SAFServFunctions.ParamsValue(params, "Mode"))
             End If
             Log.WriteLine("[server] " & name & If(params Is Nothing, "", " " & DirectCast(params, SAFParams).Dump().Replace(vbCrLf, "; ").Replace(vbLf, "; ")))
             Return True
@@ -163,9 +201,9 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
         ''' <summary>The option stored for the user (else for user 0), or the default.</summary>
         Public Function GetUserOption(ByVal userID As Object, ByVal section As String, ByVal key As String, Optional ByVal defaultValue As Object = Nothing, Optional ByVal flag As Object = Nothing) As Object Implements ISAFConnect.GetUserOption
-            Dim r = Rows("SELECT Value FROM SAFOption WHERE Section = @p0 AND Name = @p1 AND UserID IN (@p2, 0) ORDER BY UserID DESC LIMIT 1", section, key, CLng(If(userID, 0)))
+            Dim r = Rows("SELECT OptValue FROM SAFOption WHERE Category = @p0 AND Name = @p1 AND UserID IN (@p2, 0) ORDER BY UserID DESC LIMIT 1", section, key, CLng(If(userID, 0)))
             If r.Count = 0 Then Return defaultValue
-            Dim v = CStr(If(r(0)("Value"), ""))
+            Dim v = CStr(If(r(0)("OptValue"), ""))
             Dim l As Long, d As Double
             If Long.TryParse(v, NumberStyles.Integer, CultureInfo.InvariantCulture, l) Then Return l
             If Double.TryParse(v, NumberStyles.Float, CultureInfo.InvariantCulture, d) Then Return d

@@ -201,7 +201,8 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
         ''' <summary>GDocument's DocUpdate: writes the header row of the document DocObj into
         ''' GDocument (the columns that DocObj has), inserting it under a new ID (given back to DocObj's
-        ''' ID and IDREF) or updating it; an empty DocGUID is given one.</summary>
+        ''' ID and IDREF) or updating it; an empty DocName is the document's type, an empty DocGUID is
+        ''' given one.</summary>
         Private Function DocUpdate(ByVal params As ISAFParams) As Boolean
             Dim doc = TryCast(ServFunctions.SAFServFunctions.ParamsValue(params, "DocObj"), ISAFObject)
             If doc Is Nothing Then Return False
@@ -212,6 +213,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
                 Dim f = If(hasFields, TryCast(doc.Fields(c), SAFField), Nothing)
                 Dim v = doc.Field(c)
                 If (hasFields AndAlso (f Is Nothing OrElse Not f.IsColumn)) Then Continue For
+                If c.Equals("DocName", StringComparison.OrdinalIgnoreCase) AndAlso CStr(If(v, "")) = "" Then v = doc.SAFType
                 If c.Equals("DocGUID", StringComparison.OrdinalIgnoreCase) AndAlso CStr(If(v, "")) = "" Then
                     v = Guid.NewGuid().ToString()
                     doc.Field(c) = v
@@ -242,8 +244,8 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             Dim defs As New List(Of String)
             For Each f As SAFField In mFields
                 If Not f.IsColumn OrElse existing.ContainsKey(f.Name) OrElse defs.Any(Function(d) d.StartsWith(f.Name & " ", StringComparison.OrdinalIgnoreCase)) Then Continue For
-                Dim type = {"TEXT", "INTEGER", "NUMERIC", "TEXT DEFAULT ''", "DATETIME", "BOOLEAN", "TEXT", "TEXT", "TEXT"}(Math.Min(Math.Max(f.Kind, 0), 8))
-                If String.Equals(f.Name, "ID", StringComparison.OrdinalIgnoreCase) AndAlso existing.Count = 0 Then type = "INTEGER PRIMARY KEY"
+                Dim type = {"TEXT", "INTEGER", "REAL", "TEXT DEFAULT ''", "DATETIME", "BOOLEAN", "TEXT", "TEXT", "TEXT"}(Math.Min(Math.Max(f.Kind, 0), 8))
+                If String.Equals(f.Name, "ID", StringComparison.OrdinalIgnoreCase) AndAlso existing.Count = 0 Then type = "INTEGER PRIMARY KEY AUTOINCREMENT"
                 defs.Add(f.Name & " " & type)
             Next
             If existing.Count = 0 Then
@@ -282,9 +284,14 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             For Each f As SAFField In mFields
                 If f.DefaultValue IsNot Nothing Then mEdit(f.Name) = f.DefaultValue
             Next
-            ' The new record's ID is given out now, so the owner's rules can use it before the save.
+            ' The new record's ID is given out now, so the owner's rules can use it before the save;
+            ' as with an identity column, the ID of a deleted record is not given out again.
             Dim table = WriteTable
-            If mConn.TableColumns(table).ContainsKey("ID") Then mEdit("ID") = CLng(mConn.Scalar("SELECT IFNULL(MAX(ID), 0) + 1 FROM " & table))
+            If mConn.TableColumns(table).ContainsKey("ID") Then
+                Dim used = If(mConn.Scalar("SELECT COUNT(*) FROM sqlite_master WHERE name = 'sqlite_sequence'") = 0, 0,
+                              mConn.Scalar("SELECT IFNULL(MAX(seq), 0) FROM sqlite_sequence WHERE name = @p0 COLLATE NOCASE", table))
+                mEdit("ID") = Math.Max(CLng(used), CLng(mConn.Scalar("SELECT IFNULL(MAX(ID), 0) FROM " & table))) + 1
+            End If
             mIsNew = True
             Return True
         End Function

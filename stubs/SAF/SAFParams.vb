@@ -5,6 +5,7 @@ Namespace Mellaria.SAF.SAFParamsTypeLib
     Public Interface ISAFParams
         Inherits IEnumerable
         Function Exists(ByVal key As String) As Boolean
+        Property ParamsValue(ByVal key As Object, Optional ByVal subKey As Object = Nothing) As Object
     End Interface
 
     Public Class SAFParams
@@ -17,6 +18,15 @@ Namespace Mellaria.SAF.SAFParamsTypeLib
         Public Function Exists(ByVal key As String) As Boolean Implements ISAFParams.Exists
             Return mChildren.ContainsKey(key)
         End Function
+
+        Public Property ParamsValue(ByVal key As Object, Optional ByVal subKey As Object = Nothing) As Object Implements ISAFParams.ParamsValue
+            Get
+                Return Mellaria.SAF.ServFunctions.SAFServFunctions.ParamsValue(Me, key, If(subKey, ""))
+            End Get
+            Set(ByVal value As Object)
+                Mellaria.SAF.ServFunctions.SAFServFunctions.ParamsValue(Me, key, If(subKey, "")) = value
+            End Set
+        End Property
 
         ''' <summary>The child named key; with create, it is added when missing.</summary>
         Public Function Child(ByVal key As String, ByVal create As Boolean) As SAFParams

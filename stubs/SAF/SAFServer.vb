@@ -54,7 +54,15 @@ Namespace Mellaria.SAF.SAFTypeLibNET
     End Class
 
     ''' <summary>The server object (ISAFConnect.Parent).</summary>
+    Public Interface ISAFServer
+        Function InitObject(Optional ByVal query As Object = "", Optional ByVal p2 As Object = "", Optional ByVal filter As Object = "", Optional ByVal p4 As Object = "", Optional ByVal recordsetType As Object = Nothing) As ISAFObject
+        Function NewObject(ByVal type As String) As ISAFObject
+        Function newISAFParams() As ISAFParams
+        Function Translate(ByVal key As String, Optional ByVal language As Object = Nothing, Optional ByVal language2 As Object = Nothing) As String
+    End Interface
+
     Public Class SAFServer
+        Implements ISAFServer
         Public ReadOnly Connection As SAFConnection
         Private Shared mTypes As List(Of Type)
 
@@ -109,7 +117,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
         ''' <summary>A business object by SAFType or ProgId, its SAFConnect set; otherwise a plain
         ''' data object over the table of that name.</summary>
-        Public Function NewObject(ByVal type As String) As ISAFObject
+        Public Function NewObject(ByVal type As String) As ISAFObject Implements ISAFServer.NewObject
             Dim t = FindType(type)
             If t IsNot Nothing Then
                 Dim o = DirectCast(Activator.CreateInstance(t), ISAFObject)
@@ -123,7 +131,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         End Function
 
         ''' <summary>A SELECT runs as given; a type name makes that object with the filter applied.</summary>
-        Public Function InitObject(Optional ByVal query As Object = "", Optional ByVal p2 As Object = "", Optional ByVal filter As Object = "", Optional ByVal p4 As Object = "", Optional ByVal recordsetType As Object = Nothing) As ISAFObject
+        Public Function InitObject(Optional ByVal query As Object = "", Optional ByVal p2 As Object = "", Optional ByVal filter As Object = "", Optional ByVal p4 As Object = "", Optional ByVal recordsetType As Object = Nothing) As ISAFObject Implements ISAFServer.InitObject
             Dim q = CStr(query).Trim()
             Dim o As ISAFObject
             If q.StartsWith("SELECT", StringComparison.OrdinalIgnoreCase) OrElse q.StartsWith("WITH", StringComparison.OrdinalIgnoreCase) OrElse q.StartsWith("(", StringComparison.Ordinal) Then
@@ -137,25 +145,29 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             Return o
         End Function
 
-        Public Function newISAFParams() As ISAFParams
+        Public Function newISAFParams() As ISAFParams Implements ISAFServer.newISAFParams
             Return New SAFParams
         End Function
 
         ''' <summary>There is no dictionary: the key is the text.</summary>
-        Public Function Translate(ByVal key As String, Optional ByVal language As Object = Nothing, Optional ByVal language2 As Object = Nothing) As String
+        Public Function Translate(ByVal key As String, Optional ByVal language As Object = Nothing, Optional ByVal language2 As Object = Nothing) As String Implements ISAFServer.Translate
             Return key
         End Function
     End Class
 
     ''' <summary>The callback of a console session: messages are printed, dialogs answer OK with
-    ''' each entry's default as its value. Log keeps what was printed.</summary>
+    ''' each entry's answer (given when the callback is made), else its default, else the first of its
+    ''' choices. Log keeps what was printed.</summary>
     Public Class ConsoleCallback
         Implements ISAFCallback
         Public ReadOnly Log As New List(Of String)
         Private ReadOnly mOutput As IO.TextWriter
+        Private ReadOnly mAnswers As SAFParams
 
-        Public Sub New(Optional ByVal output As IO.TextWriter = Nothing)
+        ''' <param name="answers">What the user answers to a dialog's entries (by name), if anything.</param>
+        Public Sub New(Optional ByVal output As IO.TextWriter = Nothing, Optional ByVal answers As ISAFParams = Nothing)
             mOutput = If(output, Console.Out)
+            mAnswers = TryCast(answers, SAFParams)
         End Sub
 
         Private Sub Print(ByVal text As String)
@@ -163,23 +175,40 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             mOutput.WriteLine(text)
         End Sub
 
-        Public Function MsgBox(ByVal userID As Object, ByVal text As String, Optional ByVal style As SAFMsgBoxStyle = SAFMsgBoxStyle.saflInformation) As Object Implements ISAFCallback.MsgBox
-            Print("[MsgBox] " & text)
-            Return 1
+        Public Function CallBack(ByVal callerID As Integer, ByVal sCommand As String, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Object Implements ISAFCallback.CallBack
+            Print("[CallBack] " & sCommand & " " & sMessage)
+            Return Nothing
         End Function
 
-        Public Function Notify(ByVal userID As Object, ByVal kind As enuSAFNotifies, Optional ByVal text As String = "", Optional ByVal value As Object = Nothing) As Object Implements ISAFCallback.Notify
-            Print("[Notify " & kind.ToString() & "] " & text & If(value Is Nothing, "", " " & CStr(value)))
+        Public Function MsgBox(ByVal callerID As Integer, ByVal Prompt As String, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.MsgBoxOK, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = 0) As SAFMsgBoxResult Implements ISAFCallback.MsgBox
+            Print("[MsgBox] " & Prompt)
+            Return SAFMsgBoxResult.OK
+        End Function
+
+        Public Function Notify(ByVal callerID As Integer, ByVal eNotify As enuSAFNotifies, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Boolean Implements ISAFCallback.Notify
+            Print("[Notify " & eNotify.ToString() & "] " & sMessage & If(vParam Is Nothing, "", " " & CStr(vParam)))
             Return True
         End Function
 
-        Public Function InputBox(ByVal userID As Object, ByRef params As ISAFParams, Optional ByVal style As SAFMsgBoxStyle = SAFMsgBoxStyle.saflOkCancel) As Boolean Implements ISAFCallback.InputBox
-            Dim p = DirectCast(params, SAFParams)
-            For Each c As SAFParams In p
-                If c.Exists("DefaultValue") Then c.Value = c.Child("DefaultValue", False).Value
+        Public Function InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.MsgBoxOKCancel, Optional ByVal Title As String = "") As Boolean Implements ISAFCallback.InputBox
+            Dim p = DirectCast(Params, SAFParams)
+            For Each name In p.Names
+                Dim c = p.Child(name, False)
+                Dim answer = If(mAnswers Is Nothing, Nothing, mAnswers.Child(name, False))
+                If answer IsNot Nothing AndAlso answer.Value IsNot Nothing Then
+                    c.Value = answer.Value
+                ElseIf c.Exists("DefaultValue") Then
+                    c.Value = c.Child("DefaultValue", False).Value
+                ElseIf TypeOf c.Value Is Array AndAlso DirectCast(c.Value, Array).Length > 0 Then
+                    c.Value = DirectCast(c.Value, Array).GetValue(0)
+                End If
             Next
             Print("[InputBox] " & p.Dump().Replace(vbCrLf, "; ").Replace(vbLf, "; "))
             Return True
+        End Function
+
+        Public Function AfterUpdate(ByRef Params As ISAFParams) As Object Implements ISAFCallback.AfterUpdate
+            Return Nothing
         End Function
     End Class
 

@@ -40,7 +40,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
     End Interface
 
     Public Interface ISAFConnect
-        ReadOnly Property Parent() As SAFServer
+        ReadOnly Property Parent() As ISAFServer
         Function GetISAFObjectImpl() As ISAFObject
         Function ExecuteSQL(ByVal sql As String, Optional ByVal options As Object = Nothing) As Object
         Function Execute(ByVal name As String, Optional ByVal params As ISAFParams = Nothing) As Object
@@ -80,9 +80,11 @@ Namespace Mellaria.SAF.SAFTypeLibNET
     End Interface
 
     Public Interface ISAFCallback
-        Function MsgBox(ByVal userID As Object, ByVal text As String, Optional ByVal style As SAFMsgBoxStyle = SAFMsgBoxStyle.saflInformation) As Object
-        Function Notify(ByVal userID As Object, ByVal kind As enuSAFNotifies, Optional ByVal text As String = "", Optional ByVal value As Object = Nothing) As Object
-        Function InputBox(ByVal userID As Object, ByRef params As ISAFParams, Optional ByVal style As SAFMsgBoxStyle = SAFMsgBoxStyle.saflOkCancel) As Boolean
+        Function CallBack(ByVal callerID As Integer, ByVal sCommand As String, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Object
+        Function MsgBox(ByVal callerID As Integer, ByVal Prompt As String, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.MsgBoxOK, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = 0) As SAFMsgBoxResult
+        Function Notify(ByVal callerID As Integer, ByVal eNotify As enuSAFNotifies, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Boolean
+        Function InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.MsgBoxOKCancel, Optional ByVal Title As String = "") As Boolean
+        Function AfterUpdate(ByRef Params As ISAFParams) As Object
     End Interface
 
     ''' <summary>Field types. The hundreds give the kind of value: 1 integer, 2 number, 3 text,
@@ -98,8 +100,9 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Obj = 700 : sdtObject = 700
         SAFText = 800 : sdtBlob = 800
         FTypeInteger = 100 : FTypeLong = 100 : sdSAFINTEGER = 100 : sdSAFFLAGS = 100 : [Double] = 100 : [Integer] = 100 : FTypeCurrency = 200 : sdSAFNUMERIC = 200 : [Currency] = 200 : sdSAFSTRING = 300 : [String] = 300 : sdSAFTIMESTAMP = 400 : FTypeObject = 700 : sdSAFOBJECT = 700 : LinkObject = 700 : sdSAFMEMO = 800
-        adBigInt = 100 : adSmallInt = 100 : SAFLong = 100 : adNumeric = 200 : adDBMoney = 200 : adDBTimeStamp = 400 : SAFDate = 400 : adInteger = 700 : SAFObject = 700
+        adBigInt = 100 : adSmallInt = 100 : SAFLong = 100 : adNumeric = 200 : adDBMoney = 200 : adDBTimeStamp = 400 : SAFDate = 400 : adInteger = 100 : SAFObject = 700
         saftInteger = 100 : saftSmallInt = 100 : saftMoney = 200 : saftFloat = 200 : saftDecimal = 200 : saftString = 300 : saftTime = 400 : saftBoolean = 500 : saftGUID = 600 : saftClass = 700 : saftMemo = 800
+        adULInteger = 100 : adDouble = 200 : adSingle = 200 : adTotalXCurrency = 200 : adVarWChar = 300 : adDate = 400 : adBoolean = 500 : adGUID = 600 : adObject = 700 : adLongVarWChar = 800
     End Enum
 
     Public Enum ISAFFieldAttributeEnum
@@ -112,6 +115,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         FieldAttributeKey = 21 : FieldAttributeRequired = 22 : FieldAttributeComputed = 23 : FieldAttributeNotNull = 24 : sdSAFFldPrimary = 25 : sdSAFFldCannotModify = 26 : sdSAFFldRequired = 27 : sdSAFFldNoTransfer = 28 : sdSAFFldNotNull = 29 : BrowseOnly = 30 : Mandatory = 31 : [ReadOnly] = 32 : CascadeUpdate = 33
         Required = 40 : Indexed = 41 : ForeignKey = 42 : SAFIsPrimary = 43 : SAFRequired = 44 : SAFCopy = 45 : SAFIsForeign = 46
         safoNotForEdit = 50 : safoSystem = 51 : saifNoDSDesign = 52 : safoNotEmpty = 53 : safoNotSaveable = 54 : safoNotNull = 55 : safoLinkField = 56
+        saUpdateKey = 60 : saSysField = 61 : saVisible = 62 : saEditable = 63 : saDispOnly = 64 : saCalculatedKey = 65 : saLinkField = 66
     End Enum
 
     Public Enum IndexTypeEnum
@@ -121,6 +125,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         IndexTypePrimaryKey = 1 : sdSAFINDEXPRIMARY = 1 : sdSAFINDEXUNIQUE = 1 : Increasing = 1 : IndexTypePrimary = 2 : sdSAFINDEXREL = 2 : Normal = 2
         CLUSTERED = 1 : SAFUniqueIndex = 1 : NONCLUSTERED = 2 : SAFNormalIndex = 2
         saixUnique = 1 : saixIndex = 2
+        saUniqueIndexType = 1 : saNonClusteredIndexType = 2
     End Enum
 
     Public Enum LinkAttributeEnum
@@ -130,26 +135,28 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         LinkAttributeEnforceIntegrity = 2048 : sdSAFLinkRecords = 4096 : sdSAFLinkMany = 8192 : sdSAFLinkFields = 16384 : LinkFieldMustExist = 32768
         CASCADEORDER = 65536 : SAFSystemLinkMask = 131072
         saflkDeleteCascade = 8 : saflkOneToOne = 262144 : saflkOneToMany = 524288 : saflkReadOnly = 1048576 : saflkRecursive = 2097152
+        saDelNone = 0 : saOutgoing = 4194304 : saAllowSimpleCopy = 8388608 : saOneToOne = 16777216 : saOutgoingGroup = 8 : saHasVirtualChild = 67108864 : saIncoming = 134217728
     End Enum
 
-    ''' <summary>Object attributes. Roles: 1 index definitions, 2 referring tables, 3 last error,
-    ''' 6 set before a dotted field write, 7 cleared on a failed save, 8 the current record is new,
-    ''' 10 and 11 two that the classes answer False.</summary>
+    ''' <summary>Object attributes. Roles (values as PDReceiptD writes them): 55 index definitions,
+    ''' 39 referring tables, 37 last error, 7 set before a dotted field write, 12 cleared on a failed
+    ''' save, 8 the current record is new, 10 and 11 two that the classes answer False.</summary>
     Public Enum ISAFObjectAttributeEnum
-        sfcTableUserDefinedINFO = 1 : ISAF_OA_DEFAULTINDEXFIELDS = 1 : saUniqueClause = 1 : SAFOBJECT_CLUSTERING = 1 : oaClusteredIndexes = 1
-        sfcTableUserDefinedGROUP_ACCESS_RIGHT = 2 : ISAF_OA_BINDINGRELATIONS = 2 : saInverseChkField = 2 : SAFOBJECT_RULES = 2 : oaCascadeDelete = 2
-        sfcLastErrorDescription = 3 : ISAF_OA_DESCRIPTION = 3 : ISAF_OA_ERRORDESCRIPTION = 3 : saErrorDescription = 3 : SAFOBJECT_LASTERROR = 3 : oaErrorDescription = 3
-        sfcObjFlattenFields = 6 : ISAF_OA_FIELDMODE = 6 : saDoNotUpdateParams = 6 : SAFOBJECT_AUTOEXPAND = 6 : oaUpdatable = 6
-        sfcCanAddNew = 7 : saJustErrorDescription = 7 : saIsModified = 7 : oaDeleteable = 7
+        sfcTableUserDefinedINFO = 55 : ISAF_OA_DEFAULTINDEXFIELDS = 55 : saUniqueClause = 55 : SAFOBJECT_CLUSTERING = 55 : oaClusteredIndexes = 55
+        sfcTableUserDefinedGROUP_ACCESS_RIGHT = 39 : ISAF_OA_BINDINGRELATIONS = 39 : saInverseChkField = 39 : SAFOBJECT_RULES = 39 : oaCascadeDelete = 39
+        sfcLastErrorDescription = 37 : ISAF_OA_DESCRIPTION = 37 : ISAF_OA_ERRORDESCRIPTION = 37 : saErrorDescription = 37 : SAFOBJECT_LASTERROR = 37 : oaErrorDescription = 37
+        sfcObjFlattenFields = 7 : ISAF_OA_FIELDMODE = 7 : saDoNotUpdateParams = 7 : SAFOBJECT_AUTOEXPAND = 7 : oaUpdatable = 7
+        sfcCanAddNew = 12 : saJustErrorDescription = 12 : saIsModified = 12 : oaDeleteable = 12
         saIsNew = 8
         sfcObjMustHaveValue = 10 : ISAF_OA_HASERROR = 10 : saPersistent = 10 : SAFOBJECT_READONLY = 10 : oaPrintable = 10
         sfcObjCreateRecord = 11 : ISAF_OA_CHECKDEPENDFIELDS = 11 : saWithLog = 11 : SAFOBJECT_REQUERYFAILEDREC = 11 : oaSecurityUpdatable = 11
         SAFCustomModule = 101 : SAFSQLQuery = 102 : SAFOBJECT_TABLEID = 103 : oaMaxResultSetLimit = 104
         oaMoveNext = 201 : oaMovePrevious = 202 : oaMoveable = 203
         sfcobjModal = 3077 : ISAF_OA_INTERNALVERSION = 3075 : saAccessType = 3076
-        ObjectAttributeJoinStruc = 1 : sdSAFAttrIndexes = 1 : SAFFilterParams = 1 : sdSAFAttrDependents = 2 : ObjectAttributeErrorDescription = 3 : sdSAFAttrError = 3 : ErrorDescription = 3 : ObjectAttributeForceSetting = 6 : sdSAFAttrForceRec = 6 : IncludeLinkedObjects = 6 : sdSAFAttrSuccess = 7 : ObjectAttributeChangingEF = 10 : sdSAFAttrCalculated = 10 : InView = 10 : ObjectAttributeChangingFF = 11 : sdSAFAttrCalcFields = 11 : AllowNull = 11 : sdSAFAttrErrorNo = 301 : ObjectState = 302
-        OBJECT_INDEX_DEFS = 1 : SAFPrimaryKeyProperty = 1 : OBJECT_LAST_ERROR = 3 : SAF_OBJ_UPDATABLE_CHILDREN = 6 : SAFDirtyLocalFields = 6 : OBJECT_ATTRIBUTES = 10 : SAFIsTree = 10 : OBJECT_LOADED = 11 : SAFHasMembers = 11 : OBJECT_DEFAULT_ORDER = 303 : OBJECT_SYSTEM = 304 : SAFNumericKey = 305
-        safoajPersonalizationDefaultQuery = 1 : saoaAuditColumns = 2 : safoaErrorInfoText = 3 : safoaLinkedFieldChanged = 6 : safoaDuringFieldsAssignment = 7 : safoaIsNewRec = 8 : saoaReadOnly = 10 : saoaWriteOnFetch = 11 : saoaObjectSaveMask = 306 : safoajRefDoc = 307
+        ObjectAttributeJoinStruc = 55 : sdSAFAttrIndexes = 55 : SAFFilterParams = 55 : sdSAFAttrDependents = 39 : ObjectAttributeErrorDescription = 37 : sdSAFAttrError = 37 : ErrorDescription = 37 : ObjectAttributeForceSetting = 7 : sdSAFAttrForceRec = 7 : IncludeLinkedObjects = 7 : sdSAFAttrSuccess = 12 : ObjectAttributeChangingEF = 10 : sdSAFAttrCalculated = 10 : InView = 10 : ObjectAttributeChangingFF = 11 : sdSAFAttrCalcFields = 11 : AllowNull = 11 : sdSAFAttrErrorNo = 301 : ObjectState = 302
+        OBJECT_INDEX_DEFS = 55 : SAFPrimaryKeyProperty = 55 : OBJECT_LAST_ERROR = 37 : SAF_OBJ_UPDATABLE_CHILDREN = 7 : SAFDirtyLocalFields = 7 : OBJECT_ATTRIBUTES = 10 : SAFIsTree = 10 : OBJECT_LOADED = 11 : SAFHasMembers = 11 : OBJECT_DEFAULT_ORDER = 303 : OBJECT_SYSTEM = 304 : SAFNumericKey = 305
+        safoajPersonalizationDefaultQuery = 55 : saoaAuditColumns = 39 : safoaErrorInfoText = 37 : safoaLinkedFieldChanged = 7 : safoaDuringFieldsAssignment = 12 : safoaIsNewRec = 8 : saoaReadOnly = 10 : saoaWriteOnFetch = 11 : saoaObjectSaveMask = 306 : safoajRefDoc = 307
+        av_ErrorDescription = 37 : SaveErrMsg = 37 : sc_NewRecord = 308 : sc_FirstRecord = 309 : saAllownodisc = 310 : saLazyload = 311 : saClustercount = 312 : saObjectViewName = 313 : saObjectViewSelect = 314
     End Enum
 
     Public Enum SAFFindDirectionEnum
@@ -160,12 +167,14 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SQLExecuteNoRecords = 1 : SQLExecute_Default = 0 : SQLExecute_NoDTCConnect = 2 : soUpdate = 4 : sqlRefreshViewColumns = 8
         OBJECT_FLAG_USER_TABLE = 16
         sqlexeCommand = 32 : sqlSilentExec = 64
+        cdExecNoRecords = 1 : SAFExecChange = 128 : SQLExecDirect = 256 : SQLExecNoResult = 1
     End Enum
 
     Public Enum DBTypeEnum
         DBType_SQLServer = 1
         DBTypeVIEW = 1
         saftMSQL = 1
+        MSSQL = 1
     End Enum
 
     Public Enum SAFLanguageEnum
@@ -174,26 +183,41 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Italian = 3 : Spanish = 4
         Slovak = 5 : Czech = 6
         saflgMTLocalized = 7
+        safNatLang = 1 : safInterfaceLang = 2
     End Enum
 
     Public Enum LogActionEnum
         UDPATE = 2 : LogAction_DealStateChanged = 3
         saflgaChangeDoc = 4
+        SAFAIUpdate = 2 : logUpdate = 2
     End Enum
 
     Public Enum SAFRecordSetType
         saftStatic = 1 : saRSReadOnly = 1 : srtObject = 2 : SAFRecordSet_ForwardOnly = 3 : SAFRecordSet_Information = 1 : SAFRecordSet_DbBrowser = 1 : sdtDynamicReadOnly = 1
         saftDynamic = 4 : saftForwardOnly = 3
+        rsForwardOnly = 3 : safrsForward = 3 : SAFForwardCursor = 3 : SAFForwardSingleCursor = 3 : safrsDynamic = 4 : SAFRecordSetUpdatable = 4
+    End Enum
+
+    Public Enum SAFMsgBoxResult
+        OK = 1 : Cancel = 2
+        safNo = 7
     End Enum
 
     Public Enum SAFMsgBoxStyle
+        MsgBoxOK = 0 : MsgBoxOKCancel = 1
         saflInformation = 64 : saflOkCancel = 1
         saflExclamation = 48
+        MsgBoxOKOnly = 0 : safYesNo = 4 : safQuestion = 32 : MsgBoxExclamation = 48 : SAFMsgBoxExclamation = 48 : safExclamation = 48 : safInformation = 64 : safDefaultButton2 = 256
     End Enum
 
     Public Enum enuSAFNotifies
         Notifies_StartProgress = 1 : saflNotifyProgress = 2 : Notifies_Progress = 2 : Notifies_EndProgress = 3
         saflNotifyOpenProgressBar = 1 : saflNotifyComplete = 3
+        SAFProgresStart = 1 : SAFNotifyPrepare = 1 : SAFNotifyStep = 2 : SAFProgresEnd = 3 : SAFNotifyOK = 3 : SAFSheetNamModified = 4
+    End Enum
+
+    Public Enum enuAuditOperations
+        auditAddOnImp = 4
     End Enum
 
     Public Enum SAFErrorEnum
@@ -368,4 +392,11 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Public Const IDStr As String = "ID=<?>"
     End Module
 
+End Namespace
+
+Namespace Mellaria.SAF.SAFConst
+    ''' <summary>Execution flags of the framework.</summary>
+    Public Class SAFConst
+        Public Const SQLExecSync As Mellaria.SAF.SAFTypeLibNET.SQLExecuteEnum = Mellaria.SAF.SAFTypeLibNET.SQLExecuteEnum.SQLExecDirect
+    End Class
 End Namespace

@@ -33,8 +33,10 @@ Namespace Mellaria.SAF.ServFunctions
 
         Private Function Navigate(ByVal p As ISAFParams, ByVal keys() As Object, ByVal create As Boolean) As SAFParams
             Dim node = DirectCast(p, SAFParams)
-            For Each k In Flatten(keys)
-                If k = "" Then Continue For
+            Dim path = Flatten(keys).Where(Function(k) k <> "").ToList()
+            ' A last key "Value" names the node's own value.
+            If path.Count > 1 AndAlso String.Equals(path(path.Count - 1), "Value", StringComparison.OrdinalIgnoreCase) Then path.RemoveAt(path.Count - 1)
+            For Each k In path
                 node = node.Child(k, create)
                 If node Is Nothing Then Return Nothing
             Next
@@ -101,7 +103,7 @@ Namespace Mellaria.SAF.ServFunctions
             Dim refs = TryCast(owner.Attributes(ISAFObjectAttributeEnum.sfcTableUserDefinedGROUP_ACCESS_RIGHT), Object(,))
             If refs IsNot Nothing Then
                 For i = 0 To refs.GetUpperBound(0)
-                    Dim tbl = CStr(refs(i, 0)), col = CStr(refs(i, 1))
+                    Dim tbl = conn.BaseTable(CStr(refs(i, 0))), col = CStr(refs(i, 1))
                     If conn.TableColumns(tbl).ContainsKey(col) Then
                         conn.Exec("UPDATE " & tbl & " SET " & col & " = @p0 WHERE " & col & " = @p1", target, id)
                     End If
@@ -166,6 +168,11 @@ Namespace Mellaria.SAF.ServFunctions
                 End If
             Next
         End Sub
+
+        ''' <summary>The employee of the connection's user: the user option SAFUser/IDEREmployee, else Nothing.</summary>
+        Public Function GetEmployeeID(ByVal conn As ISAFConnect) As Object
+            Return conn.GetUserOption(conn.UserID, "SAFUser", "IDEREmployee", Nothing)
+        End Function
 
         Public Function Round(ByVal value As Object, Optional ByVal digits As Integer = 0) As Decimal
             Return Math.Round(CDec(If(value, 0)), digits, MidpointRounding.AwayFromZero)

@@ -35,6 +35,18 @@ Public Module Program
             Return 0
         End If
         Dim obj = conn.Parent.NewObject(type)
+        If command = "add" OrElse command = "edit" OrElse command = "delete" Then
+            ' A save or delete is one transaction of the server: what a refused call wrote is undone.
+            conn.Exec("SAVEPOINT request")
+            Dim result = Run(conn, obj, command, rest, output)
+            If result <> 0 Then conn.Exec("ROLLBACK TO request")
+            conn.Exec("RELEASE request")
+            Return result
+        End If
+        Return Run(conn, obj, command, rest, output)
+    End Function
+
+    Private Function Run(ByVal conn As SAFConnection, ByVal obj As ISAFObject, ByVal command As String, ByVal rest As List(Of String), ByVal output As IO.TextWriter) As Integer
         Select Case command
             Case "list"
                 obj.Filter = String.Join(" ", rest)
@@ -79,7 +91,8 @@ Public Module Program
             Case "exec"
                 If rest.Count = 0 Then output.WriteLine(Usage) : Return 2
                 Dim p = New SAFParams
-                ParamsValue(p, "CallBack") = New ConsoleCallback(output)
+                ' The user answers the job's dialogs with the values given here.
+                ParamsValue(p, "CallBack") = New ConsoleCallback(output, p)
                 For Each kv In rest.Skip(1)
                     Dim i = kv.IndexOf("="c)
                     Dim key = kv.Substring(0, i), value = kv.Substring(i + 1)

@@ -9,9 +9,9 @@ Imports Mellaria.SAF.SAFTypeLibNET
 Partial Public Class SDConsignmD
 	Implements ISAFObject
 
-    Private ReadOnly Property Type_Renamed() As String Implements ISAFObject.SAFType
+    Private ReadOnly Property SAFType() As String Implements ISAFObject.SAFType
         Get
-            Type_Renamed = "SDConsignmD"
+            SAFType = "SDConsignmD"
         End Get
     End Property
 
@@ -84,7 +84,7 @@ Partial Public Class SDConsignmD
         End Get
     End Property
 
-    Private Property Field(ByVal pIndex As String) As Object Implements ISAFObject.Item
+    Private Property Field(ByVal pIndex As String) As Object Implements ISAFObject.Field
         Get
             Field = mData.Field(pIndex)
         End Get

@@ -275,7 +275,7 @@ Partial Public Class SDConsignmD
     ' On failure the edit is cancelled and the new-record flag cleared before False is returned,
     ' so mData.Update never runs.
     If Not CBool(reqDoc.Execute("DocUpdate", Params)) Then
-      ISAFObject_CancelUpdate()
+      CancelUpdate()
       mData.Attributes(ISAFObjectAttributeEnum.SAFNewRecord) = False
       ISAFObject_Update = False
       Exit Function

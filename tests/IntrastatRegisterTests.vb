@@ -53,14 +53,14 @@ Public Class IntrastatRegisterTests
             Dim a = db.Add("DRIntrTermDelivery", "Code=EXW", "Name=a")
             Dim b = db.Add("DRIntrTermDelivery", "Code=FCA", "Name=b")
             Dim c = db.Add("DRIntrTermDelivery", "Code=DAP", "Name=c")
-            db.Conn.Exec("CREATE TABLE SDOrder (ID INTEGER PRIMARY KEY, IDDRINTRTERMDELIVERY INTEGER)")
-            db.Conn.Exec("INSERT INTO SDOrder (IDDRINTRTERMDELIVERY) VALUES (@p0), (@p1), (@p2)", a, b, c)
+            db.Conn.Exec("CREATE TABLE SDSupply (ID INTEGER PRIMARY KEY, IDDRINTRTERMDELIVERY INTEGER)")
+            db.Conn.Exec("INSERT INTO SDSupply (IDDRINTRTERMDELIVERY) VALUES (@p0), (@p1), (@p2)", a, b, c)
             db.SetOption("Audit", "REGISTER.DRIntrTermDelivery", 4)
 
             Dim output = db.Run("DRIntrTermDelivery", "exec", "AggregateRecords", "ID=" & a & "," & b, "TargetID=" & c)
 
             Assert.Contains("result: True", output)
-            Assert.Equal(3D, db.Number("SELECT COUNT(*) FROM SDOrder WHERE IDDRINTRTERMDELIVERY=@p0", c))
+            Assert.Equal(3D, db.Number("SELECT COUNT(*) FROM SDSupply WHERE IDDRINTRTERMDELIVERY=@p0", c))
             Assert.Equal(1D, db.Number("SELECT COUNT(*) FROM DRIntrTermDelivery"))
             Assert.Equal("DAP", db.Text("SELECT Name FROM SAFLog WHERE SAFType='DRIntrTermDelivery' AND RecID=@p0", c))
         End Using

@@ -78,7 +78,7 @@ Public Class StockMovementTests
             db.Sql("INSERT INTO DRStore (ID, Code) VALUES (1, 'MAIN'), (2, 'SHOP')")
             Dim doc = db.Add("DDMovement", "DocDate=2026-03-01", "UsePackage=Y")
             db.Add("DDStoreDRow", "IDGDocument=" & doc, "IDGRArticle=2", "IDSenderStore=1", "IDReceiverStore=2", "Quantity=12", "BaseQuantity=12", "ArticleType=G", "OrderRowID=1")
-            db.Sql("INSERT INTO DDOrder (ID, DocState) VALUES (50, ''), (51, '')")
+            db.Sql("INSERT INTO GDocument (ID, DocName, DocState) VALUES (50, 'DDOrder', ''), (51, 'DDOrder', '')")
             db.Sql("INSERT INTO GDocRel (IDPrevDoc, IDNextDoc) VALUES (50, @p0), (51, @p0)", doc)
             db.Sql("INSERT INTO PDOrderRow (ID, IDDoc, BaseQuantity) VALUES (1, 50, 12), (2, 51, 4)")
 

@@ -50,6 +50,15 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
         ''' <summary>The T-SQL of the business objects in SQLite's dialect, one rule an idiom.</summary>
         Public Shared Function MapSql(ByVal sql As String) As String
+            ' A batch with a table variable: a temporary table, each statement mapped on its own.
+            Dim batch = Regex.Match(sql, "^\s*declare\s+@(\w+)\s+table\s*(\([^)]*\))", RegexOptions.IgnoreCase)
+            If batch.Success Then
+                Dim name = "temp.tv_" & batch.Groups(1).Value
+                Dim body = sql.Substring(batch.Length).Replace("@" & batch.Groups(1).Value, name)
+                Dim statements = Regex.Split(body, "\r?\n\s*\r?\n(?=\s*(?:insert|update|delete|select)\b)", RegexOptions.IgnoreCase).Where(Function(x) x.Trim() <> "").Select(Function(x) MapSql(x))
+                Return "DROP TABLE IF EXISTS " & name & "; CREATE TEMP TABLE " & name.Substring(5) & " " & batch.Groups(2).Value & "; " &
+                       String.Join("; ", statements) & "; DROP TABLE " & name
+            End If
             Dim s = sql
             s = Regex.Replace(s, "\s+WITH\s*\(\s*NOLOCK\s*\)", "", RegexOptions.IgnoreCase)
             s = Regex.Replace(s, "\bdbo\.", "", RegexOptions.IgnoreCase)
@@ -63,18 +72,24 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             s = Regex.Replace(s, "^\s*CREATE\s+(UNIQUE\s+)?INDEX\s+(\w+)\s+ON\s+(\w+)", "CREATE $1INDEX $3_$2 ON $3", RegexOptions.IgnoreCase)
             ' DELETE a FROM T a … → DELETE FROM T AS a …
             s = Regex.Replace(s, "^\s*DELETE\s+(\w+)\s+FROM\s+(\w+)\s+(?:AS\s+)?\1\b", "DELETE FROM $2 AS $1", RegexOptions.IgnoreCase)
-            ' UPDATE a SET … FROM T a [, U u | INNER JOIN U u ON c] WHERE w → UPDATE T AS a SET … [FROM U u] WHERE [c AND] w
-            Dim m = Regex.Match(s, "^\s*UPDATE\s+(\w+)\s+SET\s+(.*?)\s+FROM\s+(\w+)\s+(?:AS\s+)?\1\b(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            If m.Success Then
-                Dim head = "UPDATE " & m.Groups(3).Value & " AS " & m.Groups(1).Value & " SET " & m.Groups(2).Value
-                Dim tail = m.Groups(4).Value
-                Dim j = Regex.Match(tail, "^\s*INNER\s+JOIN\s+(\w+\s+\w+)\s+ON\s+(.*?)\s+WHERE\s+(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-                If j.Success Then
-                    s = head & " FROM " & j.Groups(1).Value & " WHERE (" & j.Groups(2).Value & ") AND (" & j.Groups(3).Value & ")"
-                ElseIf tail.TrimStart().StartsWith(",") Then
-                    s = head & " FROM " & tail.TrimStart().Substring(1)
-                Else
-                    s = head & tail
+            ' UPDATE a SET … FROM <tables joined by commas or INNER JOIN … ON> [WHERE w]
+            ' → UPDATE T AS a SET … [FROM the other tables] WHERE the ON conditions AND w
+            Dim m = Regex.Match(s, "^\s*UPDATE\s+(\w+)\s+SET\s+(.*?)\s+FROM\s+(.*?)(?:\s+WHERE\s+(.*))?$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            If m.Success AndAlso Not Regex.IsMatch(m.Groups(3).Value, "\b(LEFT|RIGHT|OUTER)\b|\(", RegexOptions.IgnoreCase) Then
+                Dim target = m.Groups(1).Value, table As String = Nothing
+                Dim others As New List(Of String), conds As New List(Of String)
+                For Each item In Regex.Split(m.Groups(3).Value, "\s+INNER\s+JOIN\s+|\s*,\s*", RegexOptions.IgnoreCase)
+                    Dim joinOn = Regex.Match(item, "^(.*?)\s+ON\s+(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                    Dim reference = If(joinOn.Success, joinOn.Groups(1).Value, item).Trim()
+                    If joinOn.Success Then conds.Add("(" & joinOn.Groups(2).Value & ")")
+                    Dim parts = Regex.Split(reference, "\s+(?:AS\s+)?", RegexOptions.IgnoreCase)
+                    If parts(parts.Length - 1).Equals(target, StringComparison.OrdinalIgnoreCase) Then table = parts(0) Else others.Add(reference)
+                Next
+                If m.Groups(4).Success Then conds.Add("(" & m.Groups(4).Value & ")")
+                If table IsNot Nothing Then
+                    s = "UPDATE " & table & " AS " & target & " SET " & m.Groups(2).Value &
+                        If(others.Count > 0, " FROM " & String.Join(", ", others), "") &
+                        If(conds.Count > 0, " WHERE " & String.Join(" AND ", conds), "")
                 End If
             End If
             ' SELECT TOP n … → SELECT … LIMIT n, at the end of the (sub)query that holds it.
@@ -164,6 +179,20 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             Get
                 Return mServer
             End Get
+        End Property
+
+        Private ReadOnly mAttributes As New Dictionary(Of ISAFConnectAttributeEnum, Object)
+
+        ''' <summary>The session's attributes (SAFCallBack: the session's callback).</summary>
+        Public Property Attributes(ByVal index As ISAFConnectAttributeEnum) As Object Implements ISAFConnect.Attributes
+            Get
+                Dim v As Object = Nothing
+                mAttributes.TryGetValue(index, v)
+                Return v
+            End Get
+            Set(ByVal value As Object)
+                mAttributes(index) = value
+            End Set
         End Property
 
         Public ReadOnly Property Parent() As ISAFServer Implements ISAFConnect.Parent

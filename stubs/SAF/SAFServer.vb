@@ -59,6 +59,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Function NewObject(ByVal type As String) As ISAFObject
         Function newISAFParams() As ISAFParams
         Function Translate(ByVal key As String, Optional ByVal language As Object = Nothing, Optional ByVal language2 As Object = Nothing) As String
+        ReadOnly Property Attributes(ByVal index As Object) As Object
     End Interface
 
     Public Class SAFServer
@@ -144,6 +145,14 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             o.Init()
             Return o
         End Function
+
+        ''' <summary>The server's attributes: which licensed modules are enabled. The stand-in
+        ''' enables none.</summary>
+        Public ReadOnly Property Attributes(ByVal index As Object) As Object Implements ISAFServer.Attributes
+            Get
+                Return False
+            End Get
+        End Property
 
         Public Function newISAFParams() As ISAFParams Implements ISAFServer.newISAFParams
             Return New SAFParams

@@ -41,6 +41,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
     Public Interface ISAFConnect
         ReadOnly Property Parent() As ISAFServer
+        Property Attributes(ByVal index As ISAFConnectAttributeEnum) As Object
         Function GetISAFObjectImpl() As ISAFObject
         Function ExecuteSQL(ByVal sql As String, Optional ByVal options As Object = Nothing) As Object
         Function Execute(ByVal name As String, Optional ByVal params As ISAFParams = Nothing) As Object
@@ -103,6 +104,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         adBigInt = 100 : adSmallInt = 100 : SAFLong = 100 : adNumeric = 200 : adDBMoney = 200 : adDBTimeStamp = 400 : SAFDate = 400 : adInteger = 100 : SAFObject = 700
         saftInteger = 100 : saftSmallInt = 100 : saftMoney = 200 : saftFloat = 200 : saftDecimal = 200 : saftString = 300 : saftTime = 400 : saftBoolean = 500 : saftGUID = 600 : saftClass = 700 : saftMemo = 800
         adULInteger = 100 : adDouble = 200 : adSingle = 200 : adTotalXCurrency = 200 : adVarWChar = 300 : adDate = 400 : adBoolean = 500 : adGUID = 600 : adObject = 700 : adLongVarWChar = 800
+        sdtInteger = 100 : sdtSmallInt = 100 : sdtDecFloat = 200 : sdtFloat = 200 : sdtString = 300 : sdtBoolean = 500 : sdtGuid = 600 : sdtLink = 700 : sdtMemo = 800
     End Enum
 
     Public Enum ISAFFieldAttributeEnum
@@ -116,6 +118,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Required = 40 : Indexed = 41 : ForeignKey = 42 : SAFIsPrimary = 43 : SAFRequired = 44 : SAFCopy = 45 : SAFIsForeign = 46
         safoNotForEdit = 50 : safoSystem = 51 : saifNoDSDesign = 52 : safoNotEmpty = 53 : safoNotSaveable = 54 : safoNotNull = 55 : safoLinkField = 56
         saUpdateKey = 60 : saSysField = 61 : saVisible = 62 : saEditable = 63 : saDispOnly = 64 : saCalculatedKey = 65 : saLinkField = 66
+        ISAFField_AttributeEnum_Mandatory = 70 : ISAFField_AttributeEnum_FixedNumbersSet = 71 : ISAFField_AttributeEnum_Deletable = 72 : ISAFField_AttributeEnum_IgnoreDefault = 73 : ISAFField_AttributeEnum_AllowNull = 74 : ISAFField_AttributeEnum_ReadOnly = 75 : ISAFField_AttributeEnum_PartOfLink = 76
     End Enum
 
     Public Enum IndexTypeEnum
@@ -126,6 +129,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         CLUSTERED = 1 : SAFUniqueIndex = 1 : NONCLUSTERED = 2 : SAFNormalIndex = 2
         saixUnique = 1 : saixIndex = 2
         saUniqueIndexType = 1 : saNonClusteredIndexType = 2
+        sdtIndex = 2 : sdtFKIndex = 2
     End Enum
 
     Public Enum LinkAttributeEnum
@@ -136,6 +140,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         CASCADEORDER = 65536 : SAFSystemLinkMask = 131072
         saflkDeleteCascade = 8 : saflkOneToOne = 262144 : saflkOneToMany = 524288 : saflkReadOnly = 1048576 : saflkRecursive = 2097152
         saDelNone = 0 : saOutgoing = 4194304 : saAllowSimpleCopy = 8388608 : saOneToOne = 16777216 : saOutgoingGroup = 8 : saHasVirtualChild = 67108864 : saIncoming = 134217728
+        sdtReadOnly = 268435456 : sdtChildExists = 536870912 : sdtOnEntry = 1073741824 : sdtFixedNumbersSet = 4096 : sdtLinkWithLogin = 8192 : sdtFKOnEntry = 16384
     End Enum
 
     ''' <summary>Object attributes. Roles (values as PDReceiptD writes them): 55 index definitions,
@@ -157,6 +162,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         OBJECT_INDEX_DEFS = 55 : SAFPrimaryKeyProperty = 55 : OBJECT_LAST_ERROR = 37 : SAF_OBJ_UPDATABLE_CHILDREN = 7 : SAFDirtyLocalFields = 7 : OBJECT_ATTRIBUTES = 10 : SAFIsTree = 10 : OBJECT_LOADED = 11 : SAFHasMembers = 11 : OBJECT_DEFAULT_ORDER = 303 : OBJECT_SYSTEM = 304 : SAFNumericKey = 305
         safoajPersonalizationDefaultQuery = 55 : saoaAuditColumns = 39 : safoaErrorInfoText = 37 : safoaLinkedFieldChanged = 7 : safoaDuringFieldsAssignment = 12 : safoaIsNewRec = 8 : saoaReadOnly = 10 : saoaWriteOnFetch = 11 : saoaObjectSaveMask = 306 : safoajRefDoc = 307
         av_ErrorDescription = 37 : SaveErrMsg = 37 : sc_NewRecord = 308 : sc_FirstRecord = 309 : saAllownodisc = 310 : saLazyload = 311 : saClustercount = 312 : saObjectViewName = 313 : saObjectViewSelect = 314
+        SAFObjectAttribute_LinkParams = 55 : SAFObjectAttribute_DetailsObjects = 39 : SAFErrorDescription = 37 : SAFObjectAttribute_Error = 37 : SAFObjectAttribute_Autoload = 7 : SAFNewRecord = 12 : SAFNewObject = 8 : SAFObjectAttribute_AutoIncrement = 10 : SAFObjectAttribute_FlowAutoInc = 11 : SAFObjectAttribute_AccessLevel = 315 : oaReleaseObject = 316 : ISAFObject_ObjectAttribute_HistoryObject = 317 : ISAFObject_ObjectAttribute_Properties = 318
     End Enum
 
     Public Enum SAFFindDirectionEnum
@@ -168,6 +174,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         OBJECT_FLAG_USER_TABLE = 16
         sqlexeCommand = 32 : sqlSilentExec = 64
         cdExecNoRecords = 1 : SAFExecChange = 128 : SQLExecDirect = 256 : SQLExecNoResult = 1
+        SQLExecuteSP = 512 : DoNotLog = 1024 : CheckInstead = 2048 : SAFSQLFireTriggers = 4096
     End Enum
 
     Public Enum DBTypeEnum
@@ -175,6 +182,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         DBTypeVIEW = 1
         saftMSQL = 1
         MSSQL = 1
+        SAFDBTypeSQLServer = 1
     End Enum
 
     Public Enum SAFLanguageEnum
@@ -184,23 +192,27 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Slovak = 5 : Czech = 6
         saflgMTLocalized = 7
         safNatLang = 1 : safInterfaceLang = 2
+        laNative = 1 : laForeign = 2
     End Enum
 
     Public Enum LogActionEnum
         UDPATE = 2 : LogAction_DealStateChanged = 3
         saflgaChangeDoc = 4
         SAFAIUpdate = 2 : logUpdate = 2
+        SAFLogAction_Update = 2
     End Enum
 
     Public Enum SAFRecordSetType
         saftStatic = 1 : saRSReadOnly = 1 : srtObject = 2 : SAFRecordSet_ForwardOnly = 3 : SAFRecordSet_Information = 1 : SAFRecordSet_DbBrowser = 1 : sdtDynamicReadOnly = 1
         saftDynamic = 4 : saftForwardOnly = 3
         rsForwardOnly = 3 : safrsForward = 3 : SAFForwardCursor = 3 : SAFForwardSingleCursor = 3 : safrsDynamic = 4 : SAFRecordSetUpdatable = 4
+        SAFSnapshot = 1 : SAFStatic = 1 : AsReadOnly = 1 : SAFForwardOnlyTypeSnapshot = 3 : AsForwardOnly = 3 : SAFDynamic = 4 : AsReadWrite = 4 : SAFDynasetTypeSmallDynaset = 4 : AsClientCursor = 8
     End Enum
 
     Public Enum SAFMsgBoxResult
         OK = 1 : Cancel = 2
         safNo = 7
+        MsgYes = 6 : mbbrNo = 7
     End Enum
 
     Public Enum SAFMsgBoxStyle
@@ -208,12 +220,18 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         saflInformation = 64 : saflOkCancel = 1
         saflExclamation = 48
         MsgBoxOKOnly = 0 : safYesNo = 4 : safQuestion = 32 : MsgBoxExclamation = 48 : SAFMsgBoxExclamation = 48 : safExclamation = 48 : safInformation = 64 : safDefaultButton2 = 256
+        MsgYesNo = 4 : mbbstNoYes = 4 : MsgQuestion = 32 : mbbstError = 16 : mbbstInfo = 64
     End Enum
 
     Public Enum enuSAFNotifies
         Notifies_StartProgress = 1 : saflNotifyProgress = 2 : Notifies_Progress = 2 : Notifies_EndProgress = 3
         saflNotifyOpenProgressBar = 1 : saflNotifyComplete = 3
         SAFProgresStart = 1 : SAFNotifyPrepare = 1 : SAFNotifyStep = 2 : SAFProgresEnd = 3 : SAFNotifyOK = 3 : SAFSheetNamModified = 4
+        SAFNotify_NotifyProgress = 2 : SAFNotify_PauseProgress = 5 : SAFNotify_FinishProgress = 3
+    End Enum
+
+    Public Enum ISAFConnectAttributeEnum
+        SAFCallBack = 1
     End Enum
 
     Public Enum enuAuditOperations
@@ -224,8 +242,14 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         saDeleteFailure = -2147220892
     End Enum
 
-    ''' <summary>Names of fields and objects, as the framework's constants give them.</summary>
+    ''' <summary>The framework's constants: names of fields and objects, modules, translation.</summary>
     Public Module SAFFieldNames
+        ''' <summary>The modules the server's attributes say are enabled.</summary>
+        Public Const saSAFDoc As String = "SAFDoc"
+        Public Const saSAFDocBl As String = "SAFDocBl"
+        ''' <summary>Translation context and language.</summary>
+        Public Const SAF_CTX_TEXT As Integer = 1
+        Public Const SAF_LNG_DEFAULT As Integer = 0
         Public Const SAF_ID As String = "ID"
         Public Const SAFModuleL_DDMOVEMENT As String = "L_DDMOVEMENT"
         Public Const SAFObjBDBOOKINGORDER As String = "BDBOOKINGO"

@@ -174,6 +174,30 @@ Namespace Mellaria.SAF.ServFunctions
             Return conn.GetUserOption(conn.UserID, "SAFUser", "IDEREmployee", Nothing)
         End Function
 
+        ''' <summary>The unit cost of an article in a store: the cost of the posted rows received
+        ''' into the store (other than the document's own) over their quantity, else the article's
+        ''' Cost.</summary>
+        Public Function CountCost(ByVal conn As ISAFConnect, ByVal articleID As Object, ByVal storeID As Object, ByVal docID As Object, Optional ByVal flag As Boolean = False, Optional ByVal articleType As Object = Nothing) As Decimal
+            Dim c = DirectCast(conn, SAFConnection)
+            Dim cost = c.Scalar("SELECT SUM(Cost) / SUM(BaseQuantity) FROM DDStoreDRow WHERE IDGRArticle = @p0 AND IDReceiverStore = @p1 AND IFNULL(IDDoc, 0) <> @p2 AND IFNULL(DealState, '') = '' AND BaseQuantity <> 0", articleID, storeID, If(docID, 0))
+            If cost Is Nothing Then cost = c.Scalar("SELECT Cost FROM GRArticle WHERE ID = @p0", articleID)
+            Return CDec(If(cost, 0))
+        End Function
+
+        ''' <summary>Runs a query; False when the database refuses it.</summary>
+        Public Function RunQuery(ByVal conn As ISAFConnect, ByVal sql As String) As Boolean
+            Try
+                DirectCast(conn, SAFConnection).Rows(SAFConnection.MapSql(sql))
+                Return True
+            Catch ex As Microsoft.Data.Sqlite.SqliteException
+                Return False
+            End Try
+        End Function
+
+        Public Function ExistsTable(ByVal conn As ISAFConnect, ByVal name As String) As Boolean
+            Return DirectCast(conn, SAFConnection).TableColumns(name).Count > 0
+        End Function
+
         Public Function Round(ByVal value As Object, Optional ByVal digits As Integer = 0) As Decimal
             Return Math.Round(CDec(If(value, 0)), digits, MidpointRounding.AwayFromZero)
         End Function

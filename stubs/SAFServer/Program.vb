@@ -34,6 +34,7 @@ Public Module Program
             End If
             Return 0
         End If
+        conn.Attributes(ISAFConnectAttributeEnum.SAFCallBack) = New ConsoleCallback(output)
         Dim obj = conn.Parent.NewObject(type)
         If command = "add" OrElse command = "edit" OrElse command = "delete" Then
             ' A save or delete is one transaction of the server: what a refused call wrote is undone.

@@ -8,7 +8,7 @@ Partial Public Class SDExpenseD
     Implements SAFTypeLibNET.ISAFObject
 
 
-    Private ReadOnly Property ISAFObject_SAFType As String Implements ISAFObject.SAFType
+    Private ReadOnly Property SAFType As String Implements ISAFObject.SAFType
         Get
             Return ("SDExpenseD")
         End Get

@@ -87,9 +87,9 @@ Partial Public Class SDExpenseD
                     "HAVING SUM(R.BaseQuantity)<0", "", "", "", 4)
             Dim sRowStock As ISAFObject = data
             While Not sRowStock.EOF
-                ' Q is negative by the HAVING clause, so subtracting it adds its size to the
-                ' balance: a balance of -5 with Q -3 gives -2 and blocks the delete.
-                If CDec(CountStockBalance(mSAFConnect, CInt(sRowStock.Field("ArticleID")), CInt(sRowStock.Field("StoreID")), 0, False, False, False)) - CDec(sRowStock.Field("Q")) < 0 Then
+                ' Q is negative by the HAVING clause: deleting the document takes its size off the
+                ' balance, as in SDConsignmD. A balance of 2 with Q -3 gives -1 and blocks the delete.
+                If CDec(CountStockBalance(mSAFConnect, CInt(sRowStock.Field("ArticleID")), CInt(sRowStock.Field("StoreID")), 0, False, False, False)) + CDec(sRowStock.Field("Q")) < 0 Then
                     ErrorMes = mSAFConnect.Parent.Translate("GRArticle", SAFLanguageEnum.sfaCroatian, SAFLanguageEnum.sfaEnglish) & ": " & CStr(sRowStock.Field("ArticleCode")) & vbNewLine &
                         mSAFConnect.Parent.Translate("DRStore", SAFLanguageEnum.sfaCroatian, SAFLanguageEnum.sfaEnglish) & ": " & CStr(sRowStock.Field("StoreCode"))
                     Exit While

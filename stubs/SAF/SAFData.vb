@@ -304,13 +304,14 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             mIsNew = False
         End Sub
 
-        ''' <summary>Saves the edit buffer: after the fields' own check, the record is written
+        ''' <summary>Saves the edit buffer: the record is written
         ''' (INSERT for a new record, else UPDATE) inside a savepoint, and the owner's rules
         ''' (Parent.IsValid) are asked, as a database server validates a written record; when they
         ''' refuse, the write is rolled back and the edit is kept.</summary>
         Public Function Update() As Boolean Implements ISAFObject.Update
             If mEdit Is Nothing Then Return True
-            If Not IsValid Then Return False
+            ' An owner's rules ask the fields' own check themselves (mData.IsValid).
+            If mParent Is Nothing AndAlso Not IsValid Then Return False
             Dim table = WriteTable
             Dim columns = mConn.TableColumns(table)
             mColumns = columns

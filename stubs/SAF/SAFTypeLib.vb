@@ -105,6 +105,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         saftInteger = 100 : saftSmallInt = 100 : saftMoney = 200 : saftFloat = 200 : saftDecimal = 200 : saftString = 300 : saftTime = 400 : saftBoolean = 500 : saftGUID = 600 : saftClass = 700 : saftMemo = 800
         adULInteger = 100 : adDouble = 200 : adSingle = 200 : adTotalXCurrency = 200 : adVarWChar = 300 : adDate = 400 : adBoolean = 500 : adGUID = 600 : adObject = 700 : adLongVarWChar = 800
         sdtInteger = 100 : sdtSmallInt = 100 : sdtDecFloat = 200 : sdtFloat = 200 : sdtString = 300 : sdtBoolean = 500 : sdtGuid = 600 : sdtLink = 700 : sdtMemo = 800
+        Int = 100 : Bool = 100 : Curr = 200 : Money = 200 : Float = 200 : Text = 300 : TimeStamp = 400 : [Boolean] = 500 : GUID = 600 : Frame = 700 : Text_Unlimited = 800
     End Enum
 
     Public Enum ISAFFieldAttributeEnum
@@ -119,6 +120,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         safoNotForEdit = 50 : safoSystem = 51 : saifNoDSDesign = 52 : safoNotEmpty = 53 : safoNotSaveable = 54 : safoNotNull = 55 : safoLinkField = 56
         saUpdateKey = 60 : saSysField = 61 : saVisible = 62 : saEditable = 63 : saDispOnly = 64 : saCalculatedKey = 65 : saLinkField = 66
         ISAFField_AttributeEnum_Mandatory = 70 : ISAFField_AttributeEnum_FixedNumbersSet = 71 : ISAFField_AttributeEnum_Deletable = 72 : ISAFField_AttributeEnum_IgnoreDefault = 73 : ISAFField_AttributeEnum_AllowNull = 74 : ISAFField_AttributeEnum_ReadOnly = 75 : ISAFField_AttributeEnum_PartOfLink = 76
+        SAFFieldSystem = 80 : SAFFieldIsData = 81 : SAFFieldNotNULL = 82 : SAFFieldNullable = 83 : SAFFieldTracking = 84 : SAFFieldImmutable = 85 : SAFFieldFrameData = 86
     End Enum
 
     Public Enum IndexTypeEnum
@@ -130,9 +132,10 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         saixUnique = 1 : saixIndex = 2
         saUniqueIndexType = 1 : saNonClusteredIndexType = 2
         sdtIndex = 2 : sdtFKIndex = 2
+        SAFIdxUnique = 1 : SAFIdxObjKey = 2
     End Enum
 
-    Public Enum LinkAttributeEnum
+    Public Enum LinkAttributeEnum As Long
         None = 0 : laDefault = 0
         oneToOne = 1 : ManyToOne = 2 : Aggregate = 4 : cascadeDelete = 8 : noCascadeDelete = 16 : SAFGenerateIndex = 32 : SAFBigCSV = 64
         laUpdate = 128 : laOneCollection = 256 : laDelete = 8 : laAddNew = 1024
@@ -141,6 +144,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         saflkDeleteCascade = 8 : saflkOneToOne = 262144 : saflkOneToMany = 524288 : saflkReadOnly = 1048576 : saflkRecursive = 2097152
         saDelNone = 0 : saOutgoing = 4194304 : saAllowSimpleCopy = 8388608 : saOneToOne = 16777216 : saOutgoingGroup = 8 : saHasVirtualChild = 67108864 : saIncoming = 134217728
         sdtReadOnly = 268435456 : sdtChildExists = 536870912 : sdtOnEntry = 1073741824 : sdtFixedNumbersSet = 4096 : sdtLinkWithLogin = 8192 : sdtFKOnEntry = 16384
+        SAFLinkForObjectAlias = 2147483648 : SAFLinkForRelationDown = 4294967296 : SAFLinkOneToMany = 8589934592 : SAFLinkFrameForRelationDown = 17179869184 : SAFLinkForRelation = 34359738368
     End Enum
 
     ''' <summary>Object attributes. Roles (values as PDReceiptD writes them): 55 index definitions,
@@ -163,6 +167,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         safoajPersonalizationDefaultQuery = 55 : saoaAuditColumns = 39 : safoaErrorInfoText = 37 : safoaLinkedFieldChanged = 7 : safoaDuringFieldsAssignment = 12 : safoaIsNewRec = 8 : saoaReadOnly = 10 : saoaWriteOnFetch = 11 : saoaObjectSaveMask = 306 : safoajRefDoc = 307
         av_ErrorDescription = 37 : SaveErrMsg = 37 : sc_NewRecord = 308 : sc_FirstRecord = 309 : saAllownodisc = 310 : saLazyload = 311 : saClustercount = 312 : saObjectViewName = 313 : saObjectViewSelect = 314
         SAFObjectAttribute_LinkParams = 55 : SAFObjectAttribute_DetailsObjects = 39 : SAFErrorDescription = 37 : SAFObjectAttribute_Error = 37 : SAFObjectAttribute_Autoload = 7 : SAFNewRecord = 12 : SAFNewObject = 8 : SAFObjectAttribute_AutoIncrement = 10 : SAFObjectAttribute_FlowAutoInc = 11 : SAFObjectAttribute_AccessLevel = 315 : oaReleaseObject = 316 : ISAFObject_ObjectAttribute_HistoryObject = 317 : ISAFObject_ObjectAttribute_Properties = 318
+        sfaObjectAttrErrorsDescription = 37 : AttrObjectError = 37 : sfaObjectAttrAddNew = 8 : sfaObjectAttrDirty = 12 : AttrTOData = 39 : AttrAllowPathFields = 7 : AttrDefaultFieldsCreated = 10 : AttrBackupData = 11 : AttrLoadByDefault = 319 : AttrSAFClassID = 320 : SAFObjIsBased = 321
     End Enum
 
     Public Enum SAFFindDirectionEnum
@@ -175,6 +180,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         sqlexeCommand = 32 : sqlSilentExec = 64
         cdExecNoRecords = 1 : SAFExecChange = 128 : SQLExecDirect = 256 : SQLExecNoResult = 1
         SQLExecuteSP = 512 : DoNotLog = 1024 : CheckInstead = 2048 : SAFSQLFireTriggers = 4096
+        SQL_SIMPLE = 0 : Standard = 0 : NoRecords = 1 : SQLEXECUTE_RUN_EXEC_SQL = 256
     End Enum
 
     Public Enum DBTypeEnum
@@ -183,6 +189,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         saftMSQL = 1
         MSSQL = 1
         SAFDBTypeSQLServer = 1
+        dbSQLServer = 1
     End Enum
 
     Public Enum SAFLanguageEnum
@@ -193,6 +200,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         saflgMTLocalized = 7
         safNatLang = 1 : safInterfaceLang = 2
         laNative = 1 : laForeign = 2
+        UserLanguage = 1 : SAF_LANG_USER = 1 : DatabaseLanguage = 2 : SAF_LANG_DEFAULT = 2 : sfaEnglish = 8 : sfaCroatian = 9
     End Enum
 
     Public Enum LogActionEnum
@@ -200,6 +208,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         saflgaChangeDoc = 4
         SAFAIUpdate = 2 : logUpdate = 2
         SAFLogAction_Update = 2
+        Updated = 2
     End Enum
 
     Public Enum SAFRecordSetType
@@ -207,6 +216,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         saftDynamic = 4 : saftForwardOnly = 3
         rsForwardOnly = 3 : safrsForward = 3 : SAFForwardCursor = 3 : SAFForwardSingleCursor = 3 : safrsDynamic = 4 : SAFRecordSetUpdatable = 4
         SAFSnapshot = 1 : SAFStatic = 1 : AsReadOnly = 1 : SAFForwardOnlyTypeSnapshot = 3 : AsForwardOnly = 3 : SAFDynamic = 4 : AsReadWrite = 4 : SAFDynasetTypeSmallDynaset = 4 : AsClientCursor = 8
+        rsSQLSelect = 1 : ForwardOnly = 3 : Dynamic = 4 : rsSQLOpenDynamic = 4
     End Enum
 
     Public Enum SAFMsgBoxResult
@@ -221,6 +231,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         saflExclamation = 48
         MsgBoxOKOnly = 0 : safYesNo = 4 : safQuestion = 32 : MsgBoxExclamation = 48 : SAFMsgBoxExclamation = 48 : safExclamation = 48 : safInformation = 64 : safDefaultButton2 = 256
         MsgYesNo = 4 : mbbstNoYes = 4 : MsgQuestion = 32 : mbbstError = 16 : mbbstInfo = 64
+        OKCancel = 1 : Exclamation = 48 : SAF_MB_ICONINFORMATION = 64
     End Enum
 
     Public Enum enuSAFNotifies
@@ -228,6 +239,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         saflNotifyOpenProgressBar = 1 : saflNotifyComplete = 3
         SAFProgresStart = 1 : SAFNotifyPrepare = 1 : SAFNotifyStep = 2 : SAFProgresEnd = 3 : SAFNotifyOK = 3 : SAFSheetNamModified = 4
         SAFNotify_NotifyProgress = 2 : SAFNotify_PauseProgress = 5 : SAFNotify_FinishProgress = 3
+        SAFNotifyErrors = 6 : SAFClearStatus = 7 : SAFHideStatus = 8
     End Enum
 
     Public Enum ISAFConnectAttributeEnum

@@ -177,7 +177,7 @@ Namespace Mellaria.SAF.ServFunctions
         ''' <summary>The unit cost of an article in a store: the cost of the posted rows received
         ''' into the store (other than the document's own) over their quantity, else the article's
         ''' Cost.</summary>
-        Public Function CountCost(ByVal conn As ISAFConnect, ByVal articleID As Object, ByVal storeID As Object, ByVal docID As Object, Optional ByVal flag As Boolean = False, Optional ByVal articleType As Object = Nothing) As Decimal
+        Public Function CountCost(ByVal conn As ISAFConnect, ByVal articleID As Object, ByVal storeID As Object, ByVal docID As Object, Optional ByVal flag As Boolean = False, Optional ByVal articleType As Object = Nothing, Optional ByVal flag2 As Object = Nothing) As Decimal
             Dim c = DirectCast(conn, SAFConnection)
             Dim cost = c.Scalar("SELECT SUM(Cost) / SUM(BaseQuantity) FROM DDStoreDRow WHERE IDGRArticle = @p0 AND IDReceiverStore = @p1 AND IFNULL(IDDoc, 0) <> @p2 AND IFNULL(DealState, '') = '' AND BaseQuantity <> 0", articleID, storeID, If(docID, 0))
             If cost Is Nothing Then cost = c.Scalar("SELECT Cost FROM GRArticle WHERE ID = @p0", articleID)

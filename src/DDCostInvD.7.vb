@@ -42,9 +42,9 @@ Partial Public Class DDCostInvD
             mField = .newField
             With mField
                 .Name = "GRARTICLEIDS"
-                ' GRARTICLEIDS and GRARTICLECATIDS are typed mlng, while GRARTICLECTGR between
-                ' them is a 127-character msStr.
-                .FType = SAFDataType.mlng
+                ' GRARTICLEIDS and GRARTICLECATIDS hold comma-separated ID lists, so they are text
+                ' like GRARTICLECTGR between them.
+                .FType = SAFDataType.msStr
                 .Attributes(ISAFFieldAttributeEnum.Required) = True
             End With
             .Add(mField)
@@ -63,7 +63,7 @@ Partial Public Class DDCostInvD
             mField = .newField
             With mField
                 .Name = "GRARTICLECATIDS"
-                .FType = SAFDataType.mlng
+                .FType = SAFDataType.msStr
                 .Attributes(ISAFFieldAttributeEnum.Required) = True
             End With
             .Add(mField)

@@ -48,10 +48,10 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             End Get
         End Property
 
-        ''' <summary>A column of the table (not a link to another object).</summary>
+        ''' <summary>A column of the table (not an object field); a column may link too.</summary>
         Public ReadOnly Property IsColumn As Boolean
             Get
-                Return LinkObject = "" AndAlso Kind <> 7
+                Return Kind <> 7
             End Get
         End Property
     End Class
@@ -102,6 +102,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Private mRows As New List(Of Dictionary(Of String, Object))
         Private mPos As Integer
         Private mEdit As Dictionary(Of String, Object)
+        Private ReadOnly mChanged As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         Private mIsNew As Boolean
         Private ReadOnly mAttributes As New Dictionary(Of ISAFObjectAttributeEnum, Object)
         Private mTag As Object
@@ -126,6 +127,9 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             Get
                 Dim m = Regex.Match(mQuery, "^\s*SELECT\s+\*\s+FROM\s+\[?(\w+)\]?\s*$", RegexOptions.IgnoreCase)
                 If m.Success Then Return m.Groups(1).Value
+                ' A query of columns from one table (no join) saves to that table.
+                m = Regex.Match(mQuery, "^\s*SELECT\s+(?:(?!\bFROM\b).)+\s+FROM\s+(\w+)(?:\s+(?!WHERE\b)\w+)?\s*(?:WHERE\s+(?:(?!\b(?:FROM|JOIN)\b).)*)?$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                If TypeName = "" AndAlso m.Success Then Return m.Groups(1).Value
                 Return TypeName
             End Get
         End Property
@@ -260,7 +264,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
         Public ReadOnly Property SAFType As String Implements ISAFObject.SAFType
             Get
-                If mParent IsNot Nothing Then Return mParent.SAFType
+                If TypeName = "" AndAlso mParent IsNot Nothing Then Return mParent.SAFType
                 Return TypeName
             End Get
         End Property
@@ -281,6 +285,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
         Public Function AddNew() As Boolean Implements ISAFObject.AddNew
             mEdit = New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+            mChanged.Clear()
             For Each f As SAFField In mFields
                 If f.DefaultValue IsNot Nothing Then mEdit(f.Name) = f.DefaultValue
             Next
@@ -301,6 +306,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             Dim row = Current
             If row Is Nothing Then Throw New InvalidOperationException("No current record")
             mEdit = New Dictionary(Of String, Object)(row, StringComparer.OrdinalIgnoreCase)
+            mChanged.Clear()
             mIsNew = False
         End Sub
 
@@ -324,6 +330,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
                 Dim f = TryCast(mFields(kv.Key), SAFField)
                 If f IsNot Nothing AndAlso Not f.IsColumn Then Continue For
                 If insert AndAlso kv.Value Is Nothing Then Continue For
+                If Not mIsNew AndAlso Not mChanged.Contains(kv.Key) Then Continue For
                 names.Add(kv.Key) : args.Add(kv.Value)
             Next
             Dim savepoint = "sp" & Threading.Interlocked.Increment(mSavepoints)
@@ -373,7 +380,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             Dim row = Current
             If row Is Nothing Then Return False
             For Each f As SAFField In mFields
-                If f.LinkObject = "" OrElse (f.LinkAttributes And LinkAttributeEnum.cascadeDelete) = 0 Then Continue For
+                If f.LinkObject = "" OrElse f.IsColumn OrElse (f.LinkAttributes And LinkAttributeEnum.cascadeDelete) = 0 Then Continue For
                 Dim children = LinkedObject(f)
                 Do While Not children.EOF
                     If Not children.Delete() Then Return False
@@ -463,7 +470,10 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Default Public Property Field(ByVal pIndex As String) As Object Implements ISAFObject.Field
             Get
                 Dim f = TryCast(mFields(pIndex), SAFField)
-                If f IsNot Nothing AndAlso f.LinkObject <> "" Then Return LinkedObject(f)
+                If f IsNot Nothing AndAlso f.LinkObject <> "" AndAlso Not f.IsColumn Then Return LinkedObject(f)
+                ' A column that links reads as its object under the object's name (IDREF → GDOCUMENT).
+                If f Is Nothing Then f = mFields.Cast(Of SAFField).FirstOrDefault(Function(x) x.IsColumn AndAlso String.Equals(x.LinkObject, pIndex, StringComparison.OrdinalIgnoreCase))
+                If f IsNot Nothing AndAlso f.IsColumn AndAlso f.LinkObject <> "" AndAlso Not String.Equals(f.Name, pIndex, StringComparison.OrdinalIgnoreCase) Then Return LinkedObject(f)
                 Dim v As Object = Nothing
                 If mEdit IsNot Nothing Then
                     mEdit.TryGetValue(pIndex, v)
@@ -477,6 +487,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
                 BeginEdit()
                 If mColumns Is Nothing Then mColumns = mConn.TableColumns(WriteTable)
                 mEdit(pIndex) = If(IsReference(value) AndAlso Not TypeOf value Is String, value, Convert(value, KindOf(pIndex, mColumns)))
+                mChanged.Add(pIndex)
             End Set
         End Property
 

@@ -106,6 +106,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         adULInteger = 100 : adDouble = 200 : adSingle = 200 : adTotalXCurrency = 200 : adVarWChar = 300 : adDate = 400 : adBoolean = 500 : adGUID = 600 : adObject = 700 : adLongVarWChar = 800
         sdtInteger = 100 : sdtSmallInt = 100 : sdtDecFloat = 200 : sdtFloat = 200 : sdtString = 300 : sdtBoolean = 500 : sdtGuid = 600 : sdtLink = 700 : sdtMemo = 800
         Int = 100 : Bool = 100 : Curr = 200 : Money = 200 : Float = 200 : Text = 300 : TimeStamp = 400 : [Boolean] = 500 : GUID = 600 : Frame = 700 : Text_Unlimited = 800
+        Number = 100 : mlng = 100 : bBOOL = 100 : mCurr = 200 : mDbl = 200 : mPercent = 200 : msStr = 300 : mStr = 300 : msDate = 400 : mGUID = 600 : mobj = 700
     End Enum
 
     Public Enum ISAFFieldAttributeEnum
@@ -121,6 +122,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         saUpdateKey = 60 : saSysField = 61 : saVisible = 62 : saEditable = 63 : saDispOnly = 64 : saCalculatedKey = 65 : saLinkField = 66
         ISAFField_AttributeEnum_Mandatory = 70 : ISAFField_AttributeEnum_FixedNumbersSet = 71 : ISAFField_AttributeEnum_Deletable = 72 : ISAFField_AttributeEnum_IgnoreDefault = 73 : ISAFField_AttributeEnum_AllowNull = 74 : ISAFField_AttributeEnum_ReadOnly = 75 : ISAFField_AttributeEnum_PartOfLink = 76
         SAFFieldSystem = 80 : SAFFieldIsData = 81 : SAFFieldNotNULL = 82 : SAFFieldNullable = 83 : SAFFieldTracking = 84 : SAFFieldImmutable = 85 : SAFFieldFrameData = 86
+        Unique = 90 : Statistic = 91 : Searchable = 92 : VDCalculated = 93
     End Enum
 
     Public Enum IndexTypeEnum
@@ -133,6 +135,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         saUniqueIndexType = 1 : saNonClusteredIndexType = 2
         sdtIndex = 2 : sdtFKIndex = 2
         SAFIdxUnique = 1 : SAFIdxObjKey = 2
+        keyNormal = 2
     End Enum
 
     Public Enum LinkAttributeEnum As Long
@@ -145,6 +148,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         saDelNone = 0 : saOutgoing = 4194304 : saAllowSimpleCopy = 8388608 : saOneToOne = 16777216 : saOutgoingGroup = 8 : saHasVirtualChild = 67108864 : saIncoming = 134217728
         sdtReadOnly = 268435456 : sdtChildExists = 536870912 : sdtOnEntry = 1073741824 : sdtFixedNumbersSet = 4096 : sdtLinkWithLogin = 8192 : sdtFKOnEntry = 16384
         SAFLinkForObjectAlias = 2147483648 : SAFLinkForRelationDown = 4294967296 : SAFLinkOneToMany = 8589934592 : SAFLinkFrameForRelationDown = 17179869184 : SAFLinkForRelation = 34359738368
+        OneToMany = 137438953472 : OneToOneReadOnly = 274877906944 : OneToManyReadOnly = 549755813888 : Dependant = 1099511627776 : AutoLink = 2199023255552 : NoCascade = 4398046511104
     End Enum
 
     ''' <summary>Object attributes. Roles (values as PDReceiptD writes them): 55 index definitions,
@@ -168,6 +172,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         av_ErrorDescription = 37 : SaveErrMsg = 37 : sc_NewRecord = 308 : sc_FirstRecord = 309 : saAllownodisc = 310 : saLazyload = 311 : saClustercount = 312 : saObjectViewName = 313 : saObjectViewSelect = 314
         SAFObjectAttribute_LinkParams = 55 : SAFObjectAttribute_DetailsObjects = 39 : SAFErrorDescription = 37 : SAFObjectAttribute_Error = 37 : SAFObjectAttribute_Autoload = 7 : SAFNewRecord = 12 : SAFNewObject = 8 : SAFObjectAttribute_AutoIncrement = 10 : SAFObjectAttribute_FlowAutoInc = 11 : SAFObjectAttribute_AccessLevel = 315 : oaReleaseObject = 316 : ISAFObject_ObjectAttribute_HistoryObject = 317 : ISAFObject_ObjectAttribute_Properties = 318
         sfaObjectAttrErrorsDescription = 37 : AttrObjectError = 37 : sfaObjectAttrAddNew = 8 : sfaObjectAttrDirty = 12 : AttrTOData = 39 : AttrAllowPathFields = 7 : AttrDefaultFieldsCreated = 10 : AttrBackupData = 11 : AttrLoadByDefault = 319 : AttrSAFClassID = 320 : SAFObjIsBased = 321
+        SAFObjectAttributeEnumClustered = 55 : SAFObjectAttributeEnumCascadeRelations = 39 : SAFObjectAttributeEnumErrorDescription = 37 : SAFObjectAttributeEnumAttrModified = 7 : SAFIsDirty = 12 : SAFHasChanged = 322 : SAFObjectAttributeEnumAttrGround = 10 : SAFObjectAttributeEnumAttrNoChangeStructure = 11 : SAFObjectAttributeEnumTransactionMask = 323 : MainTable = 101 : SQLJoin = 102
     End Enum
 
     Public Enum SAFFindDirectionEnum
@@ -181,6 +186,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         cdExecNoRecords = 1 : SAFExecChange = 128 : SQLExecDirect = 256 : SQLExecNoResult = 1
         SQLExecuteSP = 512 : DoNotLog = 1024 : CheckInstead = 2048 : SAFSQLFireTriggers = 4096
         SQL_SIMPLE = 0 : Standard = 0 : NoRecords = 1 : SQLEXECUTE_RUN_EXEC_SQL = 256
+        SQLExecuteDefault = 0 : enmExecuteNoRecords = 1 : SQLExecuteRunOnLocalServer = 8192
     End Enum
 
     Public Enum DBTypeEnum
@@ -201,6 +207,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         safNatLang = 1 : safInterfaceLang = 2
         laNative = 1 : laForeign = 2
         UserLanguage = 1 : SAF_LANG_USER = 1 : DatabaseLanguage = 2 : SAF_LANG_DEFAULT = 2 : sfaEnglish = 8 : sfaCroatian = 9
+        enuTranslate = 1 : SAFDatabase = 2 : SAFLanguageFrench = 1 : SAFLanguageDutch = 2 : enmLangLocal = 1 : enmLangEnglish = 2 : SAFLanguageDB = 1 : SAFLanguageEXE = 2
     End Enum
 
     Public Enum LogActionEnum
@@ -217,6 +224,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         rsForwardOnly = 3 : safrsForward = 3 : SAFForwardCursor = 3 : SAFForwardSingleCursor = 3 : safrsDynamic = 4 : SAFRecordSetUpdatable = 4
         SAFSnapshot = 1 : SAFStatic = 1 : AsReadOnly = 1 : SAFForwardOnlyTypeSnapshot = 3 : AsForwardOnly = 3 : SAFDynamic = 4 : AsReadWrite = 4 : SAFDynasetTypeSmallDynaset = 4 : AsClientCursor = 8
         rsSQLSelect = 1 : ForwardOnly = 3 : Dynamic = 4 : rsSQLOpenDynamic = 4
+        SAFServerCursor = 4 : enmObject = 4 : SAFOpenDynamic = 4 : enmRecordSet = 3 : SAFOpenForwardOnly = 3
     End Enum
 
     Public Enum SAFMsgBoxResult
@@ -232,6 +240,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         MsgBoxOKOnly = 0 : safYesNo = 4 : safQuestion = 32 : MsgBoxExclamation = 48 : SAFMsgBoxExclamation = 48 : safExclamation = 48 : safInformation = 64 : safDefaultButton2 = 256
         MsgYesNo = 4 : mbbstNoYes = 4 : MsgQuestion = 32 : mbbstError = 16 : mbbstInfo = 64
         OKCancel = 1 : Exclamation = 48 : SAF_MB_ICONINFORMATION = 64
+        SAFMsgBoxOkOnly = 0 : enmMsgBoxOkOnly = 0
     End Enum
 
     Public Enum enuSAFNotifies
@@ -240,6 +249,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFProgresStart = 1 : SAFNotifyPrepare = 1 : SAFNotifyStep = 2 : SAFProgresEnd = 3 : SAFNotifyOK = 3 : SAFSheetNamModified = 4
         SAFNotify_NotifyProgress = 2 : SAFNotify_PauseProgress = 5 : SAFNotify_FinishProgress = 3
         SAFNotifyErrors = 6 : SAFClearStatus = 7 : SAFHideStatus = 8
+        SAFStartOperation = 1 : enmNotifyStartIndeterminate = 1 : SAFNotifiesMsgText_Initiate = 1 : SAFStartInit = 2 : enmNotifyStopIndeterminate = 2 : SAFNotifiesMsgText_Update = 2 : SAFEndOperation = 3 : enmNotifyAlarm = 3 : SAFNotifiesMsgText_Terminate = 3
     End Enum
 
     Public Enum ISAFConnectAttributeEnum

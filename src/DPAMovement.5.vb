@@ -4,7 +4,7 @@ Imports Mellaria.SAF.ServFunctions
 Partial Public Class DPAMovement
     Implements ISAFObject
 
-    Private ReadOnly Property ISAFObject_SAFType() As String Implements ISAFObject.SAFType
+    Private ReadOnly Property SAFType() As String Implements ISAFObject.SAFType
         Get
             Return "DPAMovement"
         End Get

@@ -108,11 +108,11 @@ Partial Public Class PDReceiptD
 
     End Function
 
-    Private Function MsgBox(ByVal callerID As Integer, ByVal Prompt As String, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.MsgBoxOK, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = 0) As SAFMsgBoxResult Implements ISAFCallback.MsgBox
+    Private Function MsgBox(Optional ByVal callerID As Integer = 0, Optional ByVal Prompt As String = "", Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.MsgBoxOK, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = 0) As SAFMsgBoxResult Implements ISAFCallback.MsgBox
 
     End Function
 
-    Private Function Notify(ByVal callerID As Integer, ByVal eNotify As enuSAFNotifies, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Boolean Implements ISAFCallback.Notify
+    Private Function Notify(Optional ByVal callerID As Integer = 0, Optional ByVal eNotify As enuSAFNotifies = 0, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Boolean Implements ISAFCallback.Notify
         Dim objParams As ISAFParams = Nothing
         Dim objRecordSet As ISAFObject
 

@@ -255,6 +255,22 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             Return True
         End Function
 
+        Public Sub BeginTrans(Optional ByVal type As SAFTransactionType = SAFTransactionType.SAFTransactionReadCommitted) Implements ISAFConnect.BeginTrans
+            Exec("BEGIN")
+        End Sub
+
+        Public Sub CommitTrans() Implements ISAFConnect.CommitTrans
+            Exec("COMMIT")
+        End Sub
+
+        Public Sub Rollback() Implements ISAFConnect.Rollback
+            Try
+                Exec("ROLLBACK")
+            Catch ex As SqliteException
+                ' No transaction was open.
+            End Try
+        End Sub
+
         Public ReadOnly Property UserID() As Integer Implements ISAFConnect.UserID
             Get
                 Return 1

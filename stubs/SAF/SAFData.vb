@@ -44,6 +44,18 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         ''' 5 yes/no, 6 GUID, 7 linked object, 8 memo.</summary>
         Public ReadOnly Property Kind As Integer
             Get
+                ' Some classes give the type as a DAO number: 1 yes/no, 2-4 and 16 integer, 5-7 and 20
+                ' number, 8 date, 10 text, 11-12 memo, 15 GUID, 1000 linked object.
+                Select Case CInt(FType)
+                    Case 1 : Return 5
+                    Case 2, 3, 4, 16 : Return 1
+                    Case 5, 6, 7, 20 : Return 2
+                    Case 8 : Return 4
+                    Case 9, 10 : Return 3
+                    Case 11, 12 : Return 8
+                    Case 15 : Return 6
+                    Case 1000 : Return 7
+                End Select
                 Return CInt(FType) \ 100
             End Get
         End Property
@@ -557,6 +569,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
         Public Property Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
             Get
+                If index = ISAFObjectAttributeEnum.saIsNew Then Return mIsNew
                 Dim v As Object = Nothing
                 mAttributes.TryGetValue(index, v)
                 Return v

@@ -6,7 +6,19 @@ Namespace Mellaria.SAF.SAFParamsTypeLib
         Inherits IEnumerable
         Function Exists(ByVal key As String) As Boolean
         Property ParamsValue(ByVal key As Object, Optional ByVal subKey As Object = Nothing) As Object
+        Function ParamsCount(ByVal key As Object) As Integer
     End Interface
+
+    ''' <summary>The params accessors in function form (get_ParamsValue, set_ParamsValue).</summary>
+    Public Module SAFParamsAccessors
+        Public Function get_ParamsValue(ByVal p As ISAFParams, ByVal key As Object, Optional ByVal subKey As Object = Nothing) As Object
+            Return p.ParamsValue(key, subKey)
+        End Function
+
+        Public Sub set_ParamsValue(ByVal p As ISAFParams, ByVal key As Object, ByVal value As Object)
+            p.ParamsValue(key) = value
+        End Sub
+    End Module
 
     Public Class SAFParams
         Implements ISAFParams
@@ -27,6 +39,10 @@ Namespace Mellaria.SAF.SAFParamsTypeLib
                 Mellaria.SAF.ServFunctions.SAFServFunctions.ParamsValue(Me, key, If(subKey, "")) = value
             End Set
         End Property
+
+        Public Function ParamsCount(ByVal key As Object) As Integer Implements ISAFParams.ParamsCount
+            Return Mellaria.SAF.ServFunctions.SAFServFunctions.ParamsCount(Me, key)
+        End Function
 
         ''' <summary>The child named key; with create, it is added when missing.</summary>
         Public Function Child(ByVal key As String, ByVal create As Boolean) As SAFParams

@@ -3,31 +3,11 @@
 ' callback and the let_ helpers. It does the server's part and no more.
 Imports System.IO
 Imports System.Reflection
-Imports System.Runtime.CompilerServices
 Imports System.Runtime.InteropServices
 Imports Mellaria.SAF.SAFParamsTypeLib
 
 Namespace Mellaria.SAF.SAFTypeLibNET
 
-    Public Module SAFObjectExtensions
-        <Extension()> Public Sub let_Field(ByVal obj As ISAFObject, ByVal name As String, ByVal value As Object)
-            obj.Field(name) = value
-        End Sub
-
-        <Extension()> Public Sub let_Attributes(ByVal obj As ISAFObject, ByVal index As ISAFObjectAttributeEnum, ByVal value As Object)
-            obj.Attributes(index) = value
-        End Sub
-
-        ''' <summary>The property form obj.LetField(name) = value.</summary>
-        <Extension()> Public Function LetField(ByVal obj As ISAFObject) As FieldLetter
-            Return New FieldLetter(obj)
-        End Function
-
-        ''' <summary>The property form obj.LetAttributes(index) = value.</summary>
-        <Extension()> Public Function LetAttributes(ByVal obj As ISAFObject) As AttributeLetter
-            Return New AttributeLetter(obj)
-        End Function
-    End Module
 
     Public Class FieldLetter
         Private ReadOnly mObj As ISAFObject
@@ -189,12 +169,12 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             Return Nothing
         End Function
 
-        Public Function MsgBox(ByVal callerID As Integer, ByVal Prompt As String, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.MsgBoxOK, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = 0) As SAFMsgBoxResult Implements ISAFCallback.MsgBox
+        Public Function MsgBox(Optional ByVal callerID As Integer = 0, Optional ByVal Prompt As String = "", Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.MsgBoxOK, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = 0) As SAFMsgBoxResult Implements ISAFCallback.MsgBox
             Print("[MsgBox] " & Prompt)
             Return SAFMsgBoxResult.OK
         End Function
 
-        Public Function Notify(ByVal callerID As Integer, ByVal eNotify As enuSAFNotifies, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Boolean Implements ISAFCallback.Notify
+        Public Function Notify(Optional ByVal callerID As Integer = 0, Optional ByVal eNotify As enuSAFNotifies = 0, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Boolean Implements ISAFCallback.Notify
             Print("[Notify " & eNotify.ToString() & "] " & sMessage & If(vParam Is Nothing, "", " " & CStr(vParam)))
             Return True
         End Function

@@ -51,6 +51,9 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Function WriteLog(ByVal action As LogActionEnum, ByVal objType As String, ByVal recID As Object, ByVal description As String, ByVal name As Object, Optional ByVal docDate As Object = Nothing) As Boolean
         ReadOnly Property UserID() As Integer
         ReadOnly Property DBType() As DBTypeEnum
+        Sub BeginTrans(Optional ByVal type As SAFTransactionType = SAFTransactionType.SAFTransactionReadCommitted)
+        Sub CommitTrans()
+        Sub Rollback()
     End Interface
 
     Public Interface ISAFFields
@@ -82,8 +85,8 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
     Public Interface ISAFCallback
         Function CallBack(ByVal callerID As Integer, ByVal sCommand As String, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Object
-        Function MsgBox(ByVal callerID As Integer, ByVal Prompt As String, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.MsgBoxOK, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = 0) As SAFMsgBoxResult
-        Function Notify(ByVal callerID As Integer, ByVal eNotify As enuSAFNotifies, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Boolean
+        Function MsgBox(Optional ByVal callerID As Integer = 0, Optional ByVal Prompt As String = "", Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.MsgBoxOK, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = 0) As SAFMsgBoxResult
+        Function Notify(Optional ByVal callerID As Integer = 0, Optional ByVal eNotify As enuSAFNotifies = 0, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Boolean
         Function InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.MsgBoxOKCancel, Optional ByVal Title As String = "") As Boolean
         Function AfterUpdate(ByRef Params As ISAFParams) As Object
     End Interface
@@ -107,6 +110,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         sdtInteger = 100 : sdtSmallInt = 100 : sdtDecFloat = 200 : sdtFloat = 200 : sdtString = 300 : sdtBoolean = 500 : sdtGuid = 600 : sdtLink = 700 : sdtMemo = 800
         Int = 100 : Bool = 100 : Curr = 200 : Money = 200 : Float = 200 : Text = 300 : TimeStamp = 400 : [Boolean] = 500 : GUID = 600 : Frame = 700 : Text_Unlimited = 800
         Number = 100 : mlng = 100 : bBOOL = 100 : mCurr = 200 : mDbl = 200 : mPercent = 200 : msStr = 300 : mStr = 300 : msDate = 400 : mGUID = 600 : mobj = 700
+        DataType_Int = 100 : DataType_Long = 100 : DataType_Flags = 100 : SAFInt = 100 : sadtInteger = 100 : sadtWord = 100 : dbInteger = 100 : dbLong = 100 : DataType_Double = 200 : SAF_Number = 200 : adCurrency = 200 : sCls_Curr = 200 : sCls_Numeric = 200 : DataType_Text = 300 : sadtText = 300 : dbText = 300 : sdtStringCB = 300 : sadtParameter = 300 : sadtVariant = 300 : DataType_DateTime = 400 : sadtDate = 400 : dbDate = 400 : DataType_Boolean = 500 : SAFBool = 500 : sadtBoolean = 500 : dbBoolean = 500 : sCls_Bool = 500 : DataType_ObjectLink = 700 : adIDispatch = 700 : sCls_Object = 700 : SAFMemo = 800 : dbMemo = 800
     End Enum
 
     Public Enum ISAFFieldAttributeEnum
@@ -123,6 +127,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         ISAFField_AttributeEnum_Mandatory = 70 : ISAFField_AttributeEnum_FixedNumbersSet = 71 : ISAFField_AttributeEnum_Deletable = 72 : ISAFField_AttributeEnum_IgnoreDefault = 73 : ISAFField_AttributeEnum_AllowNull = 74 : ISAFField_AttributeEnum_ReadOnly = 75 : ISAFField_AttributeEnum_PartOfLink = 76
         SAFFieldSystem = 80 : SAFFieldIsData = 81 : SAFFieldNotNULL = 82 : SAFFieldNullable = 83 : SAFFieldTracking = 84 : SAFFieldImmutable = 85 : SAFFieldFrameData = 86
         Unique = 90 : Statistic = 91 : Searchable = 92 : VDCalculated = 93
+        FieldAttrib_Mandatory = 100 : FieldAttrib_NoSearch = 101 : FieldAttrib_ReadOnly = 102 : FieldAttrib_ToUpdate = 103 : FieldAttrib_Visible = 104 : Field_ForeignKey = 105 : Field_KeyProperty = 106 : Field_Required = 107 : Field_Update = 108 : Field_Visible = 109 : SAFEditable = 110 : SAFEmptyValue = 111 : SAFFieldHidden = 112 : SAFFieldIsKey = 113 : SAFFieldPersistStore = 114 : SAFFieldReadOnly = 115 : SAFFieldRequired = 116 : SAFFieldReserved = 117 : SAFFieldSubTotal = 118 : SAFIDField = 119 : SAFLinkToTable = 120 : SAFMustLookup = 121 : SAFNoAudit = 122 : SAFNoBrowse = 123 : SAFNotNullValue = 124 : SAF_FIELDCLUSTERED = 125 : SAF_FIELDPRIMARY = 126 : SAF_FIELDSAVECHANGED = 127 : SAF_FIELDSAVEDEFAULT = 128 : sCls_Key = 129 : sCls_NotNull = 130 : sCls_ReadOnly = 131 : sCls_Unique = 132 : safFAIsNull = 133 : safFANoCase = 134 : safFANoDupes = 135 : safFANullable = 136 : safFAPrimaryKey = 137 : safaArray = 138 : safaKey = 139 : safaMultiSelect = 140 : safaReadOnly = 141 : safaRequired = 142
     End Enum
 
     Public Enum IndexTypeEnum
@@ -136,6 +141,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         sdtIndex = 2 : sdtFKIndex = 2
         SAFIdxUnique = 1 : SAFIdxObjKey = 2
         keyNormal = 2
+        Index_Primary = 1 : SAFIXPrimaryKey = 1 : SAFIndexUnique = 1 : SAFUnique = 1 : SAF_ASCENDING_UNIQUE_INDEX = 1 : sCls_Primary = 1 : safITPrimary = 1 : safITUnique = 1 : Index_Secundary = 2 : MULTIPLE_IX = 2 : SAFIXForeignKey = 2 : SAFIndexDuplicates = 2 : SAFIndexForeignKey = 2 : SAF_ASCENDING_INDEX = 2 : SINGLE_IX = 2 : sCls_Index = 2 : safEqFields = 2 : SAFIndexNoIndex = 0
     End Enum
 
     Public Enum LinkAttributeEnum As Long
@@ -149,6 +155,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         sdtReadOnly = 268435456 : sdtChildExists = 536870912 : sdtOnEntry = 1073741824 : sdtFixedNumbersSet = 4096 : sdtLinkWithLogin = 8192 : sdtFKOnEntry = 16384
         SAFLinkForObjectAlias = 2147483648 : SAFLinkForRelationDown = 4294967296 : SAFLinkOneToMany = 8589934592 : SAFLinkFrameForRelationDown = 17179869184 : SAFLinkForRelation = 34359738368
         OneToMany = 137438953472 : OneToOneReadOnly = 274877906944 : OneToManyReadOnly = 549755813888 : Dependant = 1099511627776 : AutoLink = 2199023255552 : NoCascade = 4398046511104
+        Link_IgnoredForUpdate = 8796093022208 : SAFCascadeUpdate = 17592186044416 : SAFCollection = 35184372088832 : SAFConnectionRequired = 70368744177664 : SAFIsCollection = 140737488355328 : SAFIsMember = 281474976710656 : SAFLinkClustered = 562949953421312 : SAFLinkPrimary = 1125899906842624 : SAFLinkRecordSet = 2251799813685248 : SAFLookupOnly = 4503599627370496 : SAFNoLookup = 9007199254740992 : SAFRestrictDelete = 18014398509481984 : SAFRestrictUpdate = 36028797018963968 : SAFRuleCascade = 72057594037927936 : SAF_DOALL = 144115188075855872 : SAF_LINKATTR_HARD = 288230376151711744 : sCls_Parent = 576460752303423488 : safLATCreateMode = 1152921504606846976 : safLATOneToMany = 2305843009213693952 : safLATOneToOne = 4611686018427387904 : samLocal = 65536 : samServer = 131072 : samTable = 262144
     End Enum
 
     ''' <summary>Object attributes. Roles (values as PDReceiptD writes them): 55 index definitions,
@@ -173,10 +180,11 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFObjectAttribute_LinkParams = 55 : SAFObjectAttribute_DetailsObjects = 39 : SAFErrorDescription = 37 : SAFObjectAttribute_Error = 37 : SAFObjectAttribute_Autoload = 7 : SAFNewRecord = 12 : SAFNewObject = 8 : SAFObjectAttribute_AutoIncrement = 10 : SAFObjectAttribute_FlowAutoInc = 11 : SAFObjectAttribute_AccessLevel = 315 : oaReleaseObject = 316 : ISAFObject_ObjectAttribute_HistoryObject = 317 : ISAFObject_ObjectAttribute_Properties = 318
         sfaObjectAttrErrorsDescription = 37 : AttrObjectError = 37 : sfaObjectAttrAddNew = 8 : sfaObjectAttrDirty = 12 : AttrTOData = 39 : AttrAllowPathFields = 7 : AttrDefaultFieldsCreated = 10 : AttrBackupData = 11 : AttrLoadByDefault = 319 : AttrSAFClassID = 320 : SAFObjIsBased = 321
         SAFObjectAttributeEnumClustered = 55 : SAFObjectAttributeEnumCascadeRelations = 39 : SAFObjectAttributeEnumErrorDescription = 37 : SAFObjectAttributeEnumAttrModified = 7 : SAFIsDirty = 12 : SAFHasChanged = 322 : SAFObjectAttributeEnumAttrGround = 10 : SAFObjectAttributeEnumAttrNoChangeStructure = 11 : SAFObjectAttributeEnumTransactionMask = 323 : MainTable = 101 : SQLJoin = 102
+        Object_ClusterInfo = 55 : SAFObjectAttributeIndexes = 55 : SAFAttributesEx = 55 : SAFObject_AttribGetClusteredSet = 55 : sfaClusteredFields = 55 : SAFObjectInitParams = 55 : SAFParams = 55 : sCls_Param = 55 : SAFObjectAttributeChildObjects = 39 : SAFSubRecordsList = 39 : SAF_RELATEDMEMBERS = 39 : sfaDetailsArray = 39 : SAFObjectObjectLinks = 39 : Object_ErrorDescription = 37 : SAFObjectAttributeError = 37 : SAFObjectErrorDescription = 37 : SAFObjectLastError = 37 : SAFObject_AttribLastError = 37 : SAF_ERRORDESCRIPTION = 37 : sCls_ErrorDescription = 37 : sfaErrorDescription = 37 : Object_Modified = 7 : SAFObjectIsLink = 7 : SAFObjectAttributeIsMultiField = 7 : SAFObject_AttribGettingFieldNames = 7 : SAF_FIELDSALL = 7 : SAFObjectDeepAssignPath = 7 : sCls_ChangeParent = 7 : SAFUseFullName = 7 : sfaForceRefresh = 7 : SAFObjectAutoCreateField = 0 : sCls_IsNew = 8 : sCls_IsDirty = 10 : SAFObjectIsNew = 10 : SAFObjectEdit = 11 : Object_OptimisticLock = 10 : Object_QuerySync = 11 : Object_SAFSuperType = 324 : SAFObjectStructureFlags = 325 : SAFObjectAttributeUseCursor = 10 : SAFObjectAttributeUseBookmarks = 11 : SAFObjectAttributeCursorType = 326 : SAFCreateUnexiting = 10 : SAFUseRefObject = 11 : SAFFieldList = 327 : SAFObject_AttribBinary = 10 : SAFObject_AttribSynchronize = 11 : SAFObject_AttribAccessLevel = 328 : SAF_FIELDPARENTFILTER = 10 : SAF_FIELDFILTERMASTER = 11 : SAFObjectDeleted = 10 : SAFObjectCalculate = 11 : SAFObjectFlags = 329 : SAFIsProxy = 10 : SAFIsPrimitive = 11 : sfaReadOnly = 10 : sfaListAllowPage = 11 : sfaDefaultListStyle = 330
     End Enum
 
     Public Enum SAFFindDirectionEnum
-        FIND_NEXT = 0 : sfdNext = 0 : SAFFirst = 0 : saxFindFirstBased = 0 : sdSAFFindDirectionDown = 0 : FindDirectionNext = 0 : sfcfindBiDirectional = 0 : ISAF_FIND_NEXT = 0 : SAFFindDirectionNone = 0
+        FIND_NEXT = 0 : sfdNext = 0 : SAFFindDown = 0 : Find_First = 0 : FIND_FORWARD = 0 : SAFFindDirectionNext = 0 : SAFFindForward = 0 : sCls_Next = 0 : SAFFirst = 0 : saxFindFirstBased = 0 : sdSAFFindDirectionDown = 0 : FindDirectionNext = 0 : sfcfindBiDirectional = 0 : ISAF_FIND_NEXT = 0 : SAFFindDirectionNone = 0
     End Enum
 
     Public Enum SQLExecuteEnum
@@ -187,10 +195,11 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SQLExecuteSP = 512 : DoNotLog = 1024 : CheckInstead = 2048 : SAFSQLFireTriggers = 4096
         SQL_SIMPLE = 0 : Standard = 0 : NoRecords = 1 : SQLEXECUTE_RUN_EXEC_SQL = 256
         SQLExecuteDefault = 0 : enmExecuteNoRecords = 1 : SQLExecuteRunOnLocalServer = 8192
+        sqlExecuteStandard = 0 : SQLLocalConnection = 0 : sqlExecuteIgnoreErrors = 16384 : sqlExecuteLongQuery = 32768 : sqlReturnRowsCount = 65536 : sqlRowsCount = 65536
     End Enum
 
     Public Enum DBTypeEnum
-        DBType_SQLServer = 1
+        DBType_SQLServer = 1 : DBTypeANSI = 2
         DBTypeVIEW = 1
         saftMSQL = 1
         MSSQL = 1
@@ -208,6 +217,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         laNative = 1 : laForeign = 2
         UserLanguage = 1 : SAF_LANG_USER = 1 : DatabaseLanguage = 2 : SAF_LANG_DEFAULT = 2 : sfaEnglish = 8 : sfaCroatian = 9
         enuTranslate = 1 : SAFDatabase = 2 : SAFLanguageFrench = 1 : SAFLanguageDutch = 2 : enmLangLocal = 1 : enmLangEnglish = 2 : SAFLanguageDB = 1 : SAFLanguageEXE = 2
+        English = 2 : enuSAFLanguageEnglish = 2 : slConnectionUILng = 1 : slSystem = 2
     End Enum
 
     Public Enum LogActionEnum
@@ -225,6 +235,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFSnapshot = 1 : SAFStatic = 1 : AsReadOnly = 1 : SAFForwardOnlyTypeSnapshot = 3 : AsForwardOnly = 3 : SAFDynamic = 4 : AsReadWrite = 4 : SAFDynasetTypeSmallDynaset = 4 : AsClientCursor = 8
         rsSQLSelect = 1 : ForwardOnly = 3 : Dynamic = 4 : rsSQLOpenDynamic = 4
         SAFServerCursor = 4 : enmObject = 4 : SAFOpenDynamic = 4 : enmRecordSet = 3 : SAFOpenForwardOnly = 3
+        Table = 4 : SAFForwardOnly = 3 : dbOpenForwardOnly = 3 : sstReportCursor = 3
     End Enum
 
     Public Enum SAFMsgBoxResult
@@ -241,6 +252,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         MsgYesNo = 4 : mbbstNoYes = 4 : MsgQuestion = 32 : mbbstError = 16 : mbbstInfo = 64
         OKCancel = 1 : Exclamation = 48 : SAF_MB_ICONINFORMATION = 64
         SAFMsgBoxOkOnly = 0 : enmMsgBoxOkOnly = 0
+        sasExclamation = 48
     End Enum
 
     Public Enum enuSAFNotifies
@@ -250,10 +262,28 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFNotify_NotifyProgress = 2 : SAFNotify_PauseProgress = 5 : SAFNotify_FinishProgress = 3
         SAFNotifyErrors = 6 : SAFClearStatus = 7 : SAFHideStatus = 8
         SAFStartOperation = 1 : enmNotifyStartIndeterminate = 1 : SAFNotifiesMsgText_Initiate = 1 : SAFStartInit = 2 : enmNotifyStopIndeterminate = 2 : SAFNotifiesMsgText_Update = 2 : SAFEndOperation = 3 : enmNotifyAlarm = 3 : SAFNotifiesMsgText_Terminate = 3
+        SAFPBSetCount = 1 : sarInit = 1 : SAFPBIncrement = 2 : sarUpdateProgress = 2 : SAFPBExit = 3 : sarTerminate = 3
     End Enum
 
     Public Enum ISAFConnectAttributeEnum
-        SAFCallBack = 1
+        SAFCallBack = 1 : SAFDeleteMode = 4
+        SAFSetLastTmpTable = 2 : sacaRegisterTable = 3
+    End Enum
+
+    Public Enum SAFTransactionType
+        SAFTransactionReadCommitted = 0 : SAFTransactionSerializable = 1
+    End Enum
+
+    Public Enum SAFFormIDEnum
+        SAF_DPInventoryB_Form = 1001
+    End Enum
+
+    Public Enum ISAFBuildFlagEnum
+        SAFBuildFullStruc = 1 : SAFBuildFullUpgrade = 2 : SAFRefreshFullContent = 4
+    End Enum
+
+    Public Enum SAFLinkedObjectAttributeEnum
+        SAFCreateUnexiting = 10 : SAFUseRefObject = 11 : SAFUseObjectFields = 0 : SAFErrorDescription = 37
     End Enum
 
     Public Enum enuAuditOperations
@@ -265,13 +295,25 @@ Namespace Mellaria.SAF.SAFTypeLibNET
     End Enum
 
     ''' <summary>The framework's constants: names of fields and objects, modules, translation.</summary>
-    Public Module SAFFieldNames
+    Public Module SAFConstants
         ''' <summary>The modules the server's attributes say are enabled.</summary>
         Public Const saSAFDoc As String = "SAFDoc"
         Public Const saSAFDocBl As String = "SAFDocBl"
         ''' <summary>Translation context and language.</summary>
         Public Const SAF_CTX_TEXT As Integer = 1
         Public Const SAF_LNG_DEFAULT As Integer = 0
+        Public Const NOTIFY_ROUTINESTART As enuSAFNotifies = enuSAFNotifies.SAFStartOperation
+        Public Const NOTIFY_ROUTINEPROGRESS As enuSAFNotifies = enuSAFNotifies.SAFStartInit
+        Public Const NOTIFY_ROUTINEEND As enuSAFNotifies = enuSAFNotifies.SAFEndOperation
+        Public Const SAFNotifyEnum_StartObject As enuSAFNotifies = enuSAFNotifies.SAFStartOperation
+        Public Const SAFNotifyEnum_Processed As enuSAFNotifies = enuSAFNotifies.SAFStartInit
+        Public Const SAFNotifyEnum_Ended As enuSAFNotifies = enuSAFNotifies.SAFEndOperation
+        Public Const SAFSQLExecuteEnum_Flush As SQLExecuteEnum = SQLExecuteEnum.SQLExecuteDefault
+        Public Const SAFDBTypeEnum_ANSI As DBTypeEnum = DBTypeEnum.DBTypeANSI
+        Public Const SAFConnectAttributeEnum_DeleteMode As ISAFConnectAttributeEnum = ISAFConnectAttributeEnum.SAFDeleteMode
+        Public Const SAFMsgBoxStyleEnum_Error As SAFMsgBoxStyle = SAFMsgBoxStyle.mbbstError
+        Public Const SAFLanguageEnum_USA As SAFLanguageEnum = SAFLanguageEnum.English
+        Public Const SAFLanguageEnum_current As SAFLanguageEnum = SAFLanguageEnum.slCurrent
         Public Const SAF_ID As String = "ID"
         Public Const SAFModuleL_DDMOVEMENT As String = "L_DDMOVEMENT"
         Public Const SAFObjBDBOOKINGORDER As String = "BDBOOKINGO"
@@ -444,5 +486,47 @@ Namespace Mellaria.SAF.SAFConst
     ''' <summary>Execution flags of the framework.</summary>
     Public Class SAFConst
         Public Const SQLExecSync As Mellaria.SAF.SAFTypeLibNET.SQLExecuteEnum = Mellaria.SAF.SAFTypeLibNET.SQLExecuteEnum.SQLExecDirect
+    End Class
+End Namespace
+
+Namespace Mellaria.SAF.SAFConstsNS
+    ' The framework's constants, as the classes that import SAFConstsNS name them.
+    Public Class SAFDataTypeConsts
+        Public Const SAFDataType_LONG As SAFTypeLibNET.SAFDataType = SAFTypeLibNET.SAFDataType.SAFLong
+        Public Const SAFDataType_SHORT As SAFTypeLibNET.SAFDataType = SAFTypeLibNET.SAFDataType.SAFInt
+        Public Const SAFDataType_DOUBLE As SAFTypeLibNET.SAFDataType = SAFTypeLibNET.SAFDataType.SAFDouble
+        Public Const SAFDataType_CURRENCY As SAFTypeLibNET.SAFDataType = SAFTypeLibNET.SAFDataType.SAFCurrency
+        Public Const SAFDataType_OBJECT As SAFTypeLibNET.SAFDataType = SAFTypeLibNET.SAFDataType.SAFObject
+    End Class
+
+    Public Class SAFFieldAttributeEnumConsts
+        Public Const SAFFieldAttribute_HIDDEN As SAFTypeLibNET.ISAFFieldAttributeEnum = SAFTypeLibNET.ISAFFieldAttributeEnum.SAFFieldHidden
+        Public Const SAFFieldAttribute_NOT_NULLABLE As SAFTypeLibNET.ISAFFieldAttributeEnum = SAFTypeLibNET.ISAFFieldAttributeEnum.SAFNotNullValue
+        Public Const SAFFieldAttribute_NOT_SEARCHABLE As SAFTypeLibNET.ISAFFieldAttributeEnum = SAFTypeLibNET.ISAFFieldAttributeEnum.FieldAttrib_NoSearch
+        Public Const SAFFieldAttribute_NOT_UPDATABLE As SAFTypeLibNET.ISAFFieldAttributeEnum = SAFTypeLibNET.ISAFFieldAttributeEnum.SAFFieldReadOnly
+        Public Const SAFFieldAttribute_STOREONLY As SAFTypeLibNET.ISAFFieldAttributeEnum = SAFTypeLibNET.ISAFFieldAttributeEnum.SAFFieldPersistStore
+    End Class
+
+    Public Class IndexTypeEnumConsts
+        Public Const IndexType_CLUSTERED As SAFTypeLibNET.IndexTypeEnum = SAFTypeLibNET.IndexTypeEnum.CLUSTERED
+        Public Const IndexType_UNIQUE As SAFTypeLibNET.IndexTypeEnum = SAFTypeLibNET.IndexTypeEnum.SAFUnique
+    End Class
+
+    Public Class LinkAttributeEnumConsts
+        Public Const LinkAttribute_UPDATECASCADE As SAFTypeLibNET.LinkAttributeEnum = SAFTypeLibNET.LinkAttributeEnum.SAFCascadeUpdate
+        Public Const LinkAttribute_UPDATECASCADEONDELETE As SAFTypeLibNET.LinkAttributeEnum = SAFTypeLibNET.LinkAttributeEnum.cascadeDelete
+        Public Const LinkAttribute_ONETOMANY As SAFTypeLibNET.LinkAttributeEnum = SAFTypeLibNET.LinkAttributeEnum.OneToMany
+    End Class
+
+    Public Class SAFObjectAttributeEnumConsts
+        Public Const SAFObjectAttribute_FDPARSING As SAFTypeLibNET.ISAFObjectAttributeEnum = 1
+        Public Const SAFObjectAttribute_FDNONULL As SAFTypeLibNET.ISAFObjectAttributeEnum = 2
+        Public Const SAFObjectAttribute_FDCREATEOBJECT As SAFTypeLibNET.ISAFObjectAttributeEnum = 4
+        Public Const SAFObjectAttribute_INDEXES As SAFTypeLibNET.ISAFObjectAttributeEnum = SAFTypeLibNET.ISAFObjectAttributeEnum.sfcTableUserDefinedINFO
+        Public Const SAFObjectAttribute_EXTRAMEMBERS As SAFTypeLibNET.ISAFObjectAttributeEnum = SAFTypeLibNET.ISAFObjectAttributeEnum.sfcTableUserDefinedGROUP_ACCESS_RIGHT
+        Public Const SAFObjectAttribute_INVALIDDETAIL As SAFTypeLibNET.ISAFObjectAttributeEnum = SAFTypeLibNET.ISAFObjectAttributeEnum.sfcLastErrorDescription
+        Public Const SAFObjectAttribute_RUNNING As SAFTypeLibNET.ISAFObjectAttributeEnum = 10
+        Public Const SAFObjectAttribute_WORKING As SAFTypeLibNET.ISAFObjectAttributeEnum = 11
+        Public Const SAFObjectAttribute_CURRENTQUERYLEVEL As SAFTypeLibNET.ISAFObjectAttributeEnum = 331
     End Class
 End Namespace

@@ -7,6 +7,25 @@ Namespace Mellaria.SAF.ServFunctions
 
     Public Module SAFServFunctions
 
+        ' The let_ forms that the business objects call on ISAFObject.
+        <Runtime.CompilerServices.Extension()> Public Sub let_Field(ByVal obj As ISAFObject, ByVal name As String, ByVal value As Object)
+            obj.Field(name) = value
+        End Sub
+
+        <Runtime.CompilerServices.Extension()> Public Sub let_Attributes(ByVal obj As ISAFObject, ByVal index As ISAFObjectAttributeEnum, ByVal value As Object)
+            obj.Attributes(index) = value
+        End Sub
+
+        ''' <summary>The property form obj.LetField(name) = value.</summary>
+        <Runtime.CompilerServices.Extension()> Public Function LetField(ByVal obj As ISAFObject) As FieldLetter
+            Return New FieldLetter(obj)
+        End Function
+
+        ''' <summary>The property form obj.LetAttributes(index) = value.</summary>
+        <Runtime.CompilerServices.Extension()> Public Function LetAttributes(ByVal obj As ISAFObject) As AttributeLetter
+            Return New AttributeLetter(obj)
+        End Function
+
         ''' <summary>The value at the path of keys under p ("" is p's own value). A key may be a
         ''' string, a number or an array of keys.</summary>
         Public Property ParamsValue(ByVal p As ISAFParams, ByVal ParamArray keys() As Object) As Object
@@ -196,6 +215,58 @@ Namespace Mellaria.SAF.ServFunctions
 
         Public Function ExistsTable(ByVal conn As ISAFConnect, ByVal name As String) As Boolean
             Return DirectCast(conn, SAFConnection).TableColumns(name).Count > 0
+        End Function
+
+        ''' <summary>The user's table filter: the comma list of the table's IDs the user may see (user
+        ''' option TableFilter/TABLE), "" when the user sees all.</summary>
+        Public Function GetTableFilter(ByVal conn As ISAFConnect, ByVal table As String, Optional ByVal flag1 As Boolean = False, Optional ByVal prefix As String = "", Optional ByVal flag2 As Boolean = False, Optional ByRef withEmpty As Boolean = False) As String
+            Return CStr(If(conn.GetUserOption(conn.UserID, "TableFilter", table, ""), ""))
+        End Function
+
+        ''' <summary>The date of the latest balance snapshot in the table on or before the date, else
+        ''' the zero date (#12/30/1899#).</summary>
+        Public Function GetBalanceDate(ByVal conn As ISAFConnect, ByVal toDate As Object, ByVal table As String) As Date
+            Dim d = DirectCast(conn, SAFConnection).Scalar("SELECT MAX(DocDate) FROM " & table & " WHERE DocDate <= @p0", CDate(toDate))
+            Return If(d Is Nothing, #12/30/1899#, CDate(d))
+        End Function
+
+        ''' <summary>Sets the current-currency columns of the table's rows that meet the filter: each
+        ''' column X that has XBase and XRef beside it takes XRef when params' CurrencyMode starts with
+        ''' R, else XBase.</summary>
+        Public Function SwitchCurFields(ByVal conn As ISAFConnect, ByVal table As String, ByVal params As ISAFParams, ByVal filter As String) As Boolean
+            Dim c = DirectCast(conn, SAFConnection)
+            Dim toRef = CStr(If(If(params Is Nothing, Nothing, ParamsValue(params, "CurrencyMode")), "")).StartsWith("R", StringComparison.OrdinalIgnoreCase)
+            Dim cols = c.TableColumns(table)
+            Dim sets = cols.Keys.Where(Function(x) cols.ContainsKey(x & "Base") AndAlso cols.ContainsKey(x & "Ref")).Select(Function(x) x & " = " & x & If(toRef, "Ref", "Base")).ToList()
+            If sets.Count > 0 Then c.Exec("UPDATE " & table & " SET " & String.Join(", ", sets) & " WHERE " & SAFConnection.MapSql(filter))
+            Return True
+        End Function
+
+        ''' <summary>Fills the object's code fields (XCODES) with the codes of the records whose IDs its
+        ''' ID fields (…XIDS) list, then saves it. The table is the ID field's name (GRARTICLEIDS →
+        ''' GRArticle), else GRCompanyCat for a …CAT list, DRStore for a …STORE list and GRCompany for
+        ''' the others; a category's code is its Category.</summary>
+        Public Function FillCodes(ByVal obj As ISAFObject) As Boolean
+            If obj Is Nothing OrElse obj.EOF Then Return False
+            Dim conn = DirectCast(obj.SAFConnect, SAFConnection)
+            Dim columns = obj.Fields.Cast(Of SAFField)().Where(Function(f) f.IsColumn).Select(Function(f) f.Name.ToUpperInvariant()).ToList()
+            For Each codes In columns.Where(Function(n) n.EndsWith("CODES"))
+                Dim stem = codes.Substring(0, codes.Length - 5)
+                Dim ids = columns.Where(Function(n) n.EndsWith(stem & "IDS")).OrderBy(Function(n) If(n = stem & "IDS", 0, n.Length)).FirstOrDefault()
+                If ids Is Nothing Then Continue For
+                Dim table = ids.Substring(0, ids.Length - 3)
+                If conn.TableColumns(table).Count = 0 Then table = If(table.EndsWith("CAT"), "GRCompanyCat", If(table.Contains("STORE"), "DRStore", "GRCompany"))
+                Dim codeColumn = If(conn.TableColumns(table).ContainsKey("Code"), "Code", "Category")
+                Dim list As New List(Of String)
+                For Each part In CStr(If(obj.Field(ids), "")).Split(","c)
+                    Dim id As Long
+                    If Not Long.TryParse(part.Trim(), id) Then Continue For
+                    Dim code = If(conn.TableColumns(table).Count = 0, Nothing, conn.Scalar("SELECT " & codeColumn & " FROM " & table & " WHERE ID = @p0", id))
+                    If code IsNot Nothing Then list.Add(CStr(code))
+                Next
+                obj.Field(codes) = String.Join(",", list)
+            Next
+            Return obj.Update()
         End Function
 
         Public Function Round(ByVal value As Object, Optional ByVal digits As Integer = 0) As Decimal

@@ -134,7 +134,9 @@ Namespace Mellaria.SAF.ServFunctions
 
         ''' <summary>A date as a SQL literal.</summary>
         Public Function SQLDate(ByVal value As Object, Optional ByVal withTime As Boolean = False, Optional ByVal flag As Boolean = False) As String
-            Return "'" & SAFConnection.FormatDate(CDate(value)) & "'"
+            ' A number is an OLE date (0 is 1899-12-30).
+            Dim d = If(TypeOf value Is Date OrElse TypeOf value Is String, CDate(value), Date.FromOADate(CDbl(If(value, 0))))
+            Return "'" & SAFConnection.FormatDate(d) & "'"
         End Function
 
         ''' <summary>A number as a SQL literal.</summary>

@@ -66,7 +66,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
 22:
             ElseIf .Field("EndDate") < #1/1/1900# Then
 23:
-                oCallBack.MsgBox(, mSAFConnect.Parent.Translate("BeginDate") & " " & mSAFConnect.Parent.Translate("Err_MustHaveaValue"))
+                oCallBack.MsgBox(, mSAFConnect.Parent.Translate("EndDate") & " " & mSAFConnect.Parent.Translate("Err_MustHaveaValue"))
 24:
                 vOK = True
 25:
@@ -222,7 +222,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
 94:
             End If
 95:
-            If vQFilterAmend <> "" Then
+            If vBeginDate <> #12/30/1899# Then
                 ' saldo documenti rettifiche
 96:
                 mSAFConnect.ExecuteSQL( _
@@ -821,7 +821,7 @@ LCancel:
             mSAFConnect.ExecuteSQL( _
                 "UPDATE R" & _
                 vbCrLf & "SET Cost=R.Cost+T.Amount, CostRef=R.CostRef+T.AmountRef" & _
-                vbCrLf & vbTab & ", Amount=case when T.DocType=N'SDConsignmD' then R.Amount else R.Amount+T.Amount end, AmountBase=case when T.DocType=N'SDConsignmD' then R.AmountBase else R.Amount+T.Amount end, AmountRef=case when T.DocType=N'SDConsignmD' then R.AmountRef else R.AmountRef+T.AmountRef end" & _
+                vbCrLf & vbTab & ", Amount=case when T.DocType=N'SDConsignmD' then R.Amount else R.Amount+T.Amount end, AmountBase=case when T.DocType=N'SDConsignmD' then R.AmountBase else R.AmountBase+T.Amount end, AmountRef=case when T.DocType=N'SDConsignmD' then R.AmountRef else R.AmountRef+T.AmountRef end" & _
                 vbCrLf & "from DDStoreDRow R, " & vCostTable2 & " T" & _
                 vbCrLf & "WHERE R.ID=T.RowID", SQLExecuteEnum.SQLLocalConnection)
 125:
@@ -853,7 +853,7 @@ LCancel:
 133:
             mSAFConnect.ExecuteSQL("INSERT INTO " & vCostTable & " (ID, Cost, CostRef)" & _
                 vbCrLf & "SELECT R.IDDoc, SUM(R.Cost), SUM(R.CostRef)" & _
-                vbCrLf & "FROM DDStoreDRow R INNER JOIN " & vCostTable2 & " T ON T.ID=R.IDDoc" & _
+                vbCrLf & "FROM DDStoreDRow R INNER JOIN (select distinct ID, DocType from " & vCostTable2 & ") T ON T.ID=R.IDDoc" & _
                 vbCrLf & "WHERE T.DocType<>'SDConsignmD' AND R.CompletionType<>'D'" & _
                 vbCrLf & vbTab & "AND (R.IDFirst IS NULL OR EXISTS (SELECT * FROM DDStoreDRow X WHERE X.ID=R.IDFirst AND X.IDDoc=R.IDDoc AND X.CompletionType=N'D'))" & _
                 vbCrLf & "GROUP BY R.IDDoc", SQLExecuteEnum.SQLLocalConnection)

@@ -87,7 +87,9 @@ Namespace Mellaria.SAF.SAFTypeLibNET
                 Next
                 If m.Groups(4).Success Then conds.Add("(" & m.Groups(4).Value & ")")
                 If table IsNot Nothing Then
-                    s = "UPDATE " & table & " AS " & target & " SET " & m.Groups(2).Value &
+                    ' SET a.Col=… → SET Col=… (SQLite names the assigned column bare)
+                    Dim assignments = Regex.Replace(m.Groups(2).Value, "(^|,)(\s*)" & target & "\.(\w+\s*=)", "$1$2$3", RegexOptions.IgnoreCase)
+                    s = "UPDATE " & table & " AS " & target & " SET " & assignments &
                         If(others.Count > 0, " FROM " & String.Join(", ", others), "") &
                         If(conds.Count > 0, " WHERE " & String.Join(" AND ", conds), "")
                 End If

@@ -233,13 +233,13 @@ Namespace Mellaria.SAF.ServFunctions
         End Function
 
         ''' <summary>Sets the current-currency columns of the table's rows that meet the filter: each
-        ''' column X that has XBase and XRef beside it takes XRef when params' CurrencyMode starts with
-        ''' R, else XBase.</summary>
+        ''' column X that has XRef beside it takes XRef when params' CurrencyMode starts with R, else
+        ''' XBase where there is one (without XBase, X holds the base value as computed).</summary>
         Public Function SwitchCurFields(ByVal conn As ISAFConnect, ByVal table As String, ByVal params As ISAFParams, ByVal filter As String) As Boolean
             Dim c = DirectCast(conn, SAFConnection)
             Dim toRef = CStr(If(If(params Is Nothing, Nothing, ParamsValue(params, "CurrencyMode")), "")).StartsWith("R", StringComparison.OrdinalIgnoreCase)
             Dim cols = c.TableColumns(table)
-            Dim sets = cols.Keys.Where(Function(x) cols.ContainsKey(x & "Base") AndAlso cols.ContainsKey(x & "Ref")).Select(Function(x) x & " = " & x & If(toRef, "Ref", "Base")).ToList()
+            Dim sets = cols.Keys.Where(Function(x) cols.ContainsKey(x & "Ref") AndAlso (toRef OrElse cols.ContainsKey(x & "Base"))).Select(Function(x) x & " = " & x & If(toRef, "Ref", "Base")).ToList()
             If sets.Count > 0 Then c.Exec("UPDATE " & table & " SET " & String.Join(", ", sets) & " WHERE " & SAFConnection.MapSql(filter))
             Return True
         End Function

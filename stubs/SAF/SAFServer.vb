@@ -146,7 +146,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
     ''' <summary>The callback of a console session: messages are printed, dialogs answer OK with
     ''' each entry's answer (given when the callback is made), else its default, else the first of its
-    ''' choices. Log keeps what was printed.</summary>
+    ''' choices; a progress is cancelled when the answers hold Cancel. Log keeps what was printed.</summary>
     Public Class ConsoleCallback
         Implements ISAFCallback
         Public ReadOnly Log As New List(Of String)
@@ -176,7 +176,8 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
         Public Function Notify(Optional ByVal callerID As Integer = 0, Optional ByVal eNotify As enuSAFNotifies = 0, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Boolean Implements ISAFCallback.Notify
             Print("[Notify " & eNotify.ToString() & "] " & sMessage & If(vParam Is Nothing, "", " " & CStr(vParam)))
-            Return True
+            ' The user presses Cancel on the progress when the answers hold Cancel.
+            Return mAnswers Is Nothing OrElse Not mAnswers.Exists("Cancel")
         End Function
 
         Public Function InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.MsgBoxOKCancel, Optional ByVal Title As String = "") As Boolean Implements ISAFCallback.InputBox

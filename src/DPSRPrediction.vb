@@ -188,8 +188,7 @@ Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject
 21:                     StoreField = StoreField & " AND R.IDGRArticle IN (" & IDList(.Field("GRArticleIDs")) & ")"
 22:                 End If
 23:                 If Trim(.Field("GRArticleCatIDs")) <> "" Then
-24:                     PrevTableNames = PrevTableNames & ", GRArticleCatRel"
-25:                     StoreField = StoreField & " AND R.IDGRArticle=GRArticleCatRel.IDGRArticle AND GRArticleCatRel.IDGRArticleCat IN (" & IDList(.Field("GRArticleCatIDs")) & ")"
+24:                     StoreField = StoreField & " AND EXISTS (SELECT * FROM GRArticleCatRel X WHERE X.IDGRArticle=R.IDGRArticle AND X.IDGRArticleCat IN (" & IDList(.Field("GRArticleCatIDs")) & "))"
 26:                 End If
 27:                 If Trim(.Field("GRArticleCtgr")) <> "" Then
 28:                     PrevTableNames = PrevTableNames & If(InStr(1, PrevTableNames, ", GRArticleCatRel", vbTextCompare) = 0, ", GRArticleCatRel", "") & _
@@ -203,10 +202,7 @@ Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject
 33:                     StoreField = StoreField & " AND GRArticle.ID=R.IDGRArticle AND GRArticle.IDGRCompany IN (" & IDList(.Field("ArtCompanyIDs")) & ")"
 34:                 End If
 35:                 If Trim(.Field("ArtCompanyCatIDs")) <> "" Then
-36:                     PrevTableNames = PrevTableNames & If(InStr(1, PrevTableNames, ", GRArticle", vbTextCompare) = 0, ", GRArticle", "") & _
-                            ", GRCompanyCatRel"
-37:                     StoreField = StoreField & If(InStr(1, StoreField, " AND GRArticle.ID=R.IDGRArticle", vbTextCompare) = 0, " AND GRArticle.ID=R.IDGRArticle", "") & _
-                            " AND GRArticle.IDGRCompany=GRCompanyCatRel.IDGRCompany AND GRCompanyCatRel.IDGRCompanyCat IN (" & IDList(.Field("ArtCompanyCatIDs")) & ")"
+36:                     StoreField = StoreField & " AND EXISTS (SELECT * FROM GRArticle X INNER JOIN GRCompanyCatRel Y ON X.IDGRCompany=Y.IDGRCompany WHERE X.ID=R.IDGRArticle AND Y.IDGRCompanyCat IN (" & IDList(.Field("ArtCompanyCatIDs")) & "))"
 38:                 End If
 39:                 If Trim(.Field("ArtCompanyCtgr")) <> "" Then
 40:                     PrevTableNames = PrevTableNames & If(InStr(1, PrevTableNames, ", GRArticle", vbTextCompare) = 0, ", GRArticle", "") & _
@@ -220,8 +216,7 @@ Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject
 44:                     StoreField = StoreField & " AND S.ID IN (" & IDList(.Field("DRStoreIDs")) & ")"
 45:                 End If
 46:                 If Trim(.Field("DRStoreCatIDs")) <> "" Then
-47:                     PrevTableNames = PrevTableNames & ", DRStoreCatRel"
-48:                     StoreField = StoreField & " AND S.ID=DRStoreCatRel.IDDRStore AND DRStoreCatRel.IDDRStoreCat IN (" & IDList(.Field("DRStoreCatIDs")) & ")"
+47:                     StoreField = StoreField & " AND EXISTS (SELECT * FROM DRStoreCatRel X WHERE X.IDDRStore=S.ID AND X.IDDRStoreCat IN (" & IDList(.Field("DRStoreCatIDs")) & "))"
 49:                 End If
 50:                 If Trim(.Field("DRStoreCtgr")) <> "" Then
 51:                     PrevTableNames = PrevTableNames & If(InStr(1, PrevTableNames, ", DRStoreCatRel", vbTextCompare) = 0, ", DRStoreCatRel", "") & _

@@ -38,7 +38,9 @@ Public Class StockForecastTests
     <Fact>
     Public Sub FiltersNarrowTheRowsAndStoresSplitThem()
         Using db As New TestDb
-            Dim forecast = Prediction(db, "GRArticleCtgr=Iron", "CountStores=1")
+            ' BOLT is in both listed categories and still counts once.
+            Dim forecast = Prediction(db, "GRArticleCatIDs=5,6", "CountStores=1")
+            db.Sql("INSERT INTO GRArticleCatRel (IDGRArticle, IDGRArticleCat) VALUES (2, 6)")
             db.Run("DPSRPrediction", "exec", "MakeReport", "ID=" & forecast)
             Assert.Equal("2/2 0+5-0 p0-0 r0 =5", Rows(db, forecast))
             ' No period: everything is movement; without CountOrders no order counts.

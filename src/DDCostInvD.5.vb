@@ -332,6 +332,49 @@ Partial Public Class DDCostInvD
             CallBack.Notify(1001, enuSAFNotifies.SAFNotifiesMsgText_Update, "", Nothing)
         End If
 
+        SpreadDifferences(idSAFUser, wDate, wID, wWhere3, l, wTT, wTT2, CallBack)
+        rsObj2 = Nothing
+
+        mSAFConnect.ExecuteSQL("UPDATE L_DDCostInvD SET DocType=N'FD' WHERE IDRef=" & idSAFUser, SQLExecuteEnum.SQLExecuteRunOnLocalServer)
+
+        rsObj.Execute("AfterUpdate", pParams, 0)
+        SAFServFunctions.ParamsValue(pParams, "ReturnID") = idSAFUser
+
+        If Not CallBack Is Nothing Then
+            CallBack.Notify(1001, enuSAFNotifies.SAFNotifiesMsgText_Update, "", Nothing)
+        End If
+        wFlag = True
+' The success path also falls through here. Temp tables are always dropped, and wFlag decides
+' whether the error message is shown.
+err_:
+        On Error Resume Next
+        If Trim(wTT) <> "" Then
+            mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & wTT & "', N'U') IS NOT NULL DROP TABLE " & wTT, SQLExecuteEnum.SQLExecuteRunOnLocalServer)
+        End If
+        If Trim(wTT) <> "" Then
+            mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & wTT2 & "', N'U') IS NOT NULL DROP TABLE " & wTT2, SQLExecuteEnum.SQLExecuteRunOnLocalServer)
+        End If
+        rsObj = Nothing
+
+        If Not CallBack Is Nothing Then
+            CallBack.Notify(1001, enuSAFNotifies.SAFNotifiesMsgText_Update, "", Nothing)
+            If Not wFlag Then
+                CallBack.MsgBox(1001, mSAFConnect.Parent.Translate("Err_CreateDoc", SAFLanguageEnum.SAFLanguageDB, SAFLanguageEnum.SAFLanguageEXE), 0, "", "", 0)
+            End If
+            CallBack.Notify(1001, enuSAFNotifies.SAFNotifiesMsgText_Terminate, "", Nothing)
+        End If
+
+#End If
+    End Function
+
+#If SAFTRIAL <> 1 Then
+    ''' <summary>Spreads the differences in wTT (per article, or per article and store when l) over
+    ''' the period's issues that wID and wWhere3 pick, as rows of the cost inventory document
+    ''' idSAFUser dated wDate; zero rows are then deleted. wTT2 holds the issues meanwhile.</summary>
+    Private Sub SpreadDifferences(ByVal idSAFUser As Integer, ByVal wDate As Date, ByVal wID As String, ByVal wWhere3 As String, ByVal l As Boolean, ByVal wTT As String, ByVal wTT2 As String, ByVal CallBack As ISAFCallback)
+        Dim i As Integer
+        Dim rsObj3 As ISAFObject
+
         ' The allocation basis is the period's issues: non-negative quantity, a sender but no
         ' receiver, and DealState other than 'P'. They are summed per article, store and every
         ' analytic dimension, so each correction row keeps the dimensions of the issues it
@@ -412,7 +455,6 @@ Partial Public Class DDCostInvD
             Loop
         End With
         rsObj3 = Nothing
-        rsObj2 = Nothing
 
         If Not CallBack Is Nothing Then
             CallBack.Notify(1001, enuSAFNotifies.SAFNotifiesMsgText_Update, "", Nothing)
@@ -428,38 +470,8 @@ Partial Public Class DDCostInvD
         If Not CallBack Is Nothing Then
             CallBack.Notify(1001, enuSAFNotifies.SAFNotifiesMsgText_Update, "", Nothing)
         End If
-
-        mSAFConnect.ExecuteSQL("UPDATE L_DDCostInvD SET DocType=N'FD' WHERE IDRef=" & idSAFUser, SQLExecuteEnum.SQLExecuteRunOnLocalServer)
-
-        rsObj.Execute("AfterUpdate", pParams, 0)
-        SAFServFunctions.ParamsValue(pParams, "ReturnID") = idSAFUser
-
-        If Not CallBack Is Nothing Then
-            CallBack.Notify(1001, enuSAFNotifies.SAFNotifiesMsgText_Update, "", Nothing)
-        End If
-        wFlag = True
-' The success path also falls through here. Temp tables are always dropped, and wFlag decides
-' whether the error message is shown.
-err_:
-        On Error Resume Next
-        If Trim(wTT) <> "" Then
-            mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & wTT & "', N'U') IS NOT NULL DROP TABLE " & wTT, SQLExecuteEnum.SQLExecuteRunOnLocalServer)
-        End If
-        If Trim(wTT) <> "" Then
-            mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & wTT2 & "', N'U') IS NOT NULL DROP TABLE " & wTT2, SQLExecuteEnum.SQLExecuteRunOnLocalServer)
-        End If
-        rsObj = Nothing
-
-        If Not CallBack Is Nothing Then
-            CallBack.Notify(1001, enuSAFNotifies.SAFNotifiesMsgText_Update, "", Nothing)
-            If Not wFlag Then
-                CallBack.MsgBox(1001, mSAFConnect.Parent.Translate("Err_CreateDoc", SAFLanguageEnum.SAFLanguageDB, SAFLanguageEnum.SAFLanguageEXE), 0, "", "", 0)
-            End If
-            CallBack.Notify(1001, enuSAFNotifies.SAFNotifiesMsgText_Terminate, "", Nothing)
-        End If
-
+    End Sub
 #End If
-    End Function
 
     ''' <summary>
     ''' Turns a comma-separated ID list into a normalized list for IN clauses. Empty items are

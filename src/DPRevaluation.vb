@@ -459,7 +459,7 @@ LCancel:
     End Function
 
     Function CorrectDocuments(ByRef pParams As ISAFParams)
-        Dim CostByStore As Boolean : Dim LinkID As Integer : Dim vDateBegin As Date : Dim vDateEnd As Date : Dim vNegativeConsignment As Boolean
+        Dim CostByStore As Boolean : Dim LinkID As Integer : Dim vDateBegin As Date = #12/30/1899# : Dim vDateEnd As Date = #12/30/1899# : Dim vNegativeConsignment As Boolean
         Dim vFilterUser As Integer : Dim vOK As Boolean
         Dim vErrorDescription As String = "" : Dim DocDate As Date : Dim IDDoc As Integer
         Dim oRS As ISAFObject : Dim oCallBack As ISAFCallback = Nothing

@@ -205,7 +205,7 @@ Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject
 36:                     StoreField = StoreField & " AND EXISTS (SELECT * FROM GRArticle X INNER JOIN GRCompanyCatRel Y ON X.IDGRCompany=Y.IDGRCompany WHERE X.ID=R.IDGRArticle AND Y.IDGRCompanyCat IN (" & IDList(.Field("ArtCompanyCatIDs")) & "))"
 38:                 End If
 39:                 If Trim(.Field("ArtCompanyCtgr")) <> "" Then
-40:                     PrevTableNames = PrevTableNames & If(InStr(1, PrevTableNames, ", GRArticle", vbTextCompare) = 0, ", GRArticle", "") & _
+40:                     PrevTableNames = PrevTableNames & If(InStr(1, PrevTableNames & ",", ", GRArticle,", vbTextCompare) = 0, ", GRArticle", "") & _
                             If(InStr(1, PrevTableNames, ", GRCompanyCatRel", vbTextCompare) = 0, ", GRCompanyCatRel", "") & _
                             ", GRCompanyCat"
 41:                     StoreField = StoreField & If(InStr(1, StoreField, " AND GRArticle.ID=R.IDGRArticle", vbTextCompare) = 0, " AND GRArticle.ID=R.IDGRArticle", "") & _

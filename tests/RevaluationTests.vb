@@ -101,7 +101,7 @@ Public Class RevaluationTests
     End Sub
 
     <Fact>
-    Public Sub SwitchBaseRefFieldsShowsTheRefCostsAndCorrectDocumentsThenRefuses()
+    Public Sub SwitchBaseRefFieldsShowsTheRefCostsAndCorrectDocumentsRefusesThemOrAMissingReport()
         Using db As New TestDb
             Dim report = Revaluation(db, "CurrencyMode=R")
             db.Run("DPRevaluation", "exec", "MakeReport", "ID=" & report)
@@ -110,6 +110,9 @@ Public Class RevaluationTests
             Assert.Equal(30D, db.Number("SELECT Cost FROM DPRevaluationRow"))
             Assert.Contains("[MsgBox] Err_CurrencyMode", db.Run("DPRevaluation", "exec", "CorrectDocuments", "ID=" & report))
             Assert.Equal(50D, db.Number("SELECT Cost FROM DDStoreDRow WHERE IDDoc=3"))
+            Dim missing = db.Run("DPRevaluation", "exec", "CorrectDocuments", "ID=99")
+            Assert.Contains("[MsgBox] Err_CreateDoc", missing)
+            Assert.DoesNotContain("Replace OutCost", missing)
         End Using
     End Sub
 

@@ -47,6 +47,13 @@ Public Class StockForecastTests
             Dim store = db.Add("DPSRPrediction", "DRStoreIDs=1", "CountStores=1")
             db.Run("DPSRPrediction", "exec", "MakeReport", "ID=" & store)
             Assert.Equal("1/1 0+10-3 p0-2 r1 =4", Rows(db, store))
+            ' An article category name with a company category name: BOLT is Iron and from a LOCAL company.
+            db.Sql("INSERT INTO GRCompanyCat (ID, Category) VALUES (7, 'LOCAL')")
+            db.Sql("INSERT INTO GRCompanyCatRel (IDGRCompany, IDGRCompanyCat) VALUES (3, 7)")
+            db.Sql("UPDATE GRArticle SET IDGRCompany=3")
+            Dim named = db.Add("DPSRPrediction", "DocBegDate=2026-02-01", "DocEndDate=2026-02-28", "GRArticleCtgr=Iron", "ArtCompanyCtgr=LOCAL")
+            db.Run("DPSRPrediction", "exec", "MakeReport", "ID=" & named)
+            Assert.Equal("2/- 0+5-0 p0-0 r0 =5", Rows(db, named))
         End Using
     End Sub
 

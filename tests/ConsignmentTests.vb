@@ -52,6 +52,7 @@ Public Class ConsignmentTests
             db.SetOption("SDConsignmD", "CreateSDInvoice", 1)
             Assert.Contains("deleted", db.Run("SDConsignmD", "delete", CStr(doc)))
             Assert.Equal(0D, db.Number("SELECT COUNT(*) FROM GDocument WHERE ID IN (@p0, 90)", doc))
+            Assert.Equal(0D, db.Number("SELECT COUNT(*) FROM DDStoreDRow WHERE ID=1") + db.Number("SELECT COUNT(*) FROM DRStockReserveRel WHERE IDDDStoreDRow=1"))
             Assert.Equal("|", db.Text("SELECT DocState || '|' || (SELECT DocState FROM SDOrderRow) FROM GDocument WHERE ID=60"))
         End Using
     End Sub

@@ -17,12 +17,16 @@ Public Class CostInventoryTests
     End Function
 
     <Fact>
-    Public Sub AddSavesTheHeaderAndACertifiedDocumentCannotBeDeleted()
+    Public Sub AddSavesTheHeaderAndOnlyAnUncertifiedDocumentIsDeletedWithItsRows()
         Using db As New TestDb
             Dim doc = Document(db)
             Assert.NotEqual("", db.Text("SELECT DocGUID FROM GDocument WHERE ID=@p0", doc))
+            db.Add("DDStoreDRow", "IDGDocument=" & doc, "IDGRArticle=1", "IDReceiverStore=1", "Quantity=0", "BaseQuantity=0", "Cost=5", "ArticleType=G")
             db.Sql("UPDATE GDocument SET IsCertified=1 WHERE ID=@p0", doc)
             Assert.Contains("error: Err_DeleteCertifiedDoc", db.Run("DDCostInvD", "delete", CStr(doc)))
+            db.Sql("UPDATE GDocument SET IsCertified=0 WHERE ID=@p0", doc)
+            Assert.Contains("deleted", db.Run("DDCostInvD", "delete", CStr(doc)))
+            Assert.Equal(0D, db.Number("SELECT COUNT(*) FROM DDStoreDRow WHERE IDGDocument=@p0", doc))
         End Using
     End Sub
 

@@ -53,6 +53,7 @@ Public Class ExpenseTests
             db.SeedStock(3, 1, 6)
             Assert.Contains("deleted", db.Run("SDExpenseD", "delete", CStr(doc)))
             Assert.Equal(0D, db.Number("SELECT COUNT(*) FROM GDocument"))
+            Assert.Equal(0D, db.Number("SELECT COUNT(*) FROM DDStoreDRow WHERE IDGDocument=@p0", doc))
         End Using
     End Sub
 

@@ -17,6 +17,7 @@ Public Class GoodsReceiptTests
             Dim doc = Receipt(db)
             Assert.Equal("PDReceiptD|PDReceiptD", db.Text("SELECT DocName || '|' || RefType FROM GDocument WHERE ID=@p0", doc))
             Assert.NotEqual("", db.Text("SELECT DocGUID FROM GDocument WHERE ID=@p0", doc))
+            Assert.Equal(" ", db.Text("SELECT CompanyName FROM GDocument WHERE ID=@p0", doc))
             Assert.Contains("error: Err_PartnerIDNeeded", db.Run("PDReceiptD", "add", "DocDate=2026-03-01"))
             Assert.Contains("error: Err_TaxAmountWithoutTaxID", db.Run("PDReceiptD", "add", "DocDate=2026-03-01", "IDPartner=1", "TaxAmount=5"))
             db.Sql("UPDATE GDocument SET IsCertified=1 WHERE ID=@p0", doc)

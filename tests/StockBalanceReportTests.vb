@@ -27,11 +27,14 @@ Public Class StockBalanceReportTests
     End Sub
 
     <Fact>
-    Public Sub MakeReportGivesTheBalanceAtTheEndDateAndReplacesItsRows()
+    Public Sub MakeReportGivesTheBalanceAndPriceAtTheEndDateAndReplacesItsRows()
         Using db As New TestDb
-            Dim report = MakeSettings(db, "Documents=1", "PreReservedD=1")
+            Dim report = MakeSettings(db, "Documents=1", "PreReservedD=1", "IDGRPriceList=1")
+            ' BOLT's price is open-ended (the zero date); NAIL's ended before the report's date.
+            db.Sql("INSERT INTO GRPriceListRel (IDGRPriceList, IDGRArticle, Price, BeginDate, EndDate) VALUES (1, 2, 1.25, '2026-01-01', '1899-12-30'), (1, 1, 9, '2026-01-01', '2026-01-10')")
             Assert.Contains("ReturnID=" & report, db.Run("DPInventoryB", "exec", "MakeReport", "ID=" & report))
             Assert.Equal("1:6/0 2:3/-1", Balance(db, report))
+            Assert.Equal("-|1.25", db.Text("SELECT group_concat(IFNULL(Price, '-'), '|') FROM (SELECT Price FROM DPInventoryBRow WHERE IDDPInventoryB=@p0 ORDER BY IDGRArticle)", report))
             db.Run("DPInventoryB", "exec", "MakeReport", "ID=" & report)
             Assert.Equal(2D, db.Number("SELECT COUNT(*) FROM DPInventoryBRow"))
             Assert.Equal(0D, db.Number("SELECT COUNT(*) FROM sqlite_master WHERE name LIKE 'tmpInvB%'"))

@@ -56,11 +56,14 @@ Public Class StockMovementReportTests
     End Sub
 
     <Fact>
-    Public Sub LotsAndABadIDListIsRefusedBeforeAnythingIsDeleted()
+    Public Sub LotsGiveTheirOwnFiguresAndABadIDListIsRefusedBeforeAnythingIsDeleted()
         Using db As New TestDb
-            Dim report = February(db, "IsSeriesRequired=1")
-            db.Run("DPAMovement", "exec", "MakeReport", "ID=" & report)
+            Dim report = February(db, "IsSeriesRequired=1", "SeriesIDs=1")
+            Assert.DoesNotContain("Mes_ReportError", db.Run("DPAMovement", "exec", "MakeReport", "ID=" & report))
             Assert.Equal("L1", db.Text("SELECT R.SerialNo FROM DPAMovementSeries S INNER JOIN DRStockReserve R ON R.ID=S.IDDRStockReserve"))
+            ' The row gives the lot's quantities (the receipt of 3 is not in L1) and no amounts.
+            Assert.Equal("1:10+0-4=6", Flows(db))
+            Assert.Equal(0D, db.Number("SELECT IBalance + OutAmount FROM DPAMovementRow"))
             db.Run("DPAMovement", "edit", CStr(report), "GRArticleIDs=1,x")
             Assert.Contains("[MsgBox] Mes_ReportError", db.Run("DPAMovement", "exec", "MakeReport", "ID=" & report))
             Assert.Equal(1D, db.Number("SELECT COUNT(*) FROM DPAMovementRow"))

@@ -78,8 +78,8 @@ Public Class StockMovementTests
             db.Sql("INSERT INTO DRStore (ID, Code) VALUES (1, 'MAIN'), (2, 'SHOP')")
             Dim doc = db.Add("DDMovement", "DocDate=2026-03-01", "UsePackage=Y")
             db.Add("DDStoreDRow", "IDGDocument=" & doc, "IDGRArticle=2", "IDSenderStore=1", "IDReceiverStore=2", "Quantity=12", "BaseQuantity=12", "ArticleType=G", "OrderRowID=1")
-            db.Sql("INSERT INTO GDocument (ID, DocName, DocState) VALUES (50, 'DDOrder', ''), (51, 'DDOrder', '')")
-            db.Sql("INSERT INTO GDocRel (IDPrevDoc, IDNextDoc) VALUES (50, @p0), (51, @p0)", doc)
+            db.Sql("INSERT INTO GDocument (ID, DocName, DocState) VALUES (50, 'DDOrder', ''), (51, 'DDOrder', ''), (52, 'SDOrder', '')")
+            db.Sql("INSERT INTO GDocRel (IDPrevDoc, IDNextDoc) VALUES (50, @p0), (51, @p0), (52, @p0)", doc)
             db.Sql("INSERT INTO PDOrderRow (ID, IDDoc, BaseQuantity) VALUES (1, 50, 12), (2, 51, 4)")
 
             db.Run("DDMovement", "exec", "AfterUpdate", "ID=" & doc)
@@ -90,6 +90,7 @@ Public Class StockMovementTests
             Assert.Equal(12D, db.Number("SELECT Amount FROM DDStoreDRow WHERE IDGRArticle=1"))
             Assert.Equal("F", db.Text("SELECT DocState FROM DDOrder WHERE ID=50"))
             Assert.Equal("", db.Text("SELECT DocState FROM DDOrder WHERE ID=51"))
+            Assert.Equal("", db.Text("SELECT DocState FROM GDocument WHERE ID=52"))
         End Using
     End Sub
 
@@ -135,11 +136,16 @@ Public Class StockMovementTests
         Using db As New TestDb
             db.SeedArticlesAndStores()
             Dim doc = Movement(db)
-            db.Add("DRStockReserve", "SerialNo=L1", "Quantity=5", "IDDDStoreDRow=1", "IDDRStore=2", "IDGRArticle=1")
+            Dim lot = db.Add("DRStockReserve", "SerialNo=L1", "Quantity=5", "IDDDStoreDRow=1", "IDDRStore=2", "IDGRArticle=1")
 
             db.Sql("UPDATE GDocument SET IsCertified=1 WHERE ID=@p0", doc)
             Assert.Contains("error: Err_DeleteCertifiedDoc", db.Run("DDMovement", "delete", CStr(doc)))
             db.Sql("UPDATE GDocument SET IsCertified=0 WHERE ID=@p0", doc)
+
+            ' Another document's row uses lot L1: the row refuses, and with it the document.
+            db.Sql("INSERT INTO DRStockReserveRel (IDDRStockReserve, IDDDStoreDRow, Quantity) VALUES (@p0, 777, 1)", lot)
+            Assert.Contains("error: Err_DeleteSeries", db.Run("DDMovement", "delete", CStr(doc)))
+            db.Sql("DELETE FROM DRStockReserveRel WHERE IDDDStoreDRow=777")
 
             ' SHOP has already issued 4 of the 5 NAIL this document brought in.
             db.SetOption("SDConsignmD", "CheckStockReserve", 1)

@@ -66,6 +66,8 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             s = Regex.Replace(s, "(?<![\w'])N'", "'")
             s = Regex.Replace(s, "^\s*TRUNCATE\s+TABLE\s+", "DELETE FROM ", RegexOptions.IgnoreCase)
             s = Regex.Replace(s, "^\s*IF\s+OBJECT_ID\s*\([^)]*\)\s+IS\s+NOT\s+NULL\s+DROP\s+TABLE\s+", "DROP TABLE IF EXISTS ", RegexOptions.IgnoreCase)
+            ' SQL Server casts a date to int as its day number from 1900-01-01.
+            s = Regex.Replace(s, "\bCAST\s*\(\s*([\w.]+)\s+AS\s+INT\s*\)", "CASE WHEN $1 GLOB '[0-9][0-9][0-9][0-9]-[0-9][0-9]-[0-9][0-9]*' THEN CAST(ROUND(JULIANDAY($1) - JULIANDAY('1900-01-01')) AS INTEGER) ELSE CAST($1 AS INTEGER) END", RegexOptions.IgnoreCase)
             ' SQL Server's exact numbers divide as decimals: in SQLite they are REAL.
             If Regex.IsMatch(s, "^\s*CREATE\s+TABLE", RegexOptions.IgnoreCase) Then s = Regex.Replace(s, "\b(money|smallmoney|(decimal|numeric)\s*\(\s*\d+\s*(,\s*\d+\s*)?\))", "REAL", RegexOptions.IgnoreCase)
             ' Index names are per table in SQL Server, per database in SQLite.
@@ -93,6 +95,16 @@ Namespace Mellaria.SAF.SAFTypeLibNET
                         If(others.Count > 0, " FROM " & String.Join(", ", others), "") &
                         If(conds.Count > 0, " WHERE " & String.Join(" AND ", conds), "")
                 End If
+            ElseIf m.Success Then
+                ' Outer joins or derived tables: the FROM stays whole and the target joins it on its own row.
+                Dim target = m.Groups(1).Value, rest = s.Substring(m.Groups(3).Index)
+                Dim own = Regex.Match(rest, "(?:^|\bJOIN\s+)(\w+)\s+(?:AS\s+)?" & target & "\b(?!\s*\.)", RegexOptions.IgnoreCase)
+                If own.Success Then
+                    Dim assignments = Regex.Replace(m.Groups(2).Value, "(^|,)(\s*)" & target & "\.(\w+\s*=)", "$1$2$3", RegexOptions.IgnoreCase)
+                    Dim where = TopLevelWhere(rest), sameRow = "target_.rowid = " & target & ".rowid"
+                    s = "UPDATE " & own.Groups(1).Value & " AS target_ SET " & assignments & " FROM " &
+                        If(where < 0, rest & " WHERE " & sameRow, rest.Substring(0, where) & "WHERE " & sameRow & " AND (" & rest.Substring(where + 5) & ")")
+                End If
             End If
             ' SELECT TOP n … → SELECT … LIMIT n, at the end of the (sub)query that holds it.
             Dim top = New Regex("\bSELECT\s+(DISTINCT\s+)?TOP\s+(\d+)\s+", RegexOptions.IgnoreCase)
@@ -113,6 +125,15 @@ Namespace Mellaria.SAF.SAFTypeLibNET
                 m = top.Match(s)
             Loop
             Return s
+        End Function
+
+        ''' <summary>Where the statement's own WHERE stands (outside parentheses and quotes), or -1.</summary>
+        Private Shared Function TopLevelWhere(ByVal s As String) As Integer
+            For Each w As Match In Regex.Matches(s, "\bWHERE\b", RegexOptions.IgnoreCase)
+                Dim before = s.Substring(0, w.Index)
+                If before.Count(Function(c) c = "("c) = before.Count(Function(c) c = ")"c) AndAlso before.Count(Function(c) c = "'"c) Mod 2 = 0 Then Return w.Index
+            Next
+            Return -1
         End Function
 
         Private Function Command(ByVal sql As String, ByVal args() As Object) As SqliteCommand
@@ -209,11 +230,17 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
         Public Function ExecuteSQL(ByVal sql As String, Optional ByVal options As Object = Nothing) As Object Implements ISAFConnect.ExecuteSQL
             Dim s = MapSql(sql)
-            ' A write to a view over one table (L_PDReceiptD, …) goes to that table.
+            ' A write to a view over one table (L_PDReceiptD, …) goes to that table…
             Dim m = Regex.Match(s, "^(\s*(?:UPDATE|DELETE\s+FROM|INSERT\s+INTO)\s+)(\w+)", RegexOptions.IgnoreCase)
             If m.Success Then
                 Dim table = BaseTable(m.Groups(2).Value)
                 If table <> m.Groups(2).Value Then s = m.Groups(1).Value & table & s.Substring(m.Length)
+                If table <> m.Groups(2).Value AndAlso Not m.Groups(1).Value.Trim().StartsWith("INSERT", StringComparison.OrdinalIgnoreCase) Then
+                    ' An update or delete touches only the rows that the view shows.
+                    Dim [alias] = Regex.Match(s.Substring(m.Groups(1).Length + table.Length), "^\s+AS\s+(\w+)", RegexOptions.IgnoreCase)
+                    Dim where = TopLevelWhere(s), shown = If([alias].Success, [alias].Groups(1).Value, table) & ".ID IN (SELECT ID FROM " & m.Groups(2).Value & ")"
+                    s = If(where < 0, s & " WHERE " & shown, s.Substring(0, where) & "WHERE " & shown & " AND (" & s.Substring(where + 5) & ")")
+                End If
             End If
             Return Exec(s)
         End Function

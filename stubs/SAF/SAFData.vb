@@ -395,7 +395,14 @@ Namespace Mellaria.SAF.SAFTypeLibNET
                 If f.LinkObject = "" OrElse f.IsColumn OrElse (f.LinkAttributes And LinkAttributeEnum.cascadeDelete) = 0 Then Continue For
                 Dim children = LinkedObject(f)
                 Do While Not children.EOF
-                    If Not children.Delete() Then Return False
+                    If Not children.Delete() Then
+                        ' The refusing child's text is the owner's: kept in its error attribute and
+                        ' raised as the classes raise a refused delete.
+                        Dim text = CStr(If(children.Attributes(ISAFObjectAttributeEnum.saErrorDescription), ""))
+                        mAttributes(ISAFObjectAttributeEnum.saErrorDescription) = text
+                        If text <> "" Then Err.Raise(SAFErrorEnum.saDeleteFailure, "SAFServer", text)
+                        Return False
+                    End If
                 Loop
             Next
             mConn.Exec("DELETE FROM " & WriteTable & " WHERE ID = @p0", row("ID"))

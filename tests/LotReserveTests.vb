@@ -2,12 +2,13 @@
 Public Class LotReserveTests
 
     ''' <summary>A receipt row into SHOP (1), a row taking 3 out of SHOP (2), the lot L1 on the
-    ''' receipt row and the taking row's use of it.</summary>
+    ''' receipt row and each row's use of it.</summary>
     Private Shared Function Lot(ByVal db As TestDb) As Long
         db.SeedArticlesAndStores()
         db.Add("DDStoreDRow", "IDGRArticle=1", "IDReceiverStore=2", "BaseQuantity=5")
         db.Add("DDStoreDRow", "IDGRArticle=1", "IDSenderStore=2", "BaseQuantity=3")
         Dim id = db.Add("DRStockReserve", "SerialNo=L1", "Quantity=5", "IDDDStoreDRow=1", "IDDRStore=2", "IDGRArticle=1")
+        db.Add("DRStockReserveRel", "IDDRStockReserve=" & id, "IDDDStoreDRow=1", "Quantity=5")
         db.Add("DRStockReserveRel", "IDDRStockReserve=" & id, "IDDDStoreDRow=2", "Quantity=3")
         Return id
     End Function
@@ -61,12 +62,11 @@ Public Class LotReserveTests
     Public Sub RelIsRefusedWhenTheLotBalanceGoesBelowZero()
         Using db As New TestDb
             Dim id = Lot(db)
-            db.Add("DCurDRStockReserve", "IDDRStockReserve=" & id, "IDDRStore=2", "IDGRArticle=1", "Quantity=1", "RQuantity=-3", "PQuantity=0")
-            Assert.Contains("error: (L1) Err_PassivePartialQuantity", db.Run("DRStockReserveRel", "add", "IDDRStockReserve=" & id, "IDDDStoreDRow=2", "Quantity=1"))
-            Assert.Equal(1D, db.Number("SELECT COUNT(*) FROM DRStockReserveRel"))
-            db.Sql("UPDATE DCurDRStockReserve SET Quantity=5")
-            db.Add("DRStockReserveRel", "IDDRStockReserve=" & id, "IDDDStoreDRow=2", "Quantity=1")
+            ' 5 came into SHOP and 3 left: 3 more would leave -1, 2 more leave 0.
+            Assert.Contains("error: (L1) Err_PassivePartialQuantity", db.Run("DRStockReserveRel", "add", "IDDRStockReserve=" & id, "IDDDStoreDRow=2", "Quantity=3"))
             Assert.Equal(2D, db.Number("SELECT COUNT(*) FROM DRStockReserveRel"))
+            db.Add("DRStockReserveRel", "IDDRStockReserve=" & id, "IDDDStoreDRow=2", "Quantity=2")
+            Assert.Equal(0D, db.Number("SELECT Quantity FROM DCurDRStockReserve WHERE IDDRStore=2"))
         End Using
     End Sub
 
@@ -74,15 +74,14 @@ Public Class LotReserveTests
     Public Sub UpdateTableStrucRebuildsTheBalanceOnOldStructures()
         Using db As New TestDb
             db.Sql("DROP TABLE DCurDRStockReserve")
-            db.Sql("INSERT INTO DCurBalanceStore (IDGRArticle, IDDRStore, BQuantity) VALUES (1, 1, 4)")
+            db.SeedStock(1, 1, 4)
             db.SetOption("Database", "LastStrucChange", 40000)
-            db.Run("DCurDRStockReserve", "exec", "UpdateTableStruc", "Action=Update_View")
+            Assert.DoesNotContain("Update_DCurBalance", db.Run("DCurDRStockReserve", "exec", "UpdateTableStruc", "Action=Update_View"))
             Assert.Equal(1D, db.Number("SELECT COUNT(*) FROM sqlite_master WHERE name='DCURDRSTOCKRESERVE'"))
-            Assert.Equal(1D, db.Number("SELECT COUNT(*) FROM DCurBalanceStore"))
 
             db.Sql("UPDATE SAFOption SET OptValue='38000' WHERE Name='LastStrucChange'")
-            db.Run("DCurDRStockReserve", "exec", "UpdateTableStruc", "Action=Update_View")
-            Assert.Equal(0D, db.Number("SELECT COUNT(*) FROM DCurBalanceStore"))
+            Assert.Contains("Update_DCurBalance", db.Run("DCurDRStockReserve", "exec", "UpdateTableStruc", "Action=Update_View"))
+            Assert.Equal(4D, db.Number("SELECT Quantity FROM DCurBalanceStore"))
         End Using
     End Sub
 

@@ -52,6 +52,21 @@ Public Class StockBalanceReportTests
     End Sub
 
     <Fact>
+    Public Sub WithoutAnEndDateTheReportGivesTodaysCurrentBalance()
+        Using db As New TestDb
+            MakeSettings(db)
+            Dim current = db.Add("DPInventoryB", "Documents=1")
+            Dim today = db.Add("DPInventoryB", "EndDate=" & Date.Today.ToString("yyyy-MM-dd"), "Documents=1")
+            For Each report In {current, today}
+                db.Run("DPInventoryB", "exec", "MakeReport", "ID=" & report)
+            Next
+            Dim quantities = "SELECT group_concat(IDGRArticle || ':' || CAST(Quantity AS INTEGER) || '/' || CAST(AmountBase AS INTEGER), ' ') FROM (SELECT * FROM DPInventoryBRow WHERE IDDPInventoryB=@p0 ORDER BY IDGRArticle)"
+            Assert.Equal("1:13/130 2:3/30", db.Text(quantities, current))
+            Assert.Equal(db.Text(quantities, today), db.Text(quantities, current))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SwitchBaseRefFieldsAfterUpdateAndUpdateTableStruc()
         Using db As New TestDb
             Dim report = MakeSettings(db, "GRArticleIDs=1,2", "DRStoreIDs=1")

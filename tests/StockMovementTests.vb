@@ -173,11 +173,12 @@ Public Class StockMovementTests
             Dim receipt = db.Add("DDStoreDRow", "IDGRArticle=1", "IDReceiverStore=1", "BaseQuantity=5")
             Dim issue = db.Add("DDStoreDRow", "IDGDocument=" & doc, "IDGRArticle=1", "IDSenderStore=1", "IDReceiverStore=2", "BaseQuantity=2")
             Dim lot = db.Add("DRStockReserve", "SerialNo=L1", "Quantity=5", "IDDDStoreDRow=" & receipt, "IDDRStore=1", "IDGRArticle=1")
+            db.Add("DRStockReserveRel", "IDDRStockReserve=" & lot, "IDDDStoreDRow=" & receipt, "Quantity=5")
             db.Add("DRStockReserveRel", "IDDRStockReserve=" & lot, "IDDDStoreDRow=" & issue, "Quantity=2")
 
             Assert.Contains("error: Err_DeleteSeries", db.Run("DDStoreDRow", "delete", CStr(receipt)))
             Assert.Contains("deleted", db.Run("DDStoreDRow", "delete", CStr(issue)))
-            Assert.Equal(0D, db.Number("SELECT COUNT(*) FROM DRStockReserveRel"))
+            Assert.Equal(0D, db.Number("SELECT COUNT(*) FROM DRStockReserveRel WHERE IDDDStoreDRow=@p0", issue))
 
             db.Run("DDStoreDRow", "edit", CStr(receipt), "IDGRArticle=2")
             Assert.Equal(1D, db.Number("SELECT CountCost FROM GRArticle WHERE ID=1"))

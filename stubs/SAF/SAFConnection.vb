@@ -136,7 +136,63 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             Return -1
         End Function
 
+        ' The current balance tables, which SQL Server keeps current itself: here each is rebuilt
+        ' from the rows before a statement reads it.
+        Private Shared ReadOnly CurrentRead As New Regex("\b(?:FROM|JOIN)\s+(?:dbo\.)?(DCurBalanceStore|DCurDRStockReserve)\b", RegexOptions.IgnoreCase)
+        Private mKeepingCurrent As Boolean
+
+        Private Sub KeepCurrent(ByVal sql As String)
+            If mKeepingCurrent Then Return
+            For Each table In CurrentRead.Matches(sql).Select(Function(x) x.Groups(1).Value.ToUpperInvariant()).Distinct().ToList()
+                If table = "DCURBALANCESTORE" Then UpdateCurBalance() Else UpdateCurStockReserve()
+            Next
+        End Sub
+
+        ''' <summary>DCurBalanceStore (also the server procedure Update_DCurBalance), per article and
+        ''' store as the stock balance report's dated path gives it for today: the snapshots before
+        ''' the fixed date, then the rows from that date to today that are not services, with no
+        ''' pre-reserved ones and the reserved ones in RQuantity; BQuantity what open booked sales
+        ''' orders have not yet delivered.</summary>
+        Private Sub UpdateCurBalance()
+            Dim fixedDate = Date.FromOADate(CDbl(GetOption(0, "DateFixed", "Store", 0)))
+            mKeepingCurrent = True
+            Try
+                Exec("DELETE FROM DCurBalanceStore; INSERT INTO DCurBalanceStore (IDGRArticle, IDDRStore, Quantity, AltQuantity, RQuantity, RAltQuantity, BQuantity, AmountBase, AmountRef)" & vbLf &
+                     "SELECT IDGRArticle, IDDRStore, SUM(Q), SUM(AQ), SUM(RQ), SUM(RAQ), SUM(BQ), SUM(AB), SUM(AR) FROM (" & vbLf &
+                     "SELECT IDGRArticle, IDDRStore, SUM(DebitQFlow) - SUM(CreditQFlow) AS Q, SUM(DebitAltQFlow) - SUM(CreditAltQFlow) AS AQ, 0 AS RQ, 0 AS RAQ, 0 AS BQ, SUM(DebitFlowBase) - SUM(CreditFlowBase) AS AB, SUM(DebitFlowRef) - SUM(CreditFlowRef) AS AR" & vbLf &
+                     "  FROM DBalanceStore WHERE IDDRStore IS NOT NULL AND DocDate < @p0 GROUP BY IDGRArticle, IDDRStore" & vbLf &
+                     "UNION ALL SELECT IDGRArticle, IDReceiverStore, IIF(DealState = '', BaseQuantity, 0), IIF(DealState = '', AltQuantity, 0), IIF(DealState = 'R', BaseQuantity, 0), IIF(DealState = 'R', AltQuantity, 0), 0, IIF(DealState = 'P', 0, Cost), IIF(DealState = 'P', 0, CostRef)" & vbLf &
+                     "  FROM DDStoreDRow WHERE IDReceiverStore IS NOT NULL AND ArticleType <> 'S' AND DocDate >= @p0 AND DocDate < @p1" & vbLf &
+                     "UNION ALL SELECT IDGRArticle, IDSenderStore, -IIF(DealState = '', BaseQuantity, 0), -IIF(DealState = '', AltQuantity, 0), -IIF(DealState = 'R', BaseQuantity, 0), -IIF(DealState = 'R', AltQuantity, 0), 0, -IIF(DealState = 'P', 0, Cost), -IIF(DealState = 'P', 0, CostRef)" & vbLf &
+                     "  FROM DDStoreDRow WHERE IDSenderStore IS NOT NULL AND ArticleType <> 'S' AND DocDate >= @p0 AND DocDate < @p1" & vbLf &
+                     "UNION ALL SELECT R.IDGRArticle, R.IDDRStore, 0, 0, 0, 0, R.BaseQuantity - IFNULL((SELECT SUM(X.BaseQuantity) FROM DDStoreDRow X WHERE X.IDSDOrderRow = R.ID), 0), 0, 0" & vbLf &
+                     "  FROM GDocument D INNER JOIN SDOrderRow R ON D.ID = R.IDDoc WHERE D.RefType = 'SDOrder' AND R.BookedOrder = 1 AND D.DocState <> 'F' AND R.ArticleType <> 'S' AND D.DocDate < @p1" & vbLf &
+                     ") GROUP BY IDGRArticle, IDDRStore", If(fixedDate < #1/1/1900#, #12/30/1899#, fixedDate), Today.AddDays(1))
+            Finally
+                mKeepingCurrent = False
+            End Try
+        End Sub
+
+        ''' <summary>DCurDRStockReserve, per lot, store and article: the lot's DRStockReserveRel
+        ''' quantities through their DDStoreDRow row, a receiver row adding and a sender row taking
+        ''' away; rows with no DealState in Quantity, R in RQuantity, P in PQuantity.</summary>
+        Private Sub UpdateCurStockReserve()
+            mKeepingCurrent = True
+            Try
+                Exec("DELETE FROM DCurDRStockReserve; INSERT INTO DCurDRStockReserve (SYS_FLAGS, IDDRStockReserve, IDDRStore, IDGRArticle, Quantity, AltQuantity, RQuantity, RAltQuantity, PQuantity, PAltQuantity)" & vbLf &
+                     "SELECT 0, IDDRStockReserve, IDDRStore, IDGRArticle, SUM(IIF(DealState = '', Q, 0)), SUM(IIF(DealState = '', AQ, 0)), SUM(IIF(DealState = 'R', Q, 0)), SUM(IIF(DealState = 'R', AQ, 0)), SUM(IIF(DealState = 'P', Q, 0)), SUM(IIF(DealState = 'P', AQ, 0)) FROM (" & vbLf &
+                     "SELECT REL.IDDRStockReserve, R.IDReceiverStore AS IDDRStore, R.IDGRArticle, IFNULL(R.DealState, '') AS DealState, REL.Quantity AS Q, IFNULL(REL.AltQuantity, 0) AS AQ" & vbLf &
+                     "  FROM DRStockReserveRel REL INNER JOIN DDStoreDRow R ON R.ID = REL.IDDDStoreDRow WHERE R.IDReceiverStore IS NOT NULL" & vbLf &
+                     "UNION ALL SELECT REL.IDDRStockReserve, R.IDSenderStore, R.IDGRArticle, IFNULL(R.DealState, ''), -REL.Quantity, -IFNULL(REL.AltQuantity, 0)" & vbLf &
+                     "  FROM DRStockReserveRel REL INNER JOIN DDStoreDRow R ON R.ID = REL.IDDDStoreDRow WHERE R.IDSenderStore IS NOT NULL" & vbLf &
+                     ") GROUP BY IDDRStockReserve, IDDRStore, IDGRArticle")
+            Finally
+                mKeepingCurrent = False
+            End Try
+        End Sub
+
         Private Function Command(ByVal sql As String, ByVal args() As Object) As SqliteCommand
+            KeepCurrent(sql)
             If Environment.GetEnvironmentVariable("SAF_TRACE") = "1" Then Log.WriteLine("[sql] " & sql)
             Dim cmd = Db.CreateCommand()
             cmd.CommandText = sql
@@ -249,6 +305,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         ''' BalanceMode answers the mode that SetBalanceMode last stored (option Database/BalanceMode).</summary>
         Public Function Execute(ByVal name As String, Optional ByVal params As ISAFParams = Nothing) As Object Implements ISAFConnect.Execute
             If String.Equals(name, "BalanceMode", StringComparison.OrdinalIgnoreCase) Then Return GetOption(0, "Database", "BalanceMode", 0)
+            If String.Equals(name, "Update_DCurBalance", StringComparison.OrdinalIgnoreCase) Then UpdateCurBalance()
             If String.Equals(name, "SetBalanceMode", StringComparison.OrdinalIgnoreCase) Then
                 Exec("DELETE FROM SAFOption WHERE UserID = 0 AND Category = 'Database' AND Name = 'BalanceMode'")
                 Exec("INSERT INTO SAFOption (UserID, Category, Name, OptValue) VALUES (0, 'Database', 'BalanceMode', @p0)", ServFunctions.SAFServFunctions.ParamsValue(params, "Mode"))

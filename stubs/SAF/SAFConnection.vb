@@ -77,8 +77,10 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             ' UPDATE a SET … FROM <tables joined by commas or INNER JOIN … ON> [WHERE w]
             ' → UPDATE T AS a SET … [FROM the other tables] WHERE the ON conditions AND w
             Dim m = Regex.Match(s, "^\s*UPDATE\s+(\w+)\s+SET\s+(.*?)\s+FROM\s+(.*?)(?:\s+WHERE\s+(.*))?$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            ' SET a.Col=… → SET Col=… (SQLite names the assigned column bare)
+            Dim target = m.Groups(1).Value, assignments = Regex.Replace(m.Groups(2).Value, "(^|,)(\s*)" & target & "\.(\w+\s*=)", "$1$2$3", RegexOptions.IgnoreCase)
             If m.Success AndAlso Not Regex.IsMatch(m.Groups(3).Value, "\b(LEFT|RIGHT|OUTER)\b|\(", RegexOptions.IgnoreCase) Then
-                Dim target = m.Groups(1).Value, table As String = Nothing
+                Dim table As String = Nothing
                 Dim others As New List(Of String), conds As New List(Of String)
                 For Each item In Regex.Split(m.Groups(3).Value, "\s+INNER\s+JOIN\s+|\s*,\s*", RegexOptions.IgnoreCase)
                     Dim joinOn = Regex.Match(item, "^(.*?)\s+ON\s+(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
@@ -89,18 +91,15 @@ Namespace Mellaria.SAF.SAFTypeLibNET
                 Next
                 If m.Groups(4).Success Then conds.Add("(" & m.Groups(4).Value & ")")
                 If table IsNot Nothing Then
-                    ' SET a.Col=… → SET Col=… (SQLite names the assigned column bare)
-                    Dim assignments = Regex.Replace(m.Groups(2).Value, "(^|,)(\s*)" & target & "\.(\w+\s*=)", "$1$2$3", RegexOptions.IgnoreCase)
                     s = "UPDATE " & table & " AS " & target & " SET " & assignments &
                         If(others.Count > 0, " FROM " & String.Join(", ", others), "") &
                         If(conds.Count > 0, " WHERE " & String.Join(" AND ", conds), "")
                 End If
             ElseIf m.Success Then
                 ' Outer joins or derived tables: the FROM stays whole and the target joins it on its own row.
-                Dim target = m.Groups(1).Value, rest = s.Substring(m.Groups(3).Index)
+                Dim rest = s.Substring(m.Groups(3).Index)
                 Dim own = Regex.Match(rest, "(?:^|\bJOIN\s+)(\w+)\s+(?:AS\s+)?" & target & "\b(?!\s*\.)", RegexOptions.IgnoreCase)
                 If own.Success Then
-                    Dim assignments = Regex.Replace(m.Groups(2).Value, "(^|,)(\s*)" & target & "\.(\w+\s*=)", "$1$2$3", RegexOptions.IgnoreCase)
                     Dim where = TopLevelWhere(rest), sameRow = "target_.rowid = " & target & ".rowid"
                     s = "UPDATE " & own.Groups(1).Value & " AS target_ SET " & assignments & " FROM " &
                         If(where < 0, rest & " WHERE " & sameRow, rest.Substring(0, where) & "WHERE " & sameRow & " AND (" & rest.Substring(where + 5) & ")")
@@ -289,13 +288,15 @@ Namespace Mellaria.SAF.SAFTypeLibNET
             ' A write to a view over one table (L_PDReceiptD, …) goes to that table…
             Dim m = Regex.Match(s, "^(\s*(?:UPDATE|DELETE\s+FROM|INSERT\s+INTO)\s+)(\w+)", RegexOptions.IgnoreCase)
             If m.Success Then
-                Dim table = BaseTable(m.Groups(2).Value)
-                If table <> m.Groups(2).Value Then s = m.Groups(1).Value & table & s.Substring(m.Length)
-                If table <> m.Groups(2).Value AndAlso Not m.Groups(1).Value.Trim().StartsWith("INSERT", StringComparison.OrdinalIgnoreCase) Then
-                    ' An update or delete touches only the rows that the view shows.
-                    Dim [alias] = Regex.Match(s.Substring(m.Groups(1).Length + table.Length), "^\s+AS\s+(\w+)", RegexOptions.IgnoreCase)
-                    Dim where = TopLevelWhere(s), shown = If([alias].Success, [alias].Groups(1).Value, table) & ".ID IN (SELECT ID FROM " & m.Groups(2).Value & ")"
-                    s = If(where < 0, s & " WHERE " & shown, s.Substring(0, where) & "WHERE " & shown & " AND (" & s.Substring(where + 5) & ")")
+                Dim view = m.Groups(2).Value, table = BaseTable(view)
+                If table <> view Then
+                    s = m.Groups(1).Value & table & s.Substring(m.Length)
+                    If Not m.Groups(1).Value.Trim().StartsWith("INSERT", StringComparison.OrdinalIgnoreCase) Then
+                        ' An update or delete touches only the rows that the view shows.
+                        Dim [alias] = Regex.Match(s.Substring(m.Groups(1).Length + table.Length), "^\s+AS\s+(\w+)", RegexOptions.IgnoreCase)
+                        Dim where = TopLevelWhere(s), shown = If([alias].Success, [alias].Groups(1).Value, table) & ".ID IN (SELECT ID FROM " & view & ")"
+                        s = If(where < 0, s & " WHERE " & shown, s.Substring(0, where) & "WHERE " & shown & " AND (" & s.Substring(where + 5) & ")")
+                    End If
                 End If
             End If
             Return Exec(s)

@@ -107,7 +107,7 @@ Partial Public Class DDCostInvD
 			If Not CallBack Is Nothing Then CallBack.Notify(1001, enuSAFNotifies.SAFStartInit, "", Nothing)
 
 			'Initialise avec le solde initial
-			If FilterDocQ <> "" Then mSAFConnect.ExecuteSQL("INSERT INTO " & MemTable & " (ArticleID, ArticleType, StoreID" & vbCrLf & vbTab & ", AIn, AInRef" & vbCrLf & vbTab & ", QIn" & vbCrLf & vbTab & ", AOut, AOutRef, QOut, MAIn, MAInRef, MQIn, MAOut, MAOutRef, MQOut)" & vbCrLf & _
+			If InStr(FilterDocQ, " AND B.DocDate<") = 1 Then mSAFConnect.ExecuteSQL("INSERT INTO " & MemTable & " (ArticleID, ArticleType, StoreID" & vbCrLf & vbTab & ", AIn, AInRef" & vbCrLf & vbTab & ", QIn" & vbCrLf & vbTab & ", AOut, AOutRef, QOut, MAIn, MAInRef, MQIn, MAOut, MAOutRef, MQOut)" & vbCrLf & _
 					"SELECT A.ID, A.ArticleType, B.IDDRStore" & vbCrLf & vbTab & ", isnull(B.DebitFlowBase,0)-isnull(B.CreditFlowBase,0), isnull(B.DebitFlowRef,0)-isnull(B.CreditFlowRef,0)" & vbCrLf & vbTab & ", isnull(B.DebitQFlow,0)-isnull(B.CreditQFlow,0)" & vbCrLf & vbTab & ", 0, 0, 0, 0, 0, 0, 0, 0, 0" & vbCrLf & _
 					"FROM DBalanceStore B, GRArticle A" & vbCrLf & _
 					"WHERE A.ID=B.IDGRArticle" & FilterDocQ, SQLExecuteEnum.SQLExecuteNoRecords)

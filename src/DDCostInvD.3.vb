@@ -26,41 +26,43 @@ Partial Public Class DDCostInvD
         Dim totalTable As String = "tmpCostInvTotal_" & Int(100000 * Rnd() + 1)
 
         mSAFConnect.ExecuteSQL(("CREATE TABLE " & totalTable & "(ID int, Amount money)"))
+        Try
+            objD = mSAFConnect.Parent.InitObject(SAFType, , , , 4)
+            prm = mSAFConnect.Parent.newISAFParams
+            SAFServFunctions.ParamsValue(prm, "DocObj") = objD
+            With objD
+                For Each p As ISAFParams In SAFServFunctions.ParamsObject(Params, "ID")
+                    sId = SAFServFunctions.ParamsValue(p, "")
+                    ' Zero IDs are skipped.
+                    If sId Then
+                        If .Find("ID=" & sId) Then
+                            ' A document without stock rows inserts nothing, so the join below
+                            ' leaves its TotalAmount unchanged.
+                            mSAFConnect.ExecuteSQL("INSERT INTO " & totalTable & " (ID, Amount)" & vbCrLf &
+                                        "SELECT D.ID, SUM(R.Amount)" & vbCrLf &
+                                        "FROM DDCostInvD D, DDStoreDRow R" & vbCrLf &
+                                        "WHERE R.IDGDocument=D.ID AND D.ID=" & sId & " GROUP BY D.ID")
+                            ' Earlier documents' rows stay in the table; the ID filter picks this
+                            ' one.
+                            mSAFConnect.ExecuteSQL("update D" & vbCrLf &
+                                "SET TotalAmount=T.Amount" & vbCrLf &
+                                "from GDocument D, " & totalTable & " T" & vbCrLf &
+                                "WHERE T.ID=D.ID AND D.ID=" & sId)
 
-        objD = mSAFConnect.Parent.InitObject(SAFType, , , , 4)
-        prm = mSAFConnect.Parent.newISAFParams
-        SAFServFunctions.ParamsValue(prm, "DocObj") = objD
-        With objD
-            For Each p As ISAFParams In SAFServFunctions.ParamsObject(Params, "ID")
-                sId = SAFServFunctions.ParamsValue(p, "")
-                ' Zero IDs are skipped.
-                If sId Then
-                    If .Find("ID=" & sId) Then
-                        ' A document without stock rows inserts nothing, so the join below
-                        ' leaves its TotalAmount unchanged.
-                        mSAFConnect.ExecuteSQL("INSERT INTO " & totalTable & " (ID, Amount)" & vbCrLf &
-                                    "SELECT D.ID, SUM(R.Amount)" & vbCrLf &
-                                    "FROM DDCostInvD D, DDStoreDRow R" & vbCrLf &
-                                    "WHERE R.IDGDocument=D.ID AND D.ID=" & sId & " GROUP BY D.ID")
-                        ' Earlier documents' rows stay in the table; the ID filter picks this
-                        ' one.
-                        mSAFConnect.ExecuteSQL("update D" & vbCrLf &
-                            "SET TotalAmount=T.Amount" & vbCrLf &
-                            "from GDocument D, " & totalTable & " T" & vbCrLf &
-                            "WHERE T.ID=D.ID AND D.ID=" & sId)
-
-                        ' Runs after the total is written, so the post-save step sees it.
-                        CType(.Field("GDocument"), ISAFObject).Execute("AfterUpdate", prm)
+                            ' Runs after the total is written, so the post-save step sees it.
+                            CType(.Field("GDocument"), ISAFObject).Execute("AfterUpdate", prm)
+                        End If
                     End If
-                End If
-            Next p
+                Next p
 
-        End With
-        objD = Nothing
+            End With
+            objD = Nothing
 
-        If Trim(totalTable) <> "" Then
-            mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & totalTable & "', N'U') IS NOT NULL DROP TABLE " & totalTable, 4)
-        End If
+        Finally
+            If Trim(totalTable) <> "" Then
+                mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & totalTable & "', N'U') IS NOT NULL DROP TABLE " & totalTable, 4)
+            End If
+        End Try
 
         prm = Nothing
     End Function

@@ -167,23 +167,23 @@ Partial Public Class DDCostInvD
             ' Opening balance per item and store, built from everything before the start date. Its
             ' TS is the zero date, so under DESC ordering it sorts after real rows on the same
             ' date.
-            sSelect1 = vbTab & vbTab & "UNION SELECT MAX(R.DocDate) AS DocDate, " & SQLDate(#12/30/1899#, False, False) & " AS TS, R.IDGRArticle, R.IDDRStore, 'G' AS ArticleType, SUM(R.DebitFlowBase-R.CreditFlowBase) AS Cost, SUM(R.DebitFlowRef-R.CreditFlowRef) AS CostRef, SUM(R.DebitQFlow-R.CreditQFlow)" & vbNewLine & _
+            sSelect1 = vbTab & vbTab & "UNION ALL SELECT MAX(R.DocDate) AS DocDate, " & SQLDate(#12/30/1899#, False, False) & " AS TS, R.IDGRArticle, R.IDDRStore, 'G' AS ArticleType, SUM(R.DebitFlowBase-R.CreditFlowBase) AS Cost, SUM(R.DebitFlowRef-R.CreditFlowRef) AS CostRef, SUM(R.DebitQFlow-R.CreditQFlow)" & vbNewLine & _
                         vbTab & vbTab & "FROM DBalanceStore R" & vbNewLine & _
                         vbTab & vbTab & "WHERE 1=1" & sStoreSelect & _
                         " GROUP BY R.IDGRArticle, R.IDDRStore"
         End If
-        sSelect3 = vbTab & vbTab & "UNION SELECT D.DocDate, D.TS, R.IDGRArticle, R.IDReceiverStore AS IDDRStore, R.ArticleType, R.Cost, R.CostRef, R.BaseQuantity" & vbNewLine & _
+        sSelect3 = vbTab & vbTab & "UNION ALL SELECT D.DocDate, D.TS, R.IDGRArticle, R.IDReceiverStore AS IDDRStore, R.ArticleType, R.Cost, R.CostRef, R.BaseQuantity" & vbNewLine & _
                     vbTab & vbTab & "FROM DDStoreDRow R INNER JOIN GDocument D ON D.ID=R.IDDoc" & vbNewLine & _
                     vbTab & vbTab & "WHERE R.ArticleType<>'S' AND R.DealState=N''" & _
                         " AND R.IDSenderStore IS NOT NULL AND R.IDReceiverStore IS NOT NULL" & sDateCriteria & sOthers1
-        sSelect4 = vbTab & vbTab & "UNION SELECT D.DocDate, D.TS, R.IDGRArticle, R.IDSenderStore AS IDDRStore, R.ArticleType, -R.Cost, -R.CostRef, -R.BaseQuantity" & vbNewLine & _
+        sSelect4 = vbTab & vbTab & "UNION ALL SELECT D.DocDate, D.TS, R.IDGRArticle, R.IDSenderStore AS IDDRStore, R.ArticleType, -R.Cost, -R.CostRef, -R.BaseQuantity" & vbNewLine & _
                     vbTab & vbTab & "FROM DDStoreDRow R INNER JOIN GDocument D ON D.ID=R.IDDoc" & vbNewLine & _
                     vbTab & vbTab & "WHERE R.ArticleType<>'S' AND R.DealState=N''" & _
                         " AND R.IDSenderStore IS NOT NULL AND R.IDReceiverStore IS NOT NULL AND R.BaseQuantity<0" & sDateCriteria & sOthers1
         ' Negative-quantity rows with a sender store are negated so they count as inflows. Rows
         ' from DDCostInvD documents are left out so earlier valuation rows do not feed back into
         ' the cost.
-        sSelect5 = vbTab & vbTab & "UNION SELECT D.DocDate, D.TS, R.IDGRArticle, R.IDSenderStore AS IDDRStore, R.ArticleType, -R.Cost, -R.CostRef, -R.BaseQuantity" & vbNewLine & _
+        sSelect5 = vbTab & vbTab & "UNION ALL SELECT D.DocDate, D.TS, R.IDGRArticle, R.IDSenderStore AS IDDRStore, R.ArticleType, -R.Cost, -R.CostRef, -R.BaseQuantity" & vbNewLine & _
                         vbTab & vbTab & "FROM DDStoreDRow R INNER JOIN GDocument D ON D.ID=R.IDDoc" & vbNewLine & _
                         vbTab & vbTab & "WHERE R.ArticleType<>'S' AND R.DealState<>'P'" & _
                             " AND R.IDSenderStore IS NOT NULL AND R.BaseQuantity<0" & _

@@ -210,21 +210,21 @@ Partial Public Class DDCostInvD
         ' With a fixed date, stock before that date enters as one aggregated layer from
         ' DBalanceStore. Its DocDate lies before the period, so it sorts as the oldest flow.
         If wStartDate <> #12/30/1899# Then
-            wSQL_2 = vbTab & vbTab & "UNION SELECT MAX(R.DocDate), " & SQLDate(#12/30/1899#, False, False) & ", R.IDGRArticle, R.IDDRStore, 'G', SUM(R.DebitFlowBase - R.CreditFlowBase), SUM(R.DebitFlowRef - R.CreditFlowRef), SUM(R.DebitQFlow - R.CreditQFlow)" & vbCrLf &
+            wSQL_2 = vbTab & vbTab & "UNION ALL SELECT MAX(R.DocDate), " & SQLDate(#12/30/1899#, False, False) & ", R.IDGRArticle, R.IDDRStore, 'G', SUM(R.DebitFlowBase - R.CreditFlowBase), SUM(R.DebitFlowRef - R.CreditFlowRef), SUM(R.DebitQFlow - R.CreditQFlow)" & vbCrLf &
                 vbTab & vbTab & "FROM DBalanceStore R" & vbCrLf &
                 vbTab & vbTab & "WHERE 1=1" & sWhereRel & vbCrLf &
                 vbTab & vbTab & "GROUP BY R.IDGRArticle, R.IDDRStore"
         End If
-        wSQL_4 = vbTab & vbTab & "UNION SELECT D.DocDate, D.TS, R.IDGRArticle, R.IDReceiverStore, R.ArticleType, R.Cost, R.CostRef, R.BaseQuantity" & vbCrLf &
+        wSQL_4 = vbTab & vbTab & "UNION ALL SELECT D.DocDate, D.TS, R.IDGRArticle, R.IDReceiverStore, R.ArticleType, R.Cost, R.CostRef, R.BaseQuantity" & vbCrLf &
             vbTab & vbTab & "FROM DDStoreDRow R INNER JOIN GDocument D ON D.ID = R.IDDoc" & vbCrLf &
             vbTab & vbTab & "WHERE R.ArticleType <> 'S' AND R.DealState = '' AND R.IDSenderStore IS NOT NULL AND R.IDReceiverStore IS NOT NULL" & wWhere & wWhere2
-        wSQL_5 = vbTab & vbTab & "UNION SELECT D.DocDate, D.TS, R.IDGRArticle, R.IDSenderStore, R.ArticleType, -R.Cost, -R.CostRef, -R.BaseQuantity" & vbCrLf &
+        wSQL_5 = vbTab & vbTab & "UNION ALL SELECT D.DocDate, D.TS, R.IDGRArticle, R.IDSenderStore, R.ArticleType, -R.Cost, -R.CostRef, -R.BaseQuantity" & vbCrLf &
             vbTab & vbTab & "FROM DDStoreDRow R INNER JOIN GDocument D ON D.ID = R.IDDoc" & vbCrLf &
             vbTab & vbTab & "WHERE R.ArticleType <> 'S' AND R.DealState = '' AND R.IDSenderStore IS NOT NULL AND R.IDReceiverStore IS NOT NULL AND R.BaseQuantity < 0" & wWhere & wWhere2
         ' Issue rows with negative quantity are negated so they enter the walk as incoming
         ' quantity. Rows of DDCostInvD documents are excluded, so earlier corrections do not count
         ' as layers.
-        wSQL_0 = vbTab & vbTab & "UNION SELECT D.DocDate, D.TS, R.IDGRArticle, R.IDSenderStore, R.ArticleType, -R.Cost, -R.CostRef, -R.BaseQuantity" & vbCrLf &
+        wSQL_0 = vbTab & vbTab & "UNION ALL SELECT D.DocDate, D.TS, R.IDGRArticle, R.IDSenderStore, R.ArticleType, -R.Cost, -R.CostRef, -R.BaseQuantity" & vbCrLf &
             vbTab & vbTab & "FROM DDStoreDRow R INNER JOIN GDocument D ON D.ID = R.IDDoc" & vbCrLf &
             vbTab & vbTab & "WHERE R.ArticleType <> 'S' AND R.DealState <> 'P' AND R.IDSenderStore IS NOT NULL AND R.BaseQuantity < 0 AND D.DocName <> 'DDCostInvD'" & wWhere & wWhere3 & If(l, "", " AND R.IDReceiverStore IS NULL")
 
@@ -266,8 +266,8 @@ Partial Public Class DDCostInvD
                 ' With zero or negative stock on hand no walk is done, so the whole booked
                 ' AmountBase and AmountRef remain as the difference.
                 If wQuantityRem > 0 Then
-                    ' The parts are joined with UNION, so rows identical in every selected column
-                    ' collapse into one.
+                    ' The parts are joined with UNION ALL, so rows identical in every selected
+                    ' column are all kept.
                     sFlows = "SELECT X.DocDate, X.TS, X.Cost, X.CostRef, X.BaseQuantity AS Quantity" & vbCrLf &
                         "FROM (" & vbCrLf &
                         wSQL_3 & vbCrLf &

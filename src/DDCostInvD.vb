@@ -88,7 +88,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
 		Doc = Nothing
 		
 		' Generate GUID
-		If CStr(mData.Field("DocGUID")) = "" Then
+		If IsDBNull(mData.Field("DocGUID")) OrElse CStr(mData.Field("DocGUID")) = "" Then
 			' A GUID is only assigned when DocGUID is empty, so an existing identifier is kept on
 			' later saves.
 			mData.let_Field("DocGUID", System.Guid.NewGuid.ToString)

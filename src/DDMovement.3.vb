@@ -354,6 +354,7 @@ Partial Public Class DDMovement
                                         "FROM DDStoreDRow A INNER JOIN DRStockReserveRel B ON A.ID = B.IDDDStoreDRow " + vbNewLine + _
                                         "WHERE A.IDDoc = " & CStr(DocNo), , , , SAFRecordSetType.SAFRecordSet_Information)
                                     If Not RSet2.EOF Then
+                                        ReserveIDs = ""
                                         Do While Not RSet2.EOF
                                             ReserveIDs = ReserveIDs & CStr(RSet2.Field("IDDRStockReserve")) & ","
                                             RSet2.NextRec()

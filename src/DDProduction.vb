@@ -807,7 +807,11 @@ Imports Mellaria.SAF.SAFParamsTypeLib
                         .Field("IDGRDocType") = GrDocType
                         .Field("IDGRDocSeries") = GRDocSeries
                         .Field("DealState") = NewDealState
-                        .Update()
+                        If Not .Update() Then
+                            .CancelUpdate()
+                            NotChanged = True
+                            GoTo NextRecord_Err_NoPreReserv
+                        End If
 
                         ' Row updates. On SQL Server, rows get the new DealState, and when leaving
                         ' "P" their Cost is reset to 0 except on production (ArticleType 'P')

@@ -1233,7 +1233,8 @@ Public Class DDStoreDRow
                                             DelIDGRArticle = CInt(mData.Field("IDGRArticle"))
 
             Delete = mData.Delete
-            ' Recorded whatever mData.Delete returned. IsValid uses it to let the next differing
+            If Not Delete Then Return False
+            ' Recorded only after a successful delete. IsValid uses it to let the next differing
             ' row pass once.
             mDeletedID = DelID
             ' Reservations owned by this row are removed by direct SQL after the row delete, using

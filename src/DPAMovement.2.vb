@@ -512,9 +512,9 @@ Partial Public Class DPAMovement
 					' Opening stock from the DBalanceStore snapshot, summed per article and store
 					' for dates before dBalanceDate. The pre-period documents loaded next start at
 					' dBalanceDate, so together they give the stock at the begin date and no
-					' movement is counted twice. This only runs when a begin date and a balance
-					' date are both set.
-					If dBalanceDate > #1/1/1900# And CDate(rstMove.Field("DocBegDate")) > #1/1/1900# Then
+					' movement is counted twice. This only runs when a balance date is set and
+					' either a begin date is set or neither date is set.
+					If dBalanceDate > #1/1/1900# And (CDate(rstMove.Field("DocBegDate")) > #1/1/1900# Or (CDate(rstMove.Field("DocBegDate")) < #1/1/1900# And CDate(rstMove.Field("DocEndDate")) < #1/1/1900#)) Then
 						mSAFConnect.ExecuteSQL("INSERT INTO " & strTempTable & " (IDGRArticle, IDDRStore, DocDate, SDocNo, IsOutgo" & vbNewLine & vbTab & ", Quantity, AltQuantity, CBase, CRef, ABase, ARef)" & vbNewLine & "SELECT R.IDGRArticle, S.ID, " & SQLDate(0, False, False) & ", '', 0" & vbNewLine & vbTab & ", SUM(isnull(DebitQFlow,0))-SUM(isnull(CreditQFlow,0)), SUM(isnull(DebitAltQFlow,0))-SUM(isnull(CreditAltQFlow,0)), SUM(isnull(DebitFlowBase,0))-SUM(isnull(CreditFlowBase,0)), SUM(isnull(DebitFlowRef,0))-SUM(isnull(CreditFlowRef,0)), 0, 0" & vbNewLine & "FROM DBalanceStore R, DRStore S, GRArticle A" & vbNewLine & "WHERE S.ID=R.IDDRStore and A.ID=R.IDGRArticle AND R.DocDate<" & SQLDate(dBalanceDate, False, False) & Replace(sSOrderDateFilter, "R.ArticleType", "A.ArticleType") & strManifestDocFilter & vbNewLine & "GROUP BY R.IDGRArticle, S.ID")
 					End If
 					If Not (cSAFCallBack Is Nothing) Then
@@ -704,6 +704,7 @@ Partial Public Class DPAMovement
 ' each final notification is still attempted. Success decides whether the error message is shown.
 LErrorHandler:
 		On Error Resume Next
+		MakeReport = Success
 		rstMove = Nothing
 		If Not (cSAFCallBack Is Nothing) Then
 			cSAFCallBack.Notify(1001, SAFNotifyEnum_Processed, "", Nothing)

@@ -184,7 +184,7 @@ Public Class DRIntrCustomsProc
         If errs <> "" Then
             ISAFObject_CancelUpdate()
             'SetError
-            mData.Attributes(ISAFObjectAttributeEnum.ISAF_OA_HASERROR) = False
+            mData.Attributes(ISAFObjectAttributeEnum.ISAF_OA_HASERROR) = True
             mData.Attributes(ISAFObjectAttributeEnum.ISAF_OA_ERRORDESCRIPTION) = errs
             mErrorDescription = errs
             Return False

@@ -22,6 +22,7 @@ Public Class DRStockReserveRel
     ''' </summary>
     Private ReadOnly Property IsValid() As Boolean Implements SAFTypeLibNET.ISAFObject.IsValid
         Get
+            mErrorDescription = ""
             Dim res As Boolean = mData.IsValid
             If res Then
                 ' With no current row there is nothing to check, so validation passes without
@@ -219,6 +220,7 @@ Public Class DRStockReserveRel
     End Function
 
     Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
+        mErrorDescription = ""
         Dim res As Boolean = mData.Update
         Return res
     End Function
@@ -228,6 +230,7 @@ Public Class DRStockReserveRel
     End Function
 
     Private Function ISAFObject_Delete() As Boolean Implements ISAFObject.Delete
+        mErrorDescription = ""
         Return mData.Delete
     End Function
 
@@ -374,8 +377,9 @@ Public Class DRStockReserveRel
                     Return [params]
 
                 Case ISAFObjectAttributeEnum.ErrorDescription
-                    ' Returns the text set locally by IsValid, not the engine's value.
-                    Return mErrorDescription
+                    ' Returns the text set locally by IsValid when present, otherwise the engine's value.
+                    If mErrorDescription <> "" Then Return mErrorDescription
+                    Return mData.Attributes(index)
 
                 Case ISAFObjectAttributeEnum.InView
                     Return False

@@ -59,9 +59,9 @@ Partial Class PDReceiptD
 				RR = mSAFConnect.Parent.InitObject("SELECT TOP 1 IDGRCompany, IDPartner, IsCertified " & vbCrLf & _
 				 "FROM GDocument WHERE ID = " & ID_PDInvoice, "", "", "", CType(3, SAFTypeLibNET.SAFRecordSetType))
 
-				' Prompts only run with a callback present and the user's CreatePDInvoice option
-				' at 0. Otherwise bIsCert and bNText stay False.
-				If Not CallBack Is Nothing And CInt(mSAFConnect.GetUserOption(IDUserSettings, Me.SAFType, "CreatePDInvoice", 0)) = 0 Then
+				' Prompts only run with a callback present, the invoice found and the user's
+				' CreatePDInvoice option at 0. Otherwise bIsCert and bNText stay False.
+				If Not CallBack Is Nothing And Not RR.EOF And CInt(mSAFConnect.GetUserOption(IDUserSettings, Me.SAFType, "CreatePDInvoice", 0)) = 0 Then
 					If RR.Field("ISCertified") Then
 						bIsCert = True
 						If CStr(mSAFConnect.GetUserOption(mSAFConnect.UserID, "PDReceiptD", "AskDocRel", "")) <> "AlwaysNo" Then
@@ -103,7 +103,7 @@ Partial Class PDReceiptD
 					End If
 				End If
 
-				If CInt(mData.Field("IDPartner")) = CInt(RR.Field("IDPartner")) Then
+				If Not RR.EOF AndAlso CInt(mData.Field("IDPartner")) = CInt(RR.Field("IDPartner")) Then
 					bSameBRAccount = True
 				End If
 				' The link is dropped when the invoice row is gone, or when it is certified or

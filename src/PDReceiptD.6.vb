@@ -23,7 +23,7 @@ Partial Public Class PDReceiptD
       Dim lArray As String()
       Dim lIDTransDoc As Integer
       Dim lUserID As Integer
-      Dim lDocDate As Date
+      Dim lDocDate As Date = Today()
       Dim lRowsOnCurrentDoc As Boolean
       Dim lSourceDocNo As String
       Dim lExecuteNext As Boolean
@@ -108,7 +108,7 @@ Partial Public Class PDReceiptD
          GoTo ErrHandler
       End If
 
-      If Not lISAFCallback Is Nothing Then lISAFCallback.Notify(lUserID, Mellaria.SAF.SAFTypeLibNET.enuSAFNotifies.SAFProgresEnd)
+      If Not lISAFCallback Is Nothing Then lISAFCallback.Notify(1001, Mellaria.SAF.SAFTypeLibNET.enuSAFNotifies.SAFProgresEnd)
 
       ' Get the document type and series of the documents to be created in this procedure from the user options.
       lGRDocType = mSAFConnect.GetUserOption(lUserID, "PDReceiptD", "GRDocType")
@@ -133,7 +133,7 @@ Partial Public Class PDReceiptD
       ' Get the amount to be transferred from the sheet to be updated
 
       lRecordSet = lISAFServer.InitObject("SELECT SUM(R.Amount) AS Amount, SUM(R.AmountBase) AS AmountBase, SUM(R.Quantity) AS Quantity" & vbCrLf & _
-         "FROM DDStoreDRow R INNER JOIN " & lTargetTable & " T ON T.ID=R.IDGDocument", , , , Mellaria.SAF.SAFTypeLibNET.SAFRecordSetType.SAFRecordSetUpdatable)
+         "FROM DDStoreDRow R INNER JOIN " & lTargetTable & " T ON T.ID=R.IDGDocument" & If(lTmpTransDocRows = "", "", " WHERE R.ID in(" & Mid(lTmpTransDocRows, 2) & ")"), , , , Mellaria.SAF.SAFTypeLibNET.SAFRecordSetType.SAFRecordSetUpdatable)
       If Not lRecordSet.EOF Then
           lAmount = CDec(lRecordSet.Field("AmountBase"))
           lQuantity = CDec(lRecordSet.Field("Quantity"))
@@ -175,8 +175,8 @@ Partial Public Class PDReceiptD
 
       ' Populates the lParams ISAFParam object with the required values that will be passed into the ISAFCallback interface
       lParams = lISAFServer.newISAFParams
-      ' Without a callback, or with NoUI set, no dialog is shown. The date then stays at the Date
-      ' default, the amount at 0, the partner code empty and the split by value. RowsOnCurrentDoc
+      ' Without a callback, or with NoUI set, no dialog is shown. The date then stays at today's
+      ' date, the amount at 0, the partner code empty and the split by value. RowsOnCurrentDoc
       ' keeps the user option value.
       If Not lISAFCallback Is Nothing And Not CBool(Mellaria.SAF.ServFunctions.SAFServFunctions.ParamsValue(pParams, "NoUI")) Then
          If Mellaria.SAF.ServFunctions.SAFServFunctions.ParamsCount(pParams, "ID") = 1 Then
@@ -355,10 +355,10 @@ Partial Public Class PDReceiptD
                                        "FROM " & lTargetTable, Mellaria.SAF.SAFTypeLibNET.SQLExecuteEnum.SQLExecDirect)
       End If
 
-      ' And binds tighter than Or, so this reads lAmount <> 0 Or (lQuantity <> 0 And lIsQuantity).
+      ' This reads (lAmount <> 0 And Not lIsQuantity) Or (lQuantity <> 0 And lIsQuantity).
       ' Everything down to the matching End If runs only under this test: the row copy, the
       ' IDFirst linking, the zero-row cleanup and the rounding correction.
-      If lAmount <> 0 Or lQuantity <> 0 And lIsQuantity Then
+      If (lAmount <> 0 And Not lIsQuantity) Or (lQuantity <> 0 And lIsQuantity) Then
 
           mSAFConnect.ExecuteSQL("INSERT INTO DDStoreDRow (IDGDocument, IDDoc, SortNo, SYS_FLAGS" & vbCrLf & _
                                         "   , SourceIDFirst, DocDate" & vbCrLf & _
@@ -410,7 +410,7 @@ Partial Public Class PDReceiptD
       ' to zero.
       mSAFConnect.ExecuteSQL("DELETE FROM DDStoreDRow WHERE IDDoc=" & lIDTransDoc & " AND Amount=0 AND Quantity=0 AND SYS_FLAGS=1")
       lRecordSet = mSAFConnect.Parent.InitObject("SELECT SUM(Amount) AS A, MAX(ID) AS mxID FROM DDStoreDRow WHERE IDDoc=" & lIDTransDoc & " AND SYS_FLAGS=1")
-      If Not lRecordSet.EOF Then
+      If Not lRecordSet.EOF AndAlso Not IsDBNull(lRecordSet.Field("A")) Then
          ' Rounding leaves the shares short of or over the entered amount. The difference goes to
          ' the highest-ID row of this run. Example: 100 split over three equal rows gives 33.33
          ' each, a sum of 99.99, so 0.01 is added to one row.
@@ -496,11 +496,11 @@ ErrHandler:
 
       ' Only an unexpected failure reaches this branch: no message was set and the run did not
       ' finish. lIDTransDoc holds either the new document or, in RowsOnCurrentDoc mode, the
-      ' existing one, and that document is deleted. Known failures set lMessageString first, so
+      ' existing one, and only a new document is deleted. Known failures set lMessageString first, so
       ' they keep the document.
       If Not lExecuteNext And lMessageString = "" Then
          ' If unexpected error, delete the document
-         If lIDTransDoc <> 0 Then
+         If lIDTransDoc <> 0 And Not lRowsOnCurrentDoc Then
             mSAFConnect.ExecuteSQL("DELETE FROM GDocument WHERE ID=" & lIDTransDoc, Mellaria.SAF.SAFTypeLibNET.SQLExecuteEnum.SQLExecNoResult)
          End If
          lMessageString = lISAFServer.Translate("Err_CreateDoc")

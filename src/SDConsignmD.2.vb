@@ -56,9 +56,9 @@ Partial Public Class SDConsignmD
 
                    With mSAFConnect.Parent.InitObject("SELECT TOP 1 IDGRCompany, IDPartner, IsCertified FROM GDocument WHERE ID = " & IDSDInvoice, , , , SAFRecordSetType.AsForwardOnly)
 
-                       ' The certified and partner checks run only when a callback exists and
-                       ' automatic invoice creation is off.
-                       If CallBack IsNot Nothing And CInt(mSAFConnect.GetUserOption(UserID, SAFType, "CreateSDInvoice", 0, False)) = 0 Then
+                       ' The certified and partner checks run only when a callback exists, the
+                       ' invoice is found and automatic invoice creation is off.
+                       If CallBack IsNot Nothing And Not .EOF And CInt(mSAFConnect.GetUserOption(UserID, SAFType, "CreateSDInvoice", 0, False)) = 0 Then
 
                            ' A certified invoice cannot be recreated. DifInCertified also stops
                            ' the invoice step below.
@@ -113,7 +113,7 @@ Partial Public Class SDConsignmD
 
                        End If
 
-                       If mData.Field("IDPartner") = .Field("IDPartner") Then SameGRCompany = True
+                       If Not .EOF AndAlso mData.Field("IDPartner") = .Field("IDPartner") Then SameGRCompany = True
 
                        ' EOF means the referenced invoice row no longer exists, so the note's
                        ' link to it is removed.

@@ -151,6 +151,7 @@ Dim bAudit As Boolean
                 sSourceDocNo = UCase(CStr(SAFServFunctions.ParamsValue(DocParams, "SourceDocNo")))
                 sPromptDate = UCase(CStr(SAFServFunctions.ParamsValue(DocParams, "PromptDate")))
             Else
+                ErrorMessage = ""
                 GoTo MyError_Exit
             End If
         Else
@@ -276,6 +277,7 @@ For Each DocParams In SAFServFunctions.ParamsObject(Params, "ID")
                                 ' With no reserve relations, rs stays as the empty recordset, so
                                 ' the EOF test below finds nothing to report.
                                 If Not rs.EOF Then
+                                    StockReserveIDs = ""
                                     Do While Not rs.EOF
                                         StockReserveIDs &= rs.Field("IDDRStockReserve") & ","
                                         Call rs.NextRec

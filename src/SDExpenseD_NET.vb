@@ -137,6 +137,7 @@ Partial Public Class SDExpenseD
                 End If
                 sqlSourceDocNo = UCase(CStr(ParamsValue(parNew, "SourceDocNo")))
             Else
+                err_ChangeDealState = ""
                 GoTo err_
             End If
 

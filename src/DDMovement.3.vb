@@ -462,7 +462,11 @@ Partial Public Class DDMovement
                         ' The header must be saved before the rows are updated and before
                         ' AfterUpdate runs. AfterUpdate and the after-snapshot read the stored
                         ' values.
-                        .Update()
+                        If Not .Update() Then
+                            .CancelUpdate()
+                            RollBack = True
+                            GoTo NextItem
+                        End If
 
                         ' Only SQL Server gets the row DealState written here. On other
                         ' databases this step touches only Cost. Leaving P always zeroes Cost

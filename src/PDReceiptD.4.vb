@@ -395,7 +395,11 @@ Partial Public Class PDReceiptD
                         .Field("IDGRDocSeries") = DocSeries
                         .Field("DealState") = DealState2
 
-                        .Update()
+                        If Not .Update() Then
+                            .CancelUpdate()
+                            ChangeDealStateExec = True
+                            GoTo Next_Doc
+                        End If
 
                         ' On MSSQL the rows take the new DealState. On every database, leaving
                         ' pre-reserved zeroes the row Cost.

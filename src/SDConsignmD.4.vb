@@ -358,7 +358,11 @@ For Each DocParams In SAFServFunctions.ParamsObject(Params, "ID")
                     .Field("DealState") = sOutputDealState
                     ' The header is saved before the row states are rewritten and before
                     ' AfterUpdate runs.
-                    Call .Update()
+                    If Not .Update() Then
+                        Call .CancelUpdate()
+                        bStateChanged = True
+                        GoTo NextProc
+                    End If
                     ' On SQL Server the rows get the new DealState with triggers fired. Leaving
                     ' "P" also zeroes Cost. Other databases only zero Cost here.
                     If mSAFConnect.DBType = SAFTypeLibNET.DBTypeEnum.SAFDBTypeSQLServer Then

@@ -329,7 +329,11 @@ Partial Public Class SDExpenseD
                         .Field("DealState") = NewDealState
                         ' The header is saved before the row updates and AfterUpdate below, which
                         ' act on the stored document.
-                        .Update()
+                        If Not .Update() Then
+                            .CancelUpdate()
+                            passiveInStockBal = True
+                            GoTo Next_ID
+                        End If
                         ' On SQL Server the row DealState is updated here as well. Otherwise only
                         ' Cost is reset, and the row DealState is not touched by this method.
                         If mSAFConnect.DBType = DBTypeEnum.dbSQLServer Then

@@ -161,8 +161,7 @@ Partial Public Class PDReceiptD
                 SourceDocNo = UCase(CStr(ParamsValue(P, "SourceDocNo")))
                 PromptDate = UCase(CStr(ParamsValue(P, "PromptDate")))
             Else
-                ' ErrMsg still holds the generic failure text here, so cancelling this prompt
-                ' shows it.
+                ErrMsg = ""
                 GoTo Err_Renamed
             End If
         Else

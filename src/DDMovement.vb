@@ -125,7 +125,7 @@ Imports Mellaria.SAF.ServFunctions
             gdoc = Nothing
             ' The identifier is assigned only once, after DocUpdate succeeds, so mData.Update
             ' stores it with the record.
-            If CStr(mData.Field("DocGUID")) = "" Then
+            If IsDBNull(mData.Field("DocGUID")) OrElse CStr(mData.Field("DocGUID")) = "" Then
                 mData.Field("DocGUID") = System.Guid.NewGuid.ToString
             End If
             ISAFObject_Update = mData.Update

@@ -197,7 +197,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
 
         ' Generated after DocUpdate and before the save, and only when empty, so an existing GUID
         ' never changes.
-        If mData.Field("DocGUID") = "" Then
+        If IsDBNull(mData.Field("DocGUID")) OrElse mData.Field("DocGUID") = "" Then
             mData.let_Field("DocGUID", System.Guid.NewGuid.ToString)
         End If
 

@@ -316,7 +316,7 @@ Partial Public Class PDReceiptD
             objFormObj = Nothing
 
             ' A GUID is assigned only when DocGUID is empty, so an existing one is never replaced.
-            If CStr(mData.Field("DocGUID")) = "" Then mData.let_Field("DocGUID", System.Guid.NewGuid().ToString())
+            If IsDBNull(mData.Field("DocGUID")) OrElse CStr(mData.Field("DocGUID")) = "" Then mData.let_Field("DocGUID", System.Guid.NewGuid().ToString())
             ISAFObject_Update = mData.Update
         End If
     End Function

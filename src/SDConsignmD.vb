@@ -283,7 +283,7 @@ Partial Public Class SDConsignmD
     Params = Nothing
     reqDoc = Nothing
     ' A GUID is generated only while DocGUID is empty, so an existing one survives later updates.
-    If CStr(mData.Field("DocGUID")) = "" Then mData.Field("DocGUID") = Guid.NewGuid().ToString
+    If IsDBNull(mData.Field("DocGUID")) OrElse CStr(mData.Field("DocGUID")) = "" Then mData.Field("DocGUID") = Guid.NewGuid().ToString
     ISAFObject_Update = mData.Update()
 
   End Function

@@ -170,7 +170,7 @@ Partial Public Class SDExpenseD
 
         ' A GUID is set only after DocUpdate succeeds and only when empty, so an existing one is
         ' kept.
-        If CStr(mData.Field("DocGUID")) = "" Then
+        If IsDBNull(mData.Field("DocGUID")) OrElse CStr(mData.Field("DocGUID")) = "" Then
             mData.let_Field("DocGUID", Guid.NewGuid().ToString())
         End If
         Return mData.Update

@@ -58,6 +58,25 @@ Public Class CostInventoryTests
             db.Run("DDCostInvD", "exec", "CreateFIFODetailCostInventoryDoc", "ID=" & doc)
             Assert.Equal("1:-6 2:-4", Rows(db, doc))
             Assert.Equal("FD", db.Text("SELECT DocType FROM GDocument WHERE ID=@p0", doc))
+            ' Jan 10's receipt as two equal rows of 5 for 70 is valued as one of 10 for 140.
+            db.Sql("UPDATE DDStoreDRow SET BaseQuantity=5, Cost=70 WHERE IDDoc=91")
+            db.Sql("INSERT INTO DDStoreDRow (IDDoc, IDGRArticle, IDReceiverStore, BaseQuantity, Cost, ArticleType, DealState, DocDate) VALUES (91, 1, 1, 5, 70, 'G', '', '2026-01-10')")
+            db.Run("DDCostInvD", "exec", "CreateFIFOCostInventoryDoc", "ID=" & doc)
+            Assert.Equal("-:-10", Rows(db, doc))
+            db.Run("DDCostInvD", "exec", "CreateFIFODetailCostInventoryDoc", "ID=" & doc)
+            Assert.Equal("1:-6 2:-4", Rows(db, doc))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AStoreFilterWithoutAFixedDateTakesNoBalanceSnapshot()
+        Using db As New TestDb
+            Dim doc = Document(db)
+            ' Without a fixed date the rows give the whole stock; the snapshot would count Jan 5 twice.
+            db.Sql("UPDATE GDocument SET IDDRStore=1 WHERE ID=@p0", doc)
+            db.Sql("INSERT INTO DBalanceStore (IDGRArticle, IDDRStore, DocDate, DebitQFlow, DebitFlowBase) VALUES (1, 1, '2026-01-05', 10, 100)")
+            db.Run("DDCostInvD", "exec", "CreateCostInventoryDoc", "ID=" & doc)
+            Assert.Equal("-:16", Rows(db, doc))
         End Using
     End Sub
 

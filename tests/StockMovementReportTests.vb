@@ -32,6 +32,7 @@ Public Class StockMovementReportTests
         Using db As New TestDb
             Dim report = February(db)
             Dim output = db.Run("DPAMovement", "exec", "MakeReport", "ID=" & report)
+            Assert.Contains("result: True", output)
             Assert.Contains("ReturnID=" & report, output)
             Assert.Contains("[Notify saflNotifyProgress]", output)
             Assert.Equal("1:10+3-4=9", Flows(db))
@@ -40,6 +41,19 @@ Public Class StockMovementReportTests
             db.Run("DPAMovement", "exec", "MakeReport", "ID=" & report)
             Assert.Equal(1D, db.Number("SELECT COUNT(*) FROM DPAMovementRow"))
             Assert.Equal(0D, db.Number("SELECT COUNT(*) FROM sqlite_master WHERE name LIKE 'tmpAMovement%'"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WithoutDatesThePeriodStartsAtTheFixedDateWithTheSnapshotAsOpening()
+        Using db As New TestDb
+            February(db)
+            ' The snapshot before the fixed date of Feb 1 holds the 10 NAIL received on Jan 5.
+            db.SetOption("DateFixed", "Store", #2/1/2026#.ToOADate())
+            db.Sql("INSERT INTO DBalanceStore (IDGRArticle, IDDRStore, DocDate, DebitQFlow, DebitFlowBase) VALUES (1, 1, '2026-01-31', 10, 100)")
+            Dim report = db.Add("DPAMovement")
+            db.Run("DPAMovement", "exec", "MakeReport", "ID=" & report)
+            Assert.Equal("1:10+3-4=9", Flows(db))
         End Using
     End Sub
 

@@ -153,6 +153,11 @@ Public Class GoodsReceiptTests
             Assert.Equal("33.33,33.33,33.34", db.Text("SELECT group_concat(Amount) FROM (SELECT Amount FROM DDStoreDRow WHERE IDDoc=@p0 ORDER BY ID)", target))
             Assert.Equal(1D, db.Number("SELECT COUNT(*) FROM GDocRel WHERE IDPrevDoc=@p0 AND IDNextDoc=@p1", doc, target))
             Assert.Equal(1D, db.Number("SELECT IDPartner FROM GDocument WHERE ID=@p0", target))
+
+            ' Rows chosen by RowID share the whole amount between them.
+            Dim first = db.Number("SELECT MIN(ID) FROM DDStoreDRow WHERE IDDoc=@p0", doc)
+            db.Run("PDReceiptD", "exec", "CreateTransDoc", "ID=" & doc, "RowID.1=" & first, "RowID.2=" & (first + 1), "Amount=100", "Proportion=Amount")
+            Assert.Equal("50.0,50.0", db.Text("SELECT group_concat(Amount) FROM (SELECT Amount FROM DDStoreDRow WHERE IDDoc=(SELECT MAX(ID) FROM GDocument) ORDER BY ID)"))
         End Using
     End Sub
 

@@ -324,7 +324,7 @@ ErrHandler:
         End If
     End Function
 
-#If False Then ' The class's FormatIDList is the one in DDCostInvD.5.vb.
+#If False Then ' The class's FormatIDList is the one in DDCostInvD.FIFODetailCostInventoryDoc.vb.
     ''' <summary>
     ''' Normalises a comma-separated ID list before it goes into SQL. For example, " 12, 7,,3"
     ''' becomes "12,7,3".

@@ -21,14 +21,14 @@ Partial Public Class DDMovement
         ' goes through ErrorHandler, both on success and on error.
         Const ProcName As String = "ChangeDealState"
 
-        Dim I As Integer
-        Dim K As Integer
+        Dim DocSeriesID As Integer
+        Dim DocTypeID As Integer
         Dim ProcMessage As String
         Dim CallBack As ISAFCallback
         Dim DocNo As Integer
         Dim DealState As String
-        Dim NewDealState As String
-        Dim Field As String
+        Dim SourceSAFType As String
+        Dim SQL As String
         Dim RSet As ISAFObject
         Dim Rset1 As ISAFObject
         Dim RSet2 As ISAFObject
@@ -36,19 +36,19 @@ Partial Public Class DDMovement
         Dim DocParam As ISAFParams
         Dim UpdatePar As ISAFParams
         Dim RollBack As Boolean
-        Dim RollBackCounter As Integer
-        Dim Options As String
-        Dim UserDefault As String
+        Dim UserID As Integer
+        Dim DocDateOption As String
+        Dim TargetSAFType As String
         Dim Values As String()
-        Dim Series As String
-        Dim DeliveryTime As Date
+        Dim SourceDocNoOption As String
+        Dim ChosenDocDate As Date
 
-        Dim DealState_a As String
+        Dim TargetDealState As String
 
         Dim UseStockAccounting As Boolean
 
         Dim Text As String
-        Dim TestText As String
+        Dim ArticleTypeFilter As String
         Dim ReserveIDs As String
         Dim TotalItemCount As Integer
         Dim ProgressRatio As Integer
@@ -63,9 +63,9 @@ Partial Public Class DDMovement
         ' message still reports a failure. It is cleared on success and on user cancel.
         ProcMessage = mSAFConnect.Parent.Translate("Err_ChangeDealState")
         On Error GoTo ErrorHandler
-        ' RollBackCounter holds the current user ID and is the user key for every
+        ' UserID holds the current user ID and is the user key for every
         ' GetUserOption call below.
-        RollBackCounter = mSAFConnect.UserID
+        UserID = mSAFConnect.UserID
 
         If Params.Exists("CallBack") Then
             CallBack = ParamsValue(Params, "CallBack")
@@ -97,10 +97,10 @@ Partial Public Class DDMovement
 
         DealState = RSet.Field("DealState")
         ' Only "", "P" and "R" are accepted; anything else ends with the generic message.
-        ' NewDealState is the type name plus the source state, e.g. "DDMovement" & "P" =
+        ' SourceSAFType is the type name plus the source state, e.g. "DDMovement" & "P" =
         ' "DDMovementP". It serves as a key prefix for the user options below.
         If DealState = "" Or DealState = "P" Or DealState = "R" Then
-            NewDealState = SAFType & DealState
+            SourceSAFType = SAFType & DealState
         Else
             GoTo ErrorHandler
         End If
@@ -109,9 +109,9 @@ Partial Public Class DDMovement
         ' becomes P, and P or R becomes posted.
         If SAFType = "DDProduction" Or SAFType = "PDReceiptD" Or SAFType = "DDMovement" Then
             If DealState = "" Then
-                DealState_a = "P"
+                TargetDealState = "P"
             Else
-                DealState_a = ""
+                TargetDealState = ""
             End If
         Else
             ' The dialog offers only the two states other than the current one. Without a
@@ -119,10 +119,10 @@ Partial Public Class DDMovement
             If Not CallBack Is Nothing And Not CBool(ParamsValue(Params, "NoUI")) Then
 
                 PrPar = mSAFConnect.Parent.newISAFParams()
-                If NewDealState = SAFType Then
+                If SourceSAFType = SAFType Then
                     ParamsValue(PrPar, "DealState") = New Object() {"PreReserved", "Reserved"}
                     ParamsValue(PrPar, "DealState", "DefaultValue") = "PreReserved"
-                ElseIf NewDealState = SAFType & "P" Then
+                ElseIf SourceSAFType = SAFType & "P" Then
                     ParamsValue(PrPar, "DealState") = New Object() {SAFType, "Reserved"}
                     ParamsValue(PrPar, "DealState", "DefaultValue") = SAFType
                 Else
@@ -134,12 +134,12 @@ Partial Public Class DDMovement
 
                 If CallBack.InputBox(1001, PrPar) Then
                     If CStr(ParamsValue(PrPar, "DealState")) = SAFType Then
-                        DealState_a = ""
+                        TargetDealState = ""
                     Else
                         If CStr(ParamsValue(PrPar, "DealState")) = "PreReserved" Then
-                            DealState_a = "P"
+                            TargetDealState = "P"
                         Else
-                            DealState_a = "R"
+                            TargetDealState = "R"
                         End If
                     End If
                 Else
@@ -148,29 +148,29 @@ Partial Public Class DDMovement
                 End If
                 PrPar = Nothing
             Else
-                DealState_a = ParamsValue(Params, "DealState")
+                TargetDealState = ParamsValue(Params, "DealState")
             End If
         End If
 
 
-        If DealState_a = "P" Then
+        If TargetDealState = "P" Then
             ' A pre-reservation target requires the CreatePreReservation user option. Without
             ' it the run stops with a specific message.
-            If Not CBool(mSAFConnect.GetUserOption(RollBackCounter, SAFType, "CreatePreReservation")) Then
+            If Not CBool(mSAFConnect.GetUserOption(UserID, SAFType, "CreatePreReservation")) Then
                 ProcMessage = mSAFConnect.Parent.Translate("Err_NoPreReservations")
                 GoTo ErrorHandler
             End If
-            UserDefault = SAFType & "P"
-        ElseIf DealState_a = "R" Then
-            UserDefault = SAFType & "R"
+            TargetSAFType = SAFType & "P"
+        ElseIf TargetDealState = "R" Then
+            TargetSAFType = SAFType & "R"
         Else
-            UserDefault = SAFType
+            TargetSAFType = SAFType
         End If
         ' Option keys pair the source and the target, e.g. "DDMovementP.DDMovement" when going
         ' from pre-reserved to posted. Document type, series, date and numbering can therefore
         ' differ per transition.
-        Series = mSAFConnect.GetUserOption(RollBackCounter, NewDealState & "." & UserDefault, "SourceDocNo", "Current")
-        Options = mSAFConnect.GetUserOption(RollBackCounter, NewDealState & "." & UserDefault, "DocDate", "Current")
+        SourceDocNoOption = mSAFConnect.GetUserOption(UserID, SourceSAFType & "." & TargetSAFType, "SourceDocNo", "Current")
+        DocDateOption = mSAFConnect.GetUserOption(UserID, SourceSAFType & "." & TargetSAFType, "DocDate", "Current")
 
         ReDim Values(1)
         Values(0) = mSAFConnect.Parent.Translate("Count")
@@ -190,7 +190,7 @@ Partial Public Class DDMovement
         PrPar = mSAFConnect.Parent.newISAFParams()
         If Not CallBack Is Nothing And Not CBool(ParamsValue(Params, "NoUI")) Then
             ParamsValue(PrPar, "DocDate") = New Object() {"", "Current", "DeliveryDate", "FromSourceDoc"}
-            ParamsValue(PrPar, "DocDate", "DefaultValue") = Options
+            ParamsValue(PrPar, "DocDate", "DefaultValue") = DocDateOption
             ParamsValue(PrPar, "DocDate", "Translate") = True
             ParamsValue(PrPar, "DocDate", "SelectOnly") = True
 
@@ -198,45 +198,45 @@ Partial Public Class DDMovement
             ParamsValue(PrPar, "DocDateValue", "DateFormat") = True
             ParamsValue(PrPar, "DocDateValue", "DefaultValue") = Today
             ParamsValue(PrPar, "SourceDocNo") = New Object() {"Current", "FromSourceDoc"}
-            ParamsValue(PrPar, "SourceDocNo", "DefaultValue") = Series
+            ParamsValue(PrPar, "SourceDocNo", "DefaultValue") = SourceDocNoOption
             ParamsValue(PrPar, "SourceDocNo", "Translate") = True
             If CallBack.InputBox(1001, PrPar) Then
-                Options = UCase(ParamsValue(PrPar, "DocDate"))
-                If IsDate(ParamsValue(PrPar, "DocDateValue")) Then DeliveryTime = ParamsValue(PrPar, "DocDateValue")
-                Series = UCase(ParamsValue(PrPar, "SourceDocNo"))
+                DocDateOption = UCase(ParamsValue(PrPar, "DocDate"))
+                If IsDate(ParamsValue(PrPar, "DocDateValue")) Then ChosenDocDate = ParamsValue(PrPar, "DocDateValue")
+                SourceDocNoOption = UCase(ParamsValue(PrPar, "SourceDocNo"))
             Else
                 ProcMessage = ""
                 GoTo ErrorHandler
             End If
         End If
 
-        K = mSAFConnect.GetUserOption(RollBackCounter, NewDealState & "." & UserDefault, "GRDocType")
-        I = mSAFConnect.GetUserOption(RollBackCounter, NewDealState & "." & UserDefault, "GRDocSeries")
+        DocTypeID = mSAFConnect.GetUserOption(UserID, SourceSAFType & "." & TargetSAFType, "GRDocType")
+        DocSeriesID = mSAFConnect.GetUserOption(UserID, SourceSAFType & "." & TargetSAFType, "GRDocSeries")
 
-        If K = 0 Then
-            ProcMessage = mSAFConnect.Parent.Translate(UserDefault) & " - " & mSAFConnect.Parent.Translate("Err_DocTypeMissing") & "!"
+        If DocTypeID = 0 Then
+            ProcMessage = mSAFConnect.Parent.Translate(TargetSAFType) & " - " & mSAFConnect.Parent.Translate("Err_DocTypeMissing") & "!"
             GoTo ErrorHandler
-        ElseIf I = 0 Then
+        ElseIf DocSeriesID = 0 Then
             ProcMessage = mSAFConnect.Parent.Translate("tTargetName") & " - " & mSAFConnect.Parent.Translate("Err_DocSeriesMissing") & "!"
             GoTo ErrorHandler
         End If
 
         Text = ""
-        TestText = ""
+        ArticleTypeFilter = ""
 
         rsBeforeInsert = Nothing
         rsAfterInsert = Nothing
 
-        CheckStockReserve = mSAFConnect.GetUserOption(RollBackCounter, "SDConsignmD", "CheckStockReserve")
-        CheckProductionBalance = mSAFConnect.GetUserOption(RollBackCounter, "SDConsignmD", "CheckProductionBalance")
+        CheckStockReserve = mSAFConnect.GetUserOption(UserID, "SDConsignmD", "CheckStockReserve")
+        CheckProductionBalance = mSAFConnect.GetUserOption(UserID, "SDConsignmD", "CheckProductionBalance")
         ' This filter on article type limits which rows take part in the balance check. With
         ' neither option set it stays empty, and the balance check is skipped altogether.
         If CheckStockReserve And CheckProductionBalance Then
-            TestText = " AND R.ArticleType<>N'S'"
+            ArticleTypeFilter = " AND R.ArticleType<>N'S'"
         ElseIf CheckStockReserve Then
-            TestText = " AND R.ArticleType=N'G'"
+            ArticleTypeFilter = " AND R.ArticleType=N'G'"
         ElseIf CheckProductionBalance Then
-            TestText = " AND R.ArticleType=N'P'"
+            ArticleTypeFilter = " AND R.ArticleType=N'P'"
         End If
         ReserveIDs = ""
         For Each DocParam In ParamsObject(Params, "ID")
@@ -252,16 +252,16 @@ Partial Public Class DDMovement
 
                         ' The stock checks run only when leaving or entering P. A change
                         ' between posted and R is not checked here.
-                        If DealState = "P" Or DealState_a = "P" Then
-                            If TestText <> "" Then
+                        If DealState = "P" Or TargetDealState = "P" Then
+                            If ArticleTypeFilter <> "" Then
                                 RSet2 = mSAFConnect.Parent.InitObject("SELECT R.IDGRArticle, S.ID AS StoreID, SUM(R.BaseQuantity) AS Q, 1 AS Income" & vbNewLine & _
                                     "FROM DDStoreDRow R, DRStore S" & vbNewLine & _
-                                    "WHERE S.ID=R.IDReceiverStore AND R.IDDoc=" & DocNo & TestText & vbNewLine & _
+                                    "WHERE S.ID=R.IDReceiverStore AND R.IDDoc=" & DocNo & ArticleTypeFilter & vbNewLine & _
                                     "GROUP BY R.IDGRArticle, S.ID" & vbNewLine & _
                                     "HAVING SUM(R.BaseQuantity)<>0" & vbNewLine & _
                                     "UNION SELECT R.IDGRArticle, S.ID AS StoreID, SUM(R.BaseQuantity) AS Q, 0 AS Income" & vbNewLine & _
                                     "FROM DDStoreDRow R, DRStore S" & vbNewLine & _
-                                    "WHERE S.ID=R.IDSenderStore AND R.IDDoc=" & DocNo & TestText & vbNewLine & _
+                                    "WHERE S.ID=R.IDSenderStore AND R.IDDoc=" & DocNo & ArticleTypeFilter & vbNewLine & _
                                     "GROUP BY R.IDGRArticle, S.ID" & vbNewLine & _
                                     "HAVING SUM(R.BaseQuantity)<>0", , , , SAFRecordSetType.SAFRecordSet_ForwardOnly)
 
@@ -274,7 +274,7 @@ Partial Public Class DDMovement
                                     ' 5 - 8 = -3, so the document is refused. Rounding to 10
                                     ' places keeps tiny Double remainders from reading as
                                     ' negative.
-                                    If CDec(Round(CountStockBalance(mSAFConnect, RSet2.Field("IDGRArticle"), RSet2.Field("StoreID")) + CDbl(If(CInt(RSet2.Field("Income")) = 1, If(DealState_a <> "P", CDec(RSet2.Field("Q")), -CDec(RSet2.Field("Q"))), If(DealState_a = "", -CDec(RSet2.Field("Q")), CDec(RSet2.Field("Q"))))), 10)) < 0 Then
+                                    If CDec(Round(CountStockBalance(mSAFConnect, RSet2.Field("IDGRArticle"), RSet2.Field("StoreID")) + CDbl(If(CInt(RSet2.Field("Income")) = 1, If(TargetDealState <> "P", CDec(RSet2.Field("Q")), -CDec(RSet2.Field("Q"))), If(TargetDealState = "", -CDec(RSet2.Field("Q")), CDec(RSet2.Field("Q"))))), 10)) < 0 Then
                                         RollBack = True
                                         ' The list of offending articles and stores is built
                                         ' only when one document is processed. It needs a
@@ -285,18 +285,18 @@ Partial Public Class DDMovement
                                         If ParamsCount(Params, "ID") = 1 Then
                                             RSet2 = mSAFConnect.Parent.InitObject("SELECT R.IDGRArticle, S.ID AS StoreID, SUM(R.BaseQuantity) AS Q, 1 AS Income, A.Code AS ArticleCode, S.Code AS StoreCode" & vbNewLine & _
                                                 "FROM DDStoreDRow R, GRArticle A, DRStore S" & vbNewLine & _
-                                                "WHERE S.ID=R.IDReceiverStore AND R.IDGRArticle=A.ID AND R.IDDoc=" & DocNo & TestText & vbNewLine & _
+                                                "WHERE S.ID=R.IDReceiverStore AND R.IDGRArticle=A.ID AND R.IDDoc=" & DocNo & ArticleTypeFilter & vbNewLine & _
                                                 "GROUP BY R.IDGRArticle, S.ID, A.Code, S.Code" & vbNewLine & _
                                                 "HAVING SUM(R.BaseQuantity)<>0" & vbNewLine & _
                                                 "UNION SELECT R.IDGRArticle, S.ID AS StoreID, SUM(R.BaseQuantity) AS Q, 0 AS Income, A.Code AS ArticleCode, S.Code AS StoreCode" & vbNewLine & _
                                                 "FROM DDStoreDRow R, GRArticle A, DRStore S" & vbNewLine & _
-                                                "WHERE S.ID=R.IDSenderStore AND R.IDGRArticle=A.ID AND R.IDDoc=" & DocNo & TestText & vbNewLine & _
+                                                "WHERE S.ID=R.IDSenderStore AND R.IDGRArticle=A.ID AND R.IDDoc=" & DocNo & ArticleTypeFilter & vbNewLine & _
                                                 "GROUP BY R.IDGRArticle, S.ID, A.Code, S.Code" & vbNewLine & _
                                                 "HAVING SUM(R.BaseQuantity)<>0", , , , SAFRecordSetType.SAFRecordSet_ForwardOnly)
 
                                             With RSet2
                                                 Do While Not .EOF
-                                                    If CDec(Round(CountStockBalance(mSAFConnect, .Field("IDGRArticle"), .Field("StoreID")) + CDbl(If(CInt(RSet2.Field("Income")) = 1, If(DealState_a <> "P", CDec(RSet2.Field("Q")), -CDec(RSet2.Field("Q"))), If(DealState_a = "", -CDec(RSet2.Field("Q")), CDec(RSet2.Field("Q"))))), 10)) < 0 Then
+                                                    If CDec(Round(CountStockBalance(mSAFConnect, .Field("IDGRArticle"), .Field("StoreID")) + CDbl(If(CInt(RSet2.Field("Income")) = 1, If(TargetDealState <> "P", CDec(RSet2.Field("Q")), -CDec(RSet2.Field("Q"))), If(TargetDealState = "", -CDec(RSet2.Field("Q")), CDec(RSet2.Field("Q"))))), 10)) < 0 Then
                                                         Text = Text & vbNewLine & mSAFConnect.Parent.Translate("GRArticle") & ": " & CStr(.Field("ArticleCode")) & "; " & mSAFConnect.Parent.Translate("DRStore") & ": " & CStr(.Field("StoreCode"))
                                                     End If
                                                     .NextRec()
@@ -314,7 +314,7 @@ Partial Public Class DDMovement
                             ' The lot check runs only when CheckLotReserve is non-zero
                             ' (default 1) and StockReservePreReservation is 0 (default -1).
                             ' With neither option set, the check is off.
-                            If Not CInt(mSAFConnect.GetUserOption(RollBackCounter, "SDConsignmD", "CheckLotReserve", 1)) = 0 And CInt(mSAFConnect.GetUserOption(RollBackCounter, "DRStore", "StockReservePreReservation", -1)) = 0 Then
+                            If Not CInt(mSAFConnect.GetUserOption(UserID, "SDConsignmD", "CheckLotReserve", 1)) = 0 And CInt(mSAFConnect.GetUserOption(UserID, "DRStore", "StockReservePreReservation", -1)) = 0 Then
                                 If mSAFConnect.DBType = SAFTypeLibNET.DBTypeEnum.DBType_SQLServer Then
                                     ' Lot reservation balance per lot, store and article. It
                                     ' is the current reserved quantity, with null treated as
@@ -323,7 +323,7 @@ Partial Public Class DDMovement
                                     ' receiver side and subtracts on the sender side. Any
                                     ' other source state does the opposite. Every row returned
                                     ' is a lot that would go negative.
-                                    Field = "SELECT DR.SerialNo, S.Code AS StoreCode, A.Code AS ArticleCode " + vbNewLine + _
+                                    SQL = "SELECT DR.SerialNo, S.Code AS StoreCode, A.Code AS ArticleCode " + vbNewLine + _
                                         "FROM DDStoreDRow R INNER JOIN GRArticle A ON A.ID = R.IDGRArticle " + vbNewLine + _
                                         vbTab + "INNER JOIN DRStore S ON R.IDReceiverStore = S.ID " + vbNewLine + _
                                         vbTab + "INNER JOIN (SELECT IDDDStoreDRow, IDDRStockReserve, Sum(Quantity) AS Q " + vbNewLine + _
@@ -343,7 +343,7 @@ Partial Public Class DDMovement
                                         "WHERE R.IDDoc = " & CStr(DocNo) & vbNewLine + _
                                         "GROUP BY DR.SerialNo, S.Code, A.Code " + vbNewLine + _
                                         "HAVING IsNull(Sum(C.Quantity + C.RQuantity), 0) " & If(DealState = "P", "-", "+") & " IsNull(Sum(Rel.Q), 0) < 0 "
-                                    RSet2 = mSAFConnect.Parent.InitObject(Field, , , , SAFRecordSetType.SAFRecordSet_DbBrowser)
+                                    RSet2 = mSAFConnect.Parent.InitObject(SQL, , , , SAFRecordSetType.SAFRecordSet_DbBrowser)
                                 Else
                                     ' On other databases the reservation balance is rebuilt
                                     ' from the link rows. The first query collects the
@@ -366,7 +366,7 @@ Partial Public Class DDMovement
                                         ' plus and sender rows count minus. It is then moved
                                         ' by this document's linked quantity, with the same
                                         ' sign rule as the SQL Server query.
-                                        Field = "SELECT DR.SerialNo, S.Code AS StoreCode, A.Code AS ArticleCode " + vbNewLine + _
+                                        SQL = "SELECT DR.SerialNo, S.Code AS StoreCode, A.Code AS ArticleCode " + vbNewLine + _
                                             "FROM (((((DDStoreDRow R INNER JOIN DRStockReserveRel Rel ON R.ID = Rel.IDDDStoreDRow) " + vbNewLine + _
                                             vbTab + "INNER JOIN GRArticle A ON A.ID = R.IDGRArticle) " + vbNewLine + _
                                             vbTab + "INNER JOIN DRStockReserve DR ON Rel.IDDRStockReserve = DR.ID) " + vbNewLine + _
@@ -402,7 +402,7 @@ Partial Public Class DDMovement
                                             "WHERE DR.ID IN (" & ReserveIDs & ") AND C.IDDRStore = R.IDSenderStore AND R.IDDoc = " & CStr(DocNo) + vbNewLine + _
                                             "GROUP BY DR.SerialNo, S.Code, A.Code " + vbNewLine + _
                                             "HAVING Sum(C.Q) " & If(DealState = "P", "-", "+") & " Sum(Rel.Quantity) < 0"
-                                        RSet2 = mSAFConnect.Parent.InitObject(Field, , , , SAFRecordSetType.SAFRecordSet_Information)
+                                        RSet2 = mSAFConnect.Parent.InitObject(SQL, , , , SAFRecordSetType.SAFRecordSet_Information)
                                     End If
                                 End If
                                 If Not RSet2.EOF Then
@@ -428,37 +428,37 @@ Partial Public Class DDMovement
                                 vbTab & "INNER JOIN GRDocSeries S ON S.ID=D.IDGRDocSeries" & vbNewLine & _
                                 "WHERE D.ID=" & DocNo, , , , SAFRecordSetType.SAFRecordSet_Information)
                         End If
-                        ' Without the UI, Options and Series keep the raw user-option values,
-                        ' which are not upper-cased. The comparisons with "FROMSOURCEDOC" and
+                        ' Without the UI, DocDateOption and SourceDocNoOption keep the raw user-option
+                        ' values, which are not upper-cased. The comparisons with "FROMSOURCEDOC" and
                         ' "DELIVERYDATE" still match because Option Compare Text makes string
                         ' equality case-insensitive.
-                        If Series <> "FROMSOURCEDOC" Then
+                        If SourceDocNoOption <> "FROMSOURCEDOC" Then
                             .Field("DocNo") = 0
                             .Field("SourceDocNo") = ""
                         End If
                         ' A document moved to a different series always loses its number, even
                         ' when numbers are kept from the source document.
-                        If CInt(.Field("IDGRDocSeries")) <> I Then .Field("DocNo") = 0
+                        If CInt(.Field("IDGRDocSeries")) <> DocSeriesID Then .Field("DocNo") = 0
 
                         ' The "" option takes the entered date only if it is after 30 Dec
                         ' 1899, the zero of OLE dates. When no dialog was shown, or the entry
-                        ' was not a date, DeliveryTime keeps its default value. That value
+                        ' was not a date, ChosenDocDate keeps its default value. That value
                         ' fails this test, so the date falls through to today. FROMSOURCEDOC
                         ' keeps both dates unchanged. DealDate always follows DocDate.
-                        If Options = "" And DeliveryTime > #12/30/1899# Then
-                            .Field("DocDate") = DeliveryTime
-                            .Field("DealDate") = DeliveryTime
-                        ElseIf Options = "DELIVERYDATE" Then
+                        If DocDateOption = "" And ChosenDocDate > #12/30/1899# Then
+                            .Field("DocDate") = ChosenDocDate
+                            .Field("DealDate") = ChosenDocDate
+                        ElseIf DocDateOption = "DELIVERYDATE" Then
                             .Field("DocDate") = .Field("DeliveryDate")
                             .Field("DealDate") = .Field("DocDate")
-                        ElseIf Options = "FROMSOURCEDOC" Then
+                        ElseIf DocDateOption = "FROMSOURCEDOC" Then
                         Else
                             .Field("DocDate") = Today
                             .Field("DealDate") = .Field("DocDate")
                         End If
-                        .Field("IDGRDocType") = K
-                        .Field("IDGRDocSeries") = I
-                        .Field("DealState") = DealState_a
+                        .Field("IDGRDocType") = DocTypeID
+                        .Field("IDGRDocSeries") = DocSeriesID
+                        .Field("DealState") = TargetDealState
                         ' The header must be saved before the rows are updated and before
                         ' AfterUpdate runs. AfterUpdate and the after-snapshot read the stored
                         ' values.
@@ -473,9 +473,9 @@ Partial Public Class DDMovement
                         ' on every row of the document.
                         If mSAFConnect.DBType = SAFTypeLibNET.DBTypeEnum.DBType_SQLServer Then
                             If DealState = "P" Then
-                                mSAFConnect.ExecuteSQL("UPDATE DDStoreDRow Set Cost=0, DealState=N'" & Replace(DealState_a, "'", "''") & "'" & vbNewLine & "WHERE IDDoc=" & DocNo, SAFTypeLibNET.SQLExecuteEnum.SQLExecute_NoDTCConnect)
+                                mSAFConnect.ExecuteSQL("UPDATE DDStoreDRow Set Cost=0, DealState=N'" & Replace(TargetDealState, "'", "''") & "'" & vbNewLine & "WHERE IDDoc=" & DocNo, SAFTypeLibNET.SQLExecuteEnum.SQLExecute_NoDTCConnect)
                             Else
-                                mSAFConnect.ExecuteSQL("UPDATE DDStoreDRow Set DealState=N'" & Replace(DealState_a, "'", "''") & "'" & vbNewLine & "WHERE IDDoc=" & DocNo, SAFTypeLibNET.SQLExecuteEnum.SQLExecute_NoDTCConnect)
+                                mSAFConnect.ExecuteSQL("UPDATE DDStoreDRow Set DealState=N'" & Replace(TargetDealState, "'", "''") & "'" & vbNewLine & "WHERE IDDoc=" & DocNo, SAFTypeLibNET.SQLExecuteEnum.SQLExecute_NoDTCConnect)
                             End If
                         Else
                             If DealState = "P" Then
@@ -486,7 +486,7 @@ Partial Public Class DDMovement
                         ' When the target is posted, AfterUpdate gets an ID parameter and may
                         ' report DealStateChanged. That marks the run as failed for the final
                         ' message. The document header has already been updated at this point.
-                        If DealState_a = "" Then
+                        If TargetDealState = "" Then
                             UpdatePar = mSAFConnect.Parent.newISAFParams()
                             ParamsValue(UpdatePar, "ID", 1) = DocNo
                             .Execute("AfterUpdate", UpdatePar)

@@ -25,9 +25,9 @@ Partial Public Class SDExpenseD
         Dim recA As Mellaria.SAF.SAFTypeLibNET.ISAFObject
         Dim DealState As String
         Dim SourceDealState As String
-        Dim sqlSourceDocNo As String
-        Dim sqlDealDate As String
-        Dim NewDeaddateValue As Date
+        Dim SourceDocNoOption As String
+        Dim DocDateOption As String
+        Dim NewDocDateValue As Date
         Dim parNew As Mellaria.SAF.SAFParamsTypeLib.ISAFParams
         Dim parID As Mellaria.SAF.SAFParamsTypeLib.ISAFParams
         Dim NewDealState As String
@@ -114,28 +114,28 @@ Partial Public Class SDExpenseD
         End If
         ' These options are keyed by "source.target" type, so each transition has its own
         ' SourceDocNo, DocDate, GRDocType and GRDocSeries settings.
-        sqlSourceDocNo = mSAFConnect.GetUserOption(UserID, DealState & "." & NewDealType, "SourceDocNo", "Current", False)
-        sqlDealDate = mSAFConnect.GetUserOption(UserID, DealState & "." & NewDealType, "DocDate", "Current", False)
+        SourceDocNoOption = mSAFConnect.GetUserOption(UserID, DealState & "." & NewDealType, "SourceDocNo", "Current", False)
+        DocDateOption = mSAFConnect.GetUserOption(UserID, DealState & "." & NewDealType, "DocDate", "Current", False)
 
         parNew = mSAFConnect.Parent.newISAFParams
         If Not callback Is Nothing And Not CBool(ParamsValue(Params, "NoUI")) Then
             ParamsValue(parNew, "DocDate") = New Object() {"", "Current", "DeliveryDate", "FromSourceDoc"}
-            ParamsValue(parNew, "DocDate", "DefaultValue") = sqlDealDate
+            ParamsValue(parNew, "DocDate", "DefaultValue") = DocDateOption
             ParamsValue(parNew, "DocDate", "Translate") = True
             ParamsValue(parNew, "DocDate", "SelectOnly") = True
             ParamsValue(parNew, "DocDateValue") = Today
             ParamsValue(parNew, "DocDateValue", "DateFormat") = True
             ParamsValue(parNew, "DocDateValue", "DefaultValue") = Today
             ParamsValue(parNew, "SourceDocNo") = New Object() {"Current", "FromSourceDoc"}
-            ParamsValue(parNew, "SourceDocNo", "DefaultValue") = sqlSourceDocNo
+            ParamsValue(parNew, "SourceDocNo", "DefaultValue") = SourceDocNoOption
             ParamsValue(parNew, "SourceDocNo", "Translate") = True
             If callback.InputBox(1001, parNew, SAFMsgBoxStyle.OKCancel, "") Then
                 ' Upper-cased to match the DELIVERYDATE and FROMSOURCEDOC tests below.
-                sqlDealDate = UCase(CStr(ParamsValue(parNew, "DocDate")))
+                DocDateOption = UCase(CStr(ParamsValue(parNew, "DocDate")))
                 If IsDate(ParamsValue(parNew, "DocDateValue")) Then
-                    NewDeaddateValue = ParamsValue(parNew, "DocDateValue")
+                    NewDocDateValue = ParamsValue(parNew, "DocDateValue")
                 End If
-                sqlSourceDocNo = UCase(CStr(ParamsValue(parNew, "SourceDocNo")))
+                SourceDocNoOption = UCase(CStr(ParamsValue(parNew, "SourceDocNo")))
             Else
                 err_ChangeDealState = ""
                 GoTo err_
@@ -172,12 +172,12 @@ Partial Public Class SDExpenseD
         Dim StockReserveList As String = ""
         Dim changeStateAudit As Boolean
         Dim i As Integer
-        Dim iArt As Integer
+        Dim DocID As Integer
         For Each parID In ParamsObject(Params, "ID")
-            iArt = ParamsValue(parID, "")
+            DocID = ParamsValue(parID, "")
             ' An ID of 0 is skipped but still counts toward progress.
-            If iArt <> 0 Then
-                rec = mSAFConnect.Parent.InitObject(Me.SAFType, "", "(ID=" & iArt & " AND DealState=N'" & SourceDealState & "')", "", Mellaria.SAF.SAFTypeLibNET.SAFRecordSetType.ForwardOnly)
+            If DocID <> 0 Then
+                rec = mSAFConnect.Parent.InitObject(Me.SAFType, "", "(ID=" & DocID & " AND DealState=N'" & SourceDealState & "')", "", Mellaria.SAF.SAFTypeLibNET.SAFRecordSetType.ForwardOnly)
                 If Not rec Is Nothing Then
                     With rec
                         If .EOF Then
@@ -188,7 +188,7 @@ Partial Public Class SDExpenseD
                         ElseIf SourceDealState = "P" Or NewDealState = "P" Then
                             If sqlArticleTypeFilter <> "" Then
                                 'lookup item row where item is missing in stock balance
-                                recA = mSAFConnect.Parent.InitObject("SELECT R.IDGRArticle, R.IDSenderStore as StoreID, SUM(R.BaseQuantity) AS Q FROM DDStoreDRow R WHERE R.IDDoc=" & iArt & " AND R.IDSenderStore IS NOT NULL" & sqlArticleTypeFilter & " GROUP BY R.IDGRArticle, R.IDSenderStore HAVING SUM(R.BaseQuantity)<>0", "", "", "", SAFRecordSetType.ForwardOnly)
+                                recA = mSAFConnect.Parent.InitObject("SELECT R.IDGRArticle, R.IDSenderStore as StoreID, SUM(R.BaseQuantity) AS Q FROM DDStoreDRow R WHERE R.IDDoc=" & DocID & " AND R.IDSenderStore IS NOT NULL" & sqlArticleTypeFilter & " GROUP BY R.IDGRArticle, R.IDSenderStore HAVING SUM(R.BaseQuantity)<>0", "", "", "", SAFRecordSetType.ForwardOnly)
                                 Do Until recA.EOF
                                     ' The document's quantity is added back when the target is
                                     ' pre-reserved and taken off otherwise, and the sum is rounded
@@ -203,7 +203,7 @@ Partial Public Class SDExpenseD
                                         ' ID is processed. With several IDs, only the generic
                                         ' message is shown at the end.
                                         If ParamsCount(Params, "ID") = 1 Then
-                                            recA = mSAFConnect.Parent.InitObject("SELECT R.IDGRArticle, R.IDSenderStore as StoreID, SUM(R.BaseQuantity) AS Q, A.Code AS ArticleCode, S.Code AS StoreCode FROM DDStoreDRow R, GRArticle A, DRStore S WHERE R.IDDoc=" & iArt & " AND R.IDGRArticle=A.ID AND R.IDSenderStore=S.ID" & sqlArticleTypeFilter & " GROUP BY R.IDGRArticle, R.IDSenderStore, A.Code, S.Code HAVING SUM(R.BaseQuantity)<>0", "", "", "", SAFRecordSetType.ForwardOnly)
+                                            recA = mSAFConnect.Parent.InitObject("SELECT R.IDGRArticle, R.IDSenderStore as StoreID, SUM(R.BaseQuantity) AS Q, A.Code AS ArticleCode, S.Code AS StoreCode FROM DDStoreDRow R, GRArticle A, DRStore S WHERE R.IDDoc=" & DocID & " AND R.IDGRArticle=A.ID AND R.IDSenderStore=S.ID" & sqlArticleTypeFilter & " GROUP BY R.IDGRArticle, R.IDSenderStore, A.Code, S.Code HAVING SUM(R.BaseQuantity)<>0", "", "", "", SAFRecordSetType.ForwardOnly)
                                             With recA
                                                 Do Until .EOF
                                                     If CDec(SAFServFunctions.Round(
@@ -236,12 +236,12 @@ Partial Public Class SDExpenseD
                                         & " INNER JOIN (SELECT IDDDStoreDRow, IDDRStockReserve, Sum(Quantity) AS Q FROM DRStockReserveRel GROUP BY IDDDStoreDRow, IDDRStockReserve) Rel ON R.ID = Rel.IDDDStoreDRow" _
                                         & " INNER JOIN DRStockReserve DR ON Rel.IDDRStockReserve = DR.ID" _
                                         & " LEFT JOIN DCurDRStockReserve C ON DR.ID = C.IDDRStockReserve" _
-                                        & " WHERE C.IDDRStore = R.IDSenderStore AND R.IDDoc = " & iArt _
+                                        & " WHERE C.IDDRStore = R.IDSenderStore AND R.IDDoc = " & DocID _
                                         & " GROUP BY DR.SerialNo, S.Code, A.Code" _
                                         & " HAVING Sum(C.Quantity + C.RQuantity) " & If(SourceDealState = "P", "-", "+") & " Sum(Rel.Q) < 0" _
                                         , "", "", "", SAFRecordSetType.Dynamic)
                                 Else
-                                    recA = mSAFConnect.Parent.InitObject("SELECT DISTINCT B.IDDRStockReserve FROM DDStoreDRow A INNER JOIN DRStockReserveRel B ON A.ID = B.IDDDStoreDRow WHERE A.IDDoc = " & iArt, "", "", "", SAFRecordSetType.Dynamic)
+                                    recA = mSAFConnect.Parent.InitObject("SELECT DISTINCT B.IDDRStockReserve FROM DDStoreDRow A INNER JOIN DRStockReserveRel B ON A.ID = B.IDDDStoreDRow WHERE A.IDDoc = " & DocID, "", "", "", SAFRecordSetType.Dynamic)
                                     If Not recA.EOF Then
                                         StockReserveList = ""
                                         Do Until recA.EOF
@@ -273,7 +273,7 @@ Partial Public Class SDExpenseD
                                             & " GROUP BY R.IDDRStockReserve, R.IDDRStore) C ON DR.ID = C.IDDRStockReserve)" _
                                             & " LEFT JOIN DRStore S ON C.IDDRStore = S.ID)" _
                                             & " WHERE DR.ID IN (" & StockReserveList & ")" _
-                                            & " AND C.IDDRStore = R.IDSenderStore AND R.IDDoc = " & iArt _
+                                            & " AND C.IDDRStore = R.IDSenderStore AND R.IDDoc = " & DocID _
                                             & " GROUP BY DR.SerialNo, S.Code, A.Code" _
                                             & " HAVING Sum(C.Q) " & If(SourceDealState = "P", "-", "+") & " Sum(Rel.Quantity) < 0" _
                                             , "", "", "", SAFRecordSetType.Dynamic)
@@ -296,11 +296,11 @@ Partial Public Class SDExpenseD
                                 & ", D.DealState, T.Code AS DocType, S.Code AS DocSeries" _
                                 & " FROM (GDocument D INNER JOIN GRDocType T ON T.ID=D.IDGRDocType)" _
                                 & " INNER JOIN GRDocSeries S ON S.ID=D.IDGRDocSeries" _
-                                & " WHERE D.ID=" & iArt, "", "", "", SAFRecordSetType.Dynamic)
+                                & " WHERE D.ID=" & DocID, "", "", "", SAFRecordSetType.Dynamic)
                         End If
                         ' FROMSOURCEDOC keeps DocNo and SourceDocNo. Any other choice zeroes DocNo
                         ' and clears SourceDocNo.
-                        If sqlSourceDocNo = "FROMSOURCEDOC" Then
+                        If SourceDocNoOption = "FROMSOURCEDOC" Then
                         Else
                             .Field("DocNo") = 0
                             .Field("SourceDocNo") = ""
@@ -310,16 +310,16 @@ Partial Public Class SDExpenseD
                         If CInt(.Field("IDGRDocSeries")) <> NewDocSeries Then
                             .Field("DocNo") = 0
                         End If
-                        ' NewDeaddateValue stays at the Date default when no valid date was
+                        ' NewDocDateValue stays at the Date default when no valid date was
                         ' entered or NoUI is set. That fails this test, so an empty DocDate choice
                         ' falls to the Else branch and uses today.
-                        If sqlDealDate = "" AndAlso NewDeaddateValue > #12/30/1899# Then
-                            .Field("DocDate") = NewDeaddateValue
-                            .Field("DealDate") = NewDeaddateValue
-                        ElseIf sqlDealDate = "DELIVERYDATE" Then
+                        If DocDateOption = "" AndAlso NewDocDateValue > #12/30/1899# Then
+                            .Field("DocDate") = NewDocDateValue
+                            .Field("DealDate") = NewDocDateValue
+                        ElseIf DocDateOption = "DELIVERYDATE" Then
                             .Field("DocDate") = .Field("DeliveryDate")
                             .Field("DealDate") = .Field("DocDate")
-                        ElseIf sqlDealDate = "FROMSOURCEDOC" Then
+                        ElseIf DocDateOption = "FROMSOURCEDOC" Then
                         Else
                             .Field("DocDate") = Today
                             .Field("DealDate") = .Field("DocDate")
@@ -339,14 +339,14 @@ Partial Public Class SDExpenseD
                         If mSAFConnect.DBType = DBTypeEnum.dbSQLServer Then
                             If SourceDealState = "P" Then
                                 'take data from DDStoreDRow.Cost for preserved doc
-                                mSAFConnect.ExecuteSQL("UPDATE DDStoreDRow Set Cost=0, DealState=N'" & Replace(NewDealState, "'", "''") & "' WHERE IDDoc=" & iArt, SQLExecuteEnum.NoRecords)
+                                mSAFConnect.ExecuteSQL("UPDATE DDStoreDRow Set Cost=0, DealState=N'" & Replace(NewDealState, "'", "''") & "' WHERE IDDoc=" & DocID, SQLExecuteEnum.NoRecords)
                             Else
-                                mSAFConnect.ExecuteSQL("UPDATE DDStoreDRow Set DealState=N'" & Replace(NewDealState, "'", "''") & "' WHERE IDDoc=" & iArt, SQLExecuteEnum.NoRecords)
+                                mSAFConnect.ExecuteSQL("UPDATE DDStoreDRow Set DealState=N'" & Replace(NewDealState, "'", "''") & "' WHERE IDDoc=" & DocID, SQLExecuteEnum.NoRecords)
                             End If
                         Else
                             If SourceDealState = "P" Then
                                 'take data from DDStoreDRow.Cost for preserved doc
-                                mSAFConnect.ExecuteSQL("UPDATE DDStoreDRow Set Cost=0 WHERE IDDoc=" & iArt, SQLExecuteEnum.Standard)
+                                mSAFConnect.ExecuteSQL("UPDATE DDStoreDRow Set Cost=0 WHERE IDDoc=" & DocID, SQLExecuteEnum.Standard)
                             End If
                         End If
                         ' Only when the target is normal does AfterUpdate get a params object. If
@@ -354,18 +354,18 @@ Partial Public Class SDExpenseD
                         ' article codes the single-ID message becomes Err_ChangeDealState1.
                         If NewDealState = "" Then
                             parNew = mSAFConnect.Parent.newISAFParams
-                            ParamsValue(parNew, "ID", "1") = iArt
+                            ParamsValue(parNew, "ID", "1") = DocID
                             .Execute("AfterUpdate", parNew, 0)
                             If ParamsValue(parNew, "DealStateChanged") Then passiveInStockBal = True
                             parNew = Nothing
                         Else
-                            .Execute("AfterUpdate", Nothing, iArt)
+                            .Execute("AfterUpdate", Nothing, DocID)
                         End If
                         If changeStateAudit Then
                             recA = mSAFConnect.Parent.InitObject("SELECT D.DocNo, D.SourceDocNo, D.DocDate, D.DealDate" _
                                 & ", D.DealState, T.Code AS DocType, S.Code AS DocSeries" _
                                 & " FROM (GDocument D INNER JOIN GRDocType T ON T.ID=D.IDGRDocType)" _
-                                & " INNER JOIN GRDocSeries S ON S.ID=D.IDGRDocSeries WHERE D.ID=" & iArt, "", "", "", SAFRecordSetType.Dynamic)
+                                & " INNER JOIN GRDocSeries S ON S.ID=D.IDGRDocSeries WHERE D.ID=" & DocID, "", "", "", SAFRecordSetType.Dynamic)
                             With recA
                                 If Not .EOF Then
                                     ' The last argument is the OLE Automation day number. CInt
@@ -373,7 +373,7 @@ Partial Public Class SDExpenseD
                                     ' day's number.
                                     mSAFConnect.WriteLog(LogActionEnum.Updated _
                                         , Me.SAFType _
-                                        , iArt _
+                                        , DocID _
                                         , Me.SAFType & " deal state changed: """ & CStr(recAudit.Field("DealState")) & """ -> """ & CStr(.Field("DealState")) & """" & vbNewLine _
                                             & If(CStr(recAudit.Field("DocNo")) = CStr(.Field("DocNo")), "", "DOCNO: " & CStr(recAudit.Field("DocNo")) & " -> " & CStr(.Field("DocNo")) & vbNewLine) _
                                             & If(CStr(recAudit.Field("SourceDocNo")) = CStr(.Field("SourceDocNo")), "", "SOURCEDOCNO: " & CStr(recAudit.Field("SourceDocNo")) & " -> " & CStr(.Field("SourceDocNo")) & vbNewLine) _

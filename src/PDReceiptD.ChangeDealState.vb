@@ -5,7 +5,7 @@ Imports Mellaria.SAF.ServFunctions
 Partial Public Class PDReceiptD
     Public Function ChangeDealState(ByRef Params As SAFParamsTypeLib.ISAFParams) As Object
         Dim Callback As Mellaria.SAF.SAFTypeLibNET.ISAFCallback = Nothing
-        Dim I As Integer
+        Dim DocID As Integer
         Dim NotifyNo As Integer
         Dim NotifyStep As Integer
         Dim NotifyDelta As Integer
@@ -14,11 +14,11 @@ Partial Public Class PDReceiptD
         Dim CurrentUser As Integer
         Dim CheckReserve As Boolean
         Dim CheckProduction As Boolean
-        Dim SD_DealState As String
+        Dim SourceDealState As String
         Dim DealStateFilter As String
-        Dim DealState As String
-        Dim DealState1 As String
-        Dim DealState2 As String
+        Dim SourceSAFType As String
+        Dim TargetSAFType As String
+        Dim TargetDealState As String
         Dim DDoc As SAFTypeLibNET.ISAFObject
         Dim DDoc1 As SAFTypeLibNET.ISAFObject
         Dim DDoc2 As SAFTypeLibNET.ISAFObject
@@ -26,7 +26,7 @@ Partial Public Class PDReceiptD
         Dim P As SAFParamsTypeLib.ISAFParams
         Dim P1 As SAFParamsTypeLib.ISAFParams
         Dim IDParam As SAFParamsTypeLib.ISAFParams
-        ' ErrMsg starts as the generic failure text, so every jump to Err_Renamed shows it unless
+        ' ErrMsg starts as the generic failure text, so every jump to ErrorExit shows it unless
         ' ErrMsg was cleared first. An empty ErrMsg reports OK with no message.
         Dim ErrMsg As String = mSAFConnect.Parent.Translate("Err_ChangeDealState")
         Dim ErrList As String
@@ -40,7 +40,7 @@ Partial Public Class PDReceiptD
         Dim DocType As Integer
         Dim DocSeries As Integer
         Dim PromptTime As Integer
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorExit
 
         CurrentUser = mSAFConnect.UserID
 
@@ -54,26 +54,26 @@ Partial Public Class PDReceiptD
         End If
 
         DDoc = mSAFConnect.Parent.InitObject("SELECT DealState FROM GDocument WHERE ID=" & CStr(CInt(ParamsValue(Params, "ID", "1"))), "", "", "", SAFRecordSetType.SAFForwardCursor)
-        If DDoc Is Nothing Then GoTo Err_Renamed Else If DDoc.EOF Then GoTo Err_Renamed
-        SD_DealState = CStr(DDoc.Field("DealState"))
-        If SD_DealState = "" Or SD_DealState = "P" Or SD_DealState = "R" Then
-            DealState = SAFType & SD_DealState
+        If DDoc Is Nothing Then GoTo ErrorExit Else If DDoc.EOF Then GoTo ErrorExit
+        SourceDealState = CStr(DDoc.Field("DealState"))
+        If SourceDealState = "" Or SourceDealState = "P" Or SourceDealState = "R" Then
+            SourceSAFType = SAFType & SourceDealState
         Else
-            GoTo Err_Renamed
+            GoTo ErrorExit
         End If
 
         ' These types get no prompt. Normal becomes pre-reserved, and pre-reserved or reserved
         ' becomes normal.
         If SAFType = "DDProduction" Or SAFType = "PDReceiptD" Then
-            If SD_DealState = "" Then DealState2 = "P" Else DealState2 = ""
+            If SourceDealState = "" Then TargetDealState = "P" Else TargetDealState = ""
         Else
             If Callback IsNot Nothing And CBool(ParamsValue(Params, "NoUI")) = False Then
                 P = mSAFConnect.Parent.newISAFParams
                 ' The list offers only the two states other than the current one.
-                If DealState = SAFType Then
+                If SourceSAFType = SAFType Then
                     ParamsValue(P, "DealState") = New Object() {"PreReserved", "Reserved"}
                     ParamsValue(P, "DealState", "DefaultValue") = "PreReserved"
-                ElseIf DealState = SAFType & "P" Then
+                ElseIf SourceSAFType = SAFType & "P" Then
                     ParamsValue(P, "DealState") = New Object() {SAFType, "Reserved"}
                     ParamsValue(P, "DealState", "DefaultValue") = SAFType
                 Else
@@ -83,42 +83,42 @@ Partial Public Class PDReceiptD
                 ParamsValue(P, "DealState", "Translate") = True
                 If Callback.InputBox(1001, P, SAFMsgBoxStyle.MsgBoxOKCancel, "") Then
                     If CStr(ParamsValue(P, "DealState")) = SAFType Then
-                        DealState2 = ""
+                        TargetDealState = ""
                     ElseIf CStr(ParamsValue(P, "DealState")) = "PreReserved" Then
-                        DealState2 = "P"
+                        TargetDealState = "P"
                     Else
-                        DealState2 = "R"
+                        TargetDealState = "R"
                     End If
                 Else
                     ' Cancelling at this prompt clears ErrMsg, so no message box appears.
                     ErrMsg = ""
-                    GoTo Err_Renamed
+                    GoTo ErrorExit
                 End If
                 P = Nothing
             Else
                 ' Without UI, the caller supplies "DealState" as "", "P" or "R". It is written to
                 ' the document unchanged.
-                DealState2 = ParamsValue(Params, "DealState")
+                TargetDealState = ParamsValue(Params, "DealState")
             End If
         End If
 
-        If DealState2 = "P" Then
+        If TargetDealState = "P" Then
             If Not CBool(mSAFConnect.GetUserOption(CurrentUser, SAFType, "CreatePreReservation", 0, False)) Then
                 ErrMsg = mSAFConnect.Parent.Translate("Err_NoPreReservations")
-                GoTo Err_Renamed
+                GoTo ErrorExit
             End If
-            DealState1 = SAFType & "P"
-        ElseIf DealState2 = "R" Then
-            DealState1 = SAFType & "R"
+            TargetSAFType = SAFType & "P"
+        ElseIf TargetDealState = "R" Then
+            TargetSAFType = SAFType & "R"
         Else
-            DealState1 = SAFType
+            TargetSAFType = SAFType
         End If
 
         ' Options are stored per transition, keyed as "old.new" state names, for example SAFType &
         ' "." & SAFType & "P" for normal to pre-reserved.
-        SourceDocNo = mSAFConnect.GetUserOption(CurrentUser, DealState & "." & DealState1, "SourceDocNo", "Current", False)
-        DocDate = mSAFConnect.GetUserOption(CurrentUser, DealState & "." & DealState1, "DocDate", "Current", False)
-        PromptDate = mSAFConnect.GetUserOption(CurrentUser, DealState & "." & DealState1, "PromptDate", "Count", False)
+        SourceDocNo = mSAFConnect.GetUserOption(CurrentUser, SourceSAFType & "." & TargetSAFType, "SourceDocNo", "Current", False)
+        DocDate = mSAFConnect.GetUserOption(CurrentUser, SourceSAFType & "." & TargetSAFType, "DocDate", "Current", False)
+        PromptDate = mSAFConnect.GetUserOption(CurrentUser, SourceSAFType & "." & TargetSAFType, "PromptDate", "Count", False)
 
         ' Slots 0 and 1 hold the two fixed translated choices. Payment-term codes follow from
         ' index 2, and empty codes are left out.
@@ -162,7 +162,7 @@ Partial Public Class PDReceiptD
                 PromptDate = UCase(CStr(ParamsValue(P, "PromptDate")))
             Else
                 ErrMsg = ""
-                GoTo Err_Renamed
+                GoTo ErrorExit
             End If
         Else
             PromptDate = UCase(mSAFConnect.Parent.Translate(PromptDate))
@@ -180,24 +180,24 @@ Partial Public Class PDReceiptD
             ' the error.
             DDoc = mSAFConnect.Parent.InitObject("SELECT B.PromptTime AS PromptTime FROM GRTermPayment A, GRTermPaymentRow B" & vbCrLf & "WHERE A.ID=B.IDGRTermPayment AND A.Code=N'" & Replace(PromptDate, "'", "''") & "'", "", "", "", SAFRecordSetType.SAFForwardCursor)
             If DDoc Is Nothing Then
-                GoTo Err_Renamed
+                GoTo ErrorExit
             Else
-                If DDoc.EOF Then GoTo Err_Renamed
+                If DDoc.EOF Then GoTo ErrorExit
                 PromptTime = DDoc.Field("PromptTime")
             End If
             DDoc = Nothing
         End If
 
-        DocType = mSAFConnect.GetUserOption(CurrentUser, DealState & "." & DealState1, "GRDocType", 0, False)
-        DocSeries = mSAFConnect.GetUserOption(CurrentUser, DealState & "." & DealState1, "GRDocSeries", 0, False)
+        DocType = mSAFConnect.GetUserOption(CurrentUser, SourceSAFType & "." & TargetSAFType, "GRDocType", 0, False)
+        DocSeries = mSAFConnect.GetUserOption(CurrentUser, SourceSAFType & "." & TargetSAFType, "GRDocSeries", 0, False)
 
         ' A type and a series must be set for this transition; 0 means unset.
         If DocType = 0 Then
-            ErrMsg = mSAFConnect.Parent.Translate(DealState1) & " - " & mSAFConnect.Parent.Translate("Err_DocTypeMissing") & "!"
-            GoTo Err_Renamed
+            ErrMsg = mSAFConnect.Parent.Translate(TargetSAFType) & " - " & mSAFConnect.Parent.Translate("Err_DocTypeMissing") & "!"
+            GoTo ErrorExit
         ElseIf DocSeries = 0 Then
             ErrMsg = mSAFConnect.Parent.Translate("tTargetName") & " - " & mSAFConnect.Parent.Translate("Err_DocSeriesMissing") & "!"
-            GoTo Err_Renamed
+            GoTo ErrorExit
         End If
 
         ErrList = ""
@@ -219,12 +219,12 @@ Partial Public Class PDReceiptD
         DRSerialNumbers = ""
 
         For Each IDParam In ParamsObject(Params, "ID")
-            I = ParamsValue(IDParam, "")
+            DocID = ParamsValue(IDParam, "")
             ' An ID of 0 is skipped but still advances progress.
-            If I Then
+            If DocID Then
                 ' Certified documents, and documents whose state differs from the first one, go to
                 ' Err_Next without any message. They still count toward progress.
-                RecordSet = mSAFConnect.Parent.InitObject(SAFType, "", "(ID=" & CStr(I) & " AND DealState=N'" & SD_DealState & "')", "", SAFRecordSetType.SAFForwardCursor)
+                RecordSet = mSAFConnect.Parent.InitObject(SAFType, "", "(ID=" & CStr(DocID) & " AND DealState=N'" & SourceDealState & "')", "", SAFRecordSetType.SAFForwardCursor)
                 If Not RecordSet Is Nothing Then
                     With RecordSet
                         If .EOF Then GoTo Err_Next
@@ -232,11 +232,11 @@ Partial Public Class PDReceiptD
 
                         ' Balance checks run only when the document enters or leaves the
                         ' pre-reserved state.
-                        If SD_DealState = "P" Or DealState2 = "P" Then
+                        If SourceDealState = "P" Or TargetDealState = "P" Then
                             If DealStateFilter <> "" Then
                                 RS = mSAFConnect.Parent.InitObject("SELECT R.IDGRArticle, R.IDReceiverStore as StoreID, SUM(R.BaseQuantity) AS Q" & vbCrLf & _
                                         "FROM DDStoreDRow R" & vbCrLf & _
-                                        "WHERE R.IDDoc=" & CStr(I) & " AND R.IDReceiverStore IS NOT NULL" & DealStateFilter & vbCrLf & _
+                                        "WHERE R.IDDoc=" & CStr(DocID) & " AND R.IDReceiverStore IS NOT NULL" & DealStateFilter & vbCrLf & _
                                         "GROUP BY R.IDGRArticle, R.IDReceiverStore" & vbCrLf & _
                                         "HAVING SUM(R.BaseQuantity)<>0", "", "", "", SAFRecordSetType.SAFForwardCursor)
                                 While Not RS.EOF
@@ -246,7 +246,7 @@ Partial Public Class PDReceiptD
                                     ' 5 - 8 = -3 when switching to pre-reserved, so the document
                                     ' is refused. Rounding to 10 places keeps tiny decimal
                                     ' residues from reading as negative.
-                                    If CDec(Round(SAFServFunctions.CountStockBalance(mSAFConnect, RS.Field("IDGRArticle"), RS.Field("StoreID"), 0, False, False, False) + If(DealState2 <> "P", CDec(RS.Field("Q")), -CDec(RS.Field("Q"))), 10)) < 0 Then
+                                    If CDec(Round(SAFServFunctions.CountStockBalance(mSAFConnect, RS.Field("IDGRArticle"), RS.Field("StoreID"), 0, False, False, False) + If(TargetDealState <> "P", CDec(RS.Field("Q")), -CDec(RS.Field("Q"))), 10)) < 0 Then
 
                                         ' The first negative balance refuses the whole document.
                                         ' Only a single-ID call re-queries with article and store
@@ -256,13 +256,13 @@ Partial Public Class PDReceiptD
                                         If ParamsCount(Params, "ID") = 1 Then
                                             RS = mSAFConnect.Parent.InitObject("SELECT R.IDGRArticle, R.IDReceiverStore as StoreID, SUM(R.BaseQuantity) AS Q, A.Code AS ArticleCode, S.Code AS StoreCode" & vbCrLf & _
                                                     "FROM DDStoreDRow R, GRArticle A, DRStore S" & vbCrLf & _
-                                                    "WHERE R.IDDoc=" & CStr(I) & " AND R.IDGRArticle=A.ID AND R.IDReceiverStore=S.ID" & DealStateFilter & vbCrLf & _
+                                                    "WHERE R.IDDoc=" & CStr(DocID) & " AND R.IDGRArticle=A.ID AND R.IDReceiverStore=S.ID" & DealStateFilter & vbCrLf & _
                                                     "GROUP BY R.IDGRArticle, R.IDReceiverStore, A.Code, S.Code" & vbCrLf & _
                                                     "HAVING SUM(R.BaseQuantity)<>0", "", "", "", SAFRecordSetType.SAFForwardCursor)
                                             With RS
                                                 While Not .EOF
                                                     If CDec(Round(SAFServFunctions.CountStockBalance(mSAFConnect, .Field("IDGRArticle"), .Field("StoreID"), 0, False, False, False) +
-                                                            If(DealState2 <> "P", CDec(RS.Field("Q")), -CDec(RS.Field("Q"))), 10)) < 0 Then
+                                                            If(TargetDealState <> "P", CDec(RS.Field("Q")), -CDec(RS.Field("Q"))), 10)) < 0 Then
                                                         ErrList = ErrList & vbCrLf & mSAFConnect.Parent.Translate("GRArticle") & ": " & CStr(.Field("ArticleCode")) & "; " & mSAFConnect.Parent.Translate("DRStore") & ": " & CStr(.Field("StoreCode"))
                                                     End If
                                                     .NextRec()
@@ -292,10 +292,10 @@ Partial Public Class PDReceiptD
                                         vbTab & vbTab & vbTab & "GROUP BY IDDDStoreDRow, IDDRStockReserve) Rel ON R.ID = Rel.IDDDStoreDRow " & vbCrLf & _
                                         vbTab & "INNER JOIN DRStockReserve DR ON Rel.IDDRStockReserve = DR.ID " & vbCrLf & _
                                         vbTab & "LEFT JOIN DCurDRStockReserve C ON (DR.ID = C.IDDRStockReserve AND C.IDDRStore = R.IDReceiverStore) " & vbCrLf & _
-                                        "WHERE R.IDDoc = " & CStr(I) & " GROUP BY DR.SerialNo, S.Code, A.Code " & vbCrLf & _
-                                        "HAVING IsNull(Sum(C.Quantity + C.RQuantity), 0) " & If(SD_DealState = "P", "+", "-") & " IsNull(Sum(Rel.Q), 0) < 0", "", "", "", SAFRecordSetType.SAFForwardSingleCursor)
+                                        "WHERE R.IDDoc = " & CStr(DocID) & " GROUP BY DR.SerialNo, S.Code, A.Code " & vbCrLf & _
+                                        "HAVING IsNull(Sum(C.Quantity + C.RQuantity), 0) " & If(SourceDealState = "P", "+", "-") & " IsNull(Sum(Rel.Q), 0) < 0", "", "", "", SAFRecordSetType.SAFForwardSingleCursor)
                                 Else
-                                    RS = mSAFConnect.Parent.InitObject("SELECT DISTINCT B.IDDRStockReserve FROM DDStoreDRow A INNER JOIN DRStockReserveRel B ON A.ID = B.IDDDStoreDRow WHERE A.IDDoc = " & CStr(I), "", "", "", SAFRecordSetType.SAFForwardSingleCursor)
+                                    RS = mSAFConnect.Parent.InitObject("SELECT DISTINCT B.IDDRStockReserve FROM DDStoreDRow A INNER JOIN DRStockReserveRel B ON A.ID = B.IDDDStoreDRow WHERE A.IDDoc = " & CStr(DocID), "", "", "", SAFRecordSetType.SAFForwardSingleCursor)
                                     If Not RS.EOF Then
                                         DRSerialNumbers = ""
                                         While Not RS.EOF
@@ -324,9 +324,9 @@ Partial Public Class PDReceiptD
                                                 vbTab & vbTab & vbTab & vbTab & vbTab & "GROUP BY A.IDDRStockReserve, D.IDSenderStore) R " & vbCrLf & _
                                                 vbTab & vbTab & vbTab & "GROUP BY R.IDDRStockReserve, R.IDDRStore) C ON DR.ID = C.IDDRStockReserve) " & vbCrLf & _
                                                 vbTab & "LEFT JOIN DRStore S ON C.IDDRStore = S.ID) " & vbCrLf & _
-                                                "WHERE DR.ID IN (" & DRSerialNumbers & ") AND C.IDDRStore = R.IDReceiverStore AND R.IDDoc = " & CStr(I) & vbCrLf & _
+                                                "WHERE DR.ID IN (" & DRSerialNumbers & ") AND C.IDDRStore = R.IDReceiverStore AND R.IDDoc = " & CStr(DocID) & vbCrLf & _
                                                 "GROUP BY DR.SerialNo, S.Code, A.Code " & vbCrLf & _
-                                                "HAVING Sum(C.Q) " & If(SD_DealState = "P", "+", "-") & " Sum(Rel.Quantity) < 0", "", "", "", SAFRecordSetType.SAFForwardSingleCursor)
+                                                "HAVING Sum(C.Q) " & If(SourceDealState = "P", "+", "-") & " Sum(Rel.Quantity) < 0", "", "", "", SAFRecordSetType.SAFForwardSingleCursor)
                                     End If
                                 End If
                                 ' Any returned row means a lot would go negative. Each one is
@@ -349,7 +349,7 @@ Partial Public Class PDReceiptD
                         If AuditDDoc Then
                             DDoc1 = mSAFConnect.Parent.InitObject("SELECT D.DocNo, D.SourceDocNo, D.DocDate, D.DealDate, D.DealState, T.Code AS DocType, S.Code AS DocSeries" & vbCrLf & _
                                 "FROM (GDocument D INNER JOIN GRDocType T ON T.ID=D.IDGRDocType) INNER JOIN GRDocSeries S ON S.ID=D.IDGRDocSeries" & vbCrLf & _
-                                "WHERE D.ID=" & CStr(I), "", "", "", SAFRecordSetType.SAFForwardSingleCursor)
+                                "WHERE D.ID=" & CStr(DocID), "", "", "", SAFRecordSetType.SAFForwardSingleCursor)
                         End If
 
                         ' Unless numbers come from the source document, DocNo and SourceDocNo are
@@ -392,7 +392,7 @@ Partial Public Class PDReceiptD
 
                         .Field("IDGRDocType") = DocType
                         .Field("IDGRDocSeries") = DocSeries
-                        .Field("DealState") = DealState2
+                        .Field("DealState") = TargetDealState
 
                         If Not .Update() Then
                             .CancelUpdate()
@@ -403,25 +403,25 @@ Partial Public Class PDReceiptD
                         ' On MSSQL the rows take the new DealState. On every database, leaving
                         ' pre-reserved zeroes the row Cost.
                         If mSAFConnect.DBType = SAFTypeLibNET.DBTypeEnum.MSSQL Then
-                            If SD_DealState = "P" Then
-                                mSAFConnect.ExecuteSQL("UPDATE DDStoreDRow Set Cost=0, DealState=N'" & Replace(DealState2, "'", "''") & "' WHERE IDDoc=" & CStr(I), SAFTypeLibNET.SQLExecuteEnum.SAFExecChange)
+                            If SourceDealState = "P" Then
+                                mSAFConnect.ExecuteSQL("UPDATE DDStoreDRow Set Cost=0, DealState=N'" & Replace(TargetDealState, "'", "''") & "' WHERE IDDoc=" & CStr(DocID), SAFTypeLibNET.SQLExecuteEnum.SAFExecChange)
                             Else
-                                mSAFConnect.ExecuteSQL("UPDATE DDStoreDRow Set DealState=N'" & Replace(DealState2, "'", "''") & "' WHERE IDDoc=" & CStr(I), SAFTypeLibNET.SQLExecuteEnum.SAFExecChange)
+                                mSAFConnect.ExecuteSQL("UPDATE DDStoreDRow Set DealState=N'" & Replace(TargetDealState, "'", "''") & "' WHERE IDDoc=" & CStr(DocID), SAFTypeLibNET.SQLExecuteEnum.SAFExecChange)
                             End If
                         Else
-                            If SD_DealState = "P" Then mSAFConnect.ExecuteSQL("UPDATE DDStoreDRow Set Cost=0 WHERE IDDoc=" & CStr(I))
+                            If SourceDealState = "P" Then mSAFConnect.ExecuteSQL("UPDATE DDStoreDRow Set Cost=0 WHERE IDDoc=" & CStr(DocID))
                         End If
 
                         ' Only a return to normal passes parameters, so AfterUpdate can report
                         ' DealStateChanged. That report is counted as a refused document.
-                        If DealState2 = "" Then
+                        If TargetDealState = "" Then
                             P1 = mSAFConnect.Parent.newISAFParams
-                            ParamsValue(P1, "ID", "1") = I
+                            ParamsValue(P1, "ID", "1") = DocID
                             .Execute("AfterUpdate", P1, 0)
                             If CBool(ParamsValue(P1, "DealStateChanged")) Then ChangeDealStateExec = True
                             P1 = Nothing
                         Else
-                            .Execute("AfterUpdate", Nothing, I)
+                            .Execute("AfterUpdate", Nothing, DocID)
                         End If
 
                         ' Only fields that changed are listed. The entry carries SourceDocNo and
@@ -429,9 +429,9 @@ Partial Public Class PDReceiptD
                         If AuditDDoc Then
                             DDoc2 = mSAFConnect.Parent.InitObject("SELECT D.DocNo, D.SourceDocNo, D.DocDate, D.DealDate, D.DealState, T.Code AS DocType, S.Code AS DocSeries" & vbCrLf & _
                                 "FROM (GDocument D INNER JOIN GRDocType T ON T.ID=D.IDGRDocType) INNER JOIN GRDocSeries S ON S.ID=D.IDGRDocSeries" & vbCrLf & _
-                                "WHERE D.ID=" & CStr(I), "", "", "", SAFRecordSetType.SAFForwardSingleCursor)
+                                "WHERE D.ID=" & CStr(DocID), "", "", "", SAFRecordSetType.SAFForwardSingleCursor)
                             With DDoc2
-                                If Not .EOF Then mSAFConnect.WriteLog(SAFTypeLibNET.LogActionEnum.SAFAIUpdate, SAFType, I, SAFType & " deal state changed: """ & CStr(DDoc1.Field("DealState")) & """ -> """ & CStr(.Field("DealState")) & """" & vbCrLf & _
+                                If Not .EOF Then mSAFConnect.WriteLog(SAFTypeLibNET.LogActionEnum.SAFAIUpdate, SAFType, DocID, SAFType & " deal state changed: """ & CStr(DDoc1.Field("DealState")) & """ -> """ & CStr(.Field("DealState")) & """" & vbCrLf & _
                                     If(CStr(DDoc1.Field("DocNo")) <> CStr(.Field("DocNo")), "DOCNO: " & CStr(DDoc1.Field("DocNo")) & " -> " & CStr(.Field("DocNo")) & vbCrLf, "") & _
                                     If(CStr(DDoc1.Field("SourceDocNo")) <> CStr(.Field("SourceDocNo")), "SOURCEDOCNO: " & CStr(DDoc1.Field("SourceDocNo")) & " -> " & CStr(.Field("SourceDocNo")) & vbCrLf, "") & _
                                     If(CDate(DDoc1.Field("DocDate")) <> CDate(.Field("DocDate")), "DOCDATE: " & CStr(DDoc1.Field("DocDate")) & " -> " & CStr(.Field("DocDate")) & vbCrLf, "") & _
@@ -473,7 +473,7 @@ Err_Next:   NotifyNo = NotifyNo + 1
         End If
 ' Errors and normal completion both end here. Resume Next keeps the closing notifications and
 ' cleanup from raising.
-Err_Renamed:
+ErrorExit:
         On Error Resume Next
         If Callback IsNot Nothing Then
             Callback.Notify(1001, enuSAFNotifies.SAFNotifyStep, "", Nothing)

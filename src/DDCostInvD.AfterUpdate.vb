@@ -25,7 +25,7 @@ Partial Public Class DDCostInvD
         ' gives tmpCostInvTotal_50001.
         Dim totalTable As String = "tmpCostInvTotal_" & Int(100000 * Rnd() + 1)
 
-        mSAFConnect.ExecuteSQL(("CREATE TABLE " & totalTable & "(ID int, Amount money)"))
+        mSAFConnect.ExecuteSQL("CREATE TABLE " & totalTable & "(ID int, Amount money)")
         Try
             objD = mSAFConnect.Parent.InitObject(SAFType, , , , 4)
             prm = mSAFConnect.Parent.newISAFParams

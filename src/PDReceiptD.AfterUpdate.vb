@@ -66,7 +66,7 @@ Partial Class PDReceiptD
 						bIsCert = True
 						If CStr(mSAFConnect.GetUserOption(mSAFConnect.UserID, "PDReceiptD", "AskDocRel", "")) <> "AlwaysNo" Then
 							If Not CallBack Is Nothing Then
-								CallBack.MsgBox(mSAFConnect.UserID, mSAFConnect.Parent.Translate(CStr("Mes_NoRecreate_IsCertified"), SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang), SAFTypeLibNET.SAFMsgBoxStyle.safExclamation, "", "", 0)
+								CallBack.MsgBox(mSAFConnect.UserID, mSAFConnect.Parent.Translate("Mes_NoRecreate_IsCertified", SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang), SAFTypeLibNET.SAFMsgBoxStyle.safExclamation, "", "", 0)
 							End If
 						End If
 					Else
@@ -82,7 +82,7 @@ Partial Class PDReceiptD
 							bRecreate = False
 							bIsCert = True
 							If Not CallBack Is Nothing Then
-								CallBack.MsgBox(mSAFConnect.UserID, mSAFConnect.Parent.Translate(CStr("Mes_NoRecreate_UsedOnVDBalanceDoc"), SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang), SAFTypeLibNET.SAFMsgBoxStyle.safExclamation, "", "", 0)
+								CallBack.MsgBox(mSAFConnect.UserID, mSAFConnect.Parent.Translate("Mes_NoRecreate_UsedOnVDBalanceDoc", SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang), SAFTypeLibNET.SAFMsgBoxStyle.safExclamation, "", "", 0)
 							End If
 						End If
 					End If
@@ -90,7 +90,7 @@ Partial Class PDReceiptD
 						' AskDocRel "" asks the user, with No as the default button. "AlwaysNo"
 						' keeps the invoice. Any other value recreates it without asking.
 						If CStr(mSAFConnect.GetUserOption(mSAFConnect.UserID, "PDReceiptD", "AskDocRel", "")) = "" Then
-							If CallBack.MsgBox(mSAFConnect.UserID, mSAFConnect.Parent.Translate(CStr("Mes_RecreateInvoice"), SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang), SAFTypeLibNET.SAFMsgBoxStyle.safYesNo + SAFTypeLibNET.SAFMsgBoxStyle.safQuestion + SAFTypeLibNET.SAFMsgBoxStyle.safDefaultButton2, "", "", 0) = SAFTypeLibNET.SAFMsgBoxResult.safNo Then
+							If CallBack.MsgBox(mSAFConnect.UserID, mSAFConnect.Parent.Translate("Mes_RecreateInvoice", SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang), SAFTypeLibNET.SAFMsgBoxStyle.safYesNo + SAFTypeLibNET.SAFMsgBoxStyle.safQuestion + SAFTypeLibNET.SAFMsgBoxStyle.safDefaultButton2, "", "", 0) = SAFTypeLibNET.SAFMsgBoxResult.safNo Then
 								bIsCert = True
 							Else
 								bNText = True
@@ -116,7 +116,7 @@ Partial Class PDReceiptD
 						Else
 							bOK = True
 							If Not CallBack Is Nothing Then
-								CallBack.MsgBox(mSAFConnect.UserID, mSAFConnect.Parent.Translate(CStr("Mes_GRCompanyMismatch"), SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang), SAFTypeLibNET.SAFMsgBoxStyle.safExclamation, "", "", 0)
+								CallBack.MsgBox(mSAFConnect.UserID, mSAFConnect.Parent.Translate("Mes_GRCompanyMismatch", SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang), SAFTypeLibNET.SAFMsgBoxStyle.safExclamation, "", "", 0)
 							End If
 						End If
 					End If
@@ -194,8 +194,8 @@ Partial Class PDReceiptD
 						' a balance of 3 with BQ 5 gives -2, so that article/store pair is
 						' reported. The loop stops at the first hit.
 						If CDec(SAFServFunctions.Round(SAFServFunctions.CountStockBalance(mSAFConnect, .Field("ArticleID"), .Field("StoreID")), 10)) - CDec(.Field("BQ")) < 0 Then
-							sMes = mSAFConnect.Parent.Translate(CStr("GRArticle"), SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang) & ": " & CStr(.Field("ArticleCode")) & vbCrLf & _
-								mSAFConnect.Parent.Translate(CStr("DRStore"), SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang) & ": " & CStr(.Field("StoreCode"))
+							sMes = mSAFConnect.Parent.Translate("GRArticle", SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang) & ": " & CStr(.Field("ArticleCode")) & vbCrLf & _
+								mSAFConnect.Parent.Translate("DRStore", SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang) & ": " & CStr(.Field("StoreCode"))
 							Exit While
 						End If
 						.NextRec()
@@ -208,9 +208,9 @@ Partial Class PDReceiptD
 					' read past EOF.
 					If CDec(RStock.Field("Q")) < 0 Then
 						If Not CallBack Is Nothing Then
-							CallBack.MsgBox(mSAFConnect.UserID, mSAFConnect.Parent.Translate(CStr("Mes_PassiveInStockBalance"), SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang) & vbCrLf & vbCrLf & _
+							CallBack.MsgBox(mSAFConnect.UserID, mSAFConnect.Parent.Translate("Mes_PassiveInStockBalance", SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang) & vbCrLf & vbCrLf & _
 								 sMes & vbCrLf & vbCrLf & _
-								 mSAFConnect.Parent.Translate(CStr("Mes_MarkAsReserved"), SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang), SAFTypeLibNET.SAFMsgBoxStyle.safInformation, "", "", 0)
+								 mSAFConnect.Parent.Translate("Mes_MarkAsReserved", SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang), SAFTypeLibNET.SAFMsgBoxStyle.safInformation, "", "", 0)
 						End If
 						' Document type and series are replaced only when both options are
 						' non-zero. DealState 'P' is set either way.
@@ -222,7 +222,7 @@ Partial Class PDReceiptD
 						mSAFConnect.ExecuteSQL("UPDATE DDStoreDRow SET DealState = 'P' WHERE IDDoc = " & ID)
 					Else
 						If Not CallBack Is Nothing Then
-							CallBack.MsgBox(mSAFConnect.UserID, mSAFConnect.Parent.Translate(CStr("Mes_PassiveInStockBalance"), SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang) & vbCrLf & vbCrLf & _
+							CallBack.MsgBox(mSAFConnect.UserID, mSAFConnect.Parent.Translate("Mes_PassiveInStockBalance", SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang) & vbCrLf & vbCrLf & _
 									sMes, SAFTypeLibNET.SAFMsgBoxStyle.safInformation, "", "", 0)
 						End If
 					End If
@@ -297,7 +297,7 @@ Partial Class PDReceiptD
 								mSAFConnect.ExecuteSQL("UPDATE L_PDReceiptD SET IDPDInvoice=NULL WHERE IDREF=" & ID)
 								mSAFConnect.ExecuteSQL("DELETE FROM GDocRel WHERE PrevDocName=N'PDReceiptD' AND NextDocName=N'PDInvoice' AND IDPrevDoc=" & ID, SAFConst.SAFConst.SQLExecSync)
 								If Not CallBack Is Nothing Then
-									CallBack.MsgBox(mSAFConnect.UserID, mSAFConnect.Parent.Translate(CStr("Mes_NoRecreate_UsedOnVDBalanceDoc"), SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang), SAFTypeLibNET.SAFMsgBoxStyle.safExclamation, "", "", 0)
+									CallBack.MsgBox(mSAFConnect.UserID, mSAFConnect.Parent.Translate("Mes_NoRecreate_UsedOnVDBalanceDoc", SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang), SAFTypeLibNET.SAFMsgBoxStyle.safExclamation, "", "", 0)
 								End If
 							Else
 								' Vouchers paying the old invoice are detached so the payment
@@ -318,7 +318,7 @@ Partial Class PDReceiptD
 										 "from GDocument D, VDVoucherRow R" & vbCrLf & _
 										 "WHERE D.ID=R.IDVDVoucher AND R.IDSourceDoc=" & CStr(RInvoice.Field("InvoiceID")), SAFConst.SAFConst.SQLExecSync)
 									If Not CallBack Is Nothing Then
-										CallBack.MsgBox(mSAFConnect.UserID, mSAFConnect.Parent.Translate(CStr("Mes_SavedAsPrepayment"), SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang), SAFTypeLibNET.SAFMsgBoxStyle.safExclamation, "", "", 0)
+										CallBack.MsgBox(mSAFConnect.UserID, mSAFConnect.Parent.Translate("Mes_SavedAsPrepayment", SAFTypeLibNET.SAFLanguageEnum.safNatLang, SAFTypeLibNET.SAFLanguageEnum.safInterfaceLang), SAFTypeLibNET.SAFMsgBoxStyle.safExclamation, "", "", 0)
 									End If
 								End If
 								RR = Nothing

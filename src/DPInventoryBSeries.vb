@@ -417,7 +417,7 @@ Public Class DPInventoryBSeries
         End Set
     End Property
 
-    Private Property mData_Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
+    Private Property ISAFObject_Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
         Get
             Dim lParams As ISAFParams
             Select Case index

@@ -1402,7 +1402,7 @@ LError:
             mData.Bookmark = value
         End Set
     End Property
-    Private Property DefaultObjectAttribute(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
+    Private Property ISAFObject_Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
         Get
             Dim vParams As ISAFParams : Dim vArr(,) As Object
             Select Case index
@@ -1410,23 +1410,23 @@ LError:
                     vParams = mSAFConnect.Parent.newISAFParams
                     ParamsValue(vParams, "Clustered") = "ID"
                     ParamsValue(vParams, "Primary") = "ID"
-                    DefaultObjectAttribute = vParams
+                    ISAFObject_Attributes = vParams
                 Case ISAFObjectAttributeEnum.SAFObjectObjectLinks
                     ReDim vArr(0, 2)
                     vArr(0, 0) = "DPRevaluationRow"
                     vArr(0, 1) = "IDDPREVALUATION"
                     vArr(0, 2) = False
-                    DefaultObjectAttribute = vArr
+                    ISAFObject_Attributes = vArr
                 Case ISAFObjectAttributeEnum.SAFObjectErrorDescription
-                    DefaultObjectAttribute = mErrorDescription
+                    ISAFObject_Attributes = mErrorDescription
                 Case ISAFObjectAttributeEnum.SAFObjectDeleted
-                    DefaultObjectAttribute = False
+                    ISAFObject_Attributes = False
                 Case ISAFObjectAttributeEnum.SAFObjectCalculate
-                    DefaultObjectAttribute = False
+                    ISAFObject_Attributes = False
                 Case ISAFObjectAttributeEnum.SAFObjectFlags
-                    DefaultObjectAttribute = 3070
+                    ISAFObject_Attributes = 3070
                 Case Else
-                    DefaultObjectAttribute = mData.Attributes(index)
+                    ISAFObject_Attributes = mData.Attributes(index)
             End Select
         End Get
         Set(ByVal value As Object)

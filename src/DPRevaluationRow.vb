@@ -422,7 +422,7 @@ Public Class DPRevaluationRow
     ''' <summary>
     ''' Attributes are read from mData, except for the four cases below, which are answered here.
     ''' </summary>
-    Private Property setGetAttributes(index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
+    Private Property ISAFObject_Attributes(index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
         Get
             Dim lParams As ISAFParams
             Select Case index
@@ -436,17 +436,17 @@ Public Class DPRevaluationRow
                     ParamsValue(lParams, "I_DPRevaluationRow_IDGRARTICLE", "Field_1") = "IDGRARTICLE"
                     ParamsValue(lParams, "I_DPRevaluationRow_IDDRSTORE", "Field_1") = "IDDRSTORE"
                     ParamsValue(lParams, "I_DPRevaluationRow_IDDPREVALUATION", "Field_1") = "IDDPREVALUATION"
-                    setGetAttributes = lParams
+                    ISAFObject_Attributes = lParams
                 Case ISAFObjectAttributeEnum.SAFErrorDescription
-                    setGetAttributes = mErrorDescription
+                    ISAFObject_Attributes = mErrorDescription
                 ' This object always reports itself as neither a proxy nor a primitive, whatever
                 ' mData would say.
                 Case ISAFObjectAttributeEnum.SAFIsProxy
-                    setGetAttributes = False
+                    ISAFObject_Attributes = False
                 Case ISAFObjectAttributeEnum.SAFIsPrimitive
-                    setGetAttributes = False
+                    ISAFObject_Attributes = False
                 Case Else
-                    setGetAttributes = mData.Attributes(index)
+                    ISAFObject_Attributes = mData.Attributes(index)
             End Select
         End Get
         Set(value As Object)

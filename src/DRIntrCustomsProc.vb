@@ -255,10 +255,10 @@ Public Class DRIntrCustomsProc
             Fields = mData.Fields
         End Get
     End Property
-    Private Property ISAFObject_Item(ByVal pIndex As String) As Object Implements ISAFObject.Field
+    Private Property ISAFObject_Attributes(ByVal pIndex As String) As Object Implements ISAFObject.Field
         Get
 
-            ISAFObject_Item = mData.Field(pIndex)
+            ISAFObject_Attributes = mData.Field(pIndex)
 
         End Get
         Set(ByVal Value As Object)
@@ -327,7 +327,7 @@ Public Class DRIntrCustomsProc
             Bookmark = mData.Bookmark
         End Get
     End Property
-    Private Property ISAFObject_Item(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
+    Private Property ISAFObject_Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
         Set(ByVal Value As Object)
 
             If IsReference(Value) AndAlso Not (TypeOf Value Is [String]) Then
@@ -410,7 +410,7 @@ Public Class DRIntrCustomsProc
                     Return 3075
                 ' Every attribute not handled above is passed to the inner object.
                 Case Else
-                    ISAFObject_Item = mData.Attributes(index)
+                    ISAFObject_Attributes = mData.Attributes(index)
             End Select
         End Get
 

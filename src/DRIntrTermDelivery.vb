@@ -325,7 +325,7 @@ Partial Public Class DRIntrTermDelivery
             mData.Bookmark = Value
         End Set
     End Property
-    Private Property ISAFObject_Attribute(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
+    Private Property ISAFObject_Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
         Get
             Dim pParams As ISAFParams
             Dim UniqueCode(,) As Object
@@ -342,7 +342,7 @@ Partial Public Class DRIntrTermDelivery
 
                     SAFServFunctions.ParamsValue(pParams, "U_DRIntrTermDelivery_CODE", "Unique") = True
                     SAFServFunctions.ParamsValue(pParams, "U_DRIntrTermDelivery_CODE", "Field_1") = "CODE"
-                    ISAFObject_Attribute = pParams
+                    ISAFObject_Attributes = pParams
                 Case ISAFObjectAttributeEnum.saInverseChkField
                     ' The VB bounds are upper indexes, so this gives 9 rows of 3 columns. Adding a
                     ' referencing type means raising the first bound.
@@ -358,18 +358,18 @@ Partial Public Class DRIntrTermDelivery
                     UniqueCode(6, 0) = "SDSupply" : UniqueCode(6, 1) = "IDDRINTRTERMDELIVERY" : UniqueCode(6, 2) = True
                     UniqueCode(7, 0) = "SDConsignmD" : UniqueCode(7, 1) = "IDDRINTRTERMDELIVERY" : UniqueCode(7, 2) = True
                     UniqueCode(8, 0) = "PDReceiptD" : UniqueCode(8, 1) = "IDDRINTRTERMDELIVERY" : UniqueCode(8, 2) = True
-                    ISAFObject_Attribute = UniqueCode
+                    ISAFObject_Attributes = UniqueCode
                 Case ISAFObjectAttributeEnum.saErrorDescription
-                    ISAFObject_Attribute = mErrorDescription
+                    ISAFObject_Attributes = mErrorDescription
                 Case ISAFObjectAttributeEnum.saPersistent
                     ' This is a fixed value for this type and does not depend on mData.
-                    ISAFObject_Attribute = False
+                    ISAFObject_Attributes = False
                 Case ISAFObjectAttributeEnum.saWithLog
-                    ISAFObject_Attribute = False
+                    ISAFObject_Attributes = False
                 Case ISAFObjectAttributeEnum.saAccessType
-                    ISAFObject_Attribute = 3076
+                    ISAFObject_Attributes = 3076
                 Case Else
-                    ISAFObject_Attribute = mData.Attributes(index)
+                    ISAFObject_Attributes = mData.Attributes(index)
             End Select
         End Get
         Set(ByVal Value As Object)

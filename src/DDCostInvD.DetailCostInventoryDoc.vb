@@ -15,7 +15,7 @@ Partial Public Class DDCostInvD
     ''' </summary>
     Function CreateDetailCostInventoryDoc(ByRef pParams As ISAFParams) As Object
 #If SAFTRIAL <> 1 Then
-        Dim l As Boolean
+        Dim CostByStore As Boolean
         Dim wFlag As Boolean
         Dim CallBack As ISAFCallback = Nothing
         Dim rsObj As ISAFObject
@@ -45,7 +45,7 @@ Partial Public Class DDCostInvD
         If rsObj Is Nothing OrElse rsObj.EOF Then
             GoTo err_
         End If
-        l = CBool(mSAFConnect.GetOption(0, "CostCounting", "CostByStore", 0, False))
+        CostByStore = CBool(mSAFConnect.GetOption(0, "CostCounting", "CostByStore", 0, False))
 
         wTT = "tmpCostInv_" & mSAFConnect.UserID
         wTT2 = "tmpCostInv2_" & mSAFConnect.UserID
@@ -68,8 +68,8 @@ Partial Public Class DDCostInvD
         ' The document's difference rows become the amounts to spread: per article, or per article
         ' and store when cost is kept by store.
         mSAFConnect.ExecuteSQL("INSERT INTO " & wTT & " (IDGRArticle, IDSenderStore, Cost, CostRef)" & vbCrLf &
-            "SELECT IDGRArticle, " & If(l, "IDSenderStore", "NULL") & ", SUM(Cost), SUM(CostRef) FROM DDStoreDRow" & vbCrLf &
-            "WHERE IDGDocument=" & idDoc & " GROUP BY IDGRArticle" & If(l, ", IDSenderStore", ""), SQLExecuteEnum.SQLExecuteRunOnLocalServer)
+            "SELECT IDGRArticle, " & If(CostByStore, "IDSenderStore", "NULL") & ", SUM(Cost), SUM(CostRef) FROM DDStoreDRow" & vbCrLf &
+            "WHERE IDGDocument=" & idDoc & " GROUP BY IDGRArticle" & If(CostByStore, ", IDSenderStore", ""), SQLExecuteEnum.SQLExecuteRunOnLocalServer)
         mSAFConnect.ExecuteSQL("DELETE FROM DDStoreDRow WHERE IDGDocument=" & idDoc, SQLExecuteEnum.SQLExecuteRunOnLocalServer)
 
         With rsObj
@@ -80,7 +80,7 @@ Partial Public Class DDCostInvD
             End If
         End With
 
-        SpreadDifferences(idDoc, wDate, wID, wWhere3, l, wTT, wTT2, CallBack)
+        SpreadDifferences(idDoc, wDate, wID, wWhere3, CostByStore, wTT, wTT2, CallBack)
         mSAFConnect.ExecuteSQL("UPDATE L_DDCostInvD SET DocType=N'D' WHERE IDRef=" & idDoc, SQLExecuteEnum.SQLExecuteRunOnLocalServer)
 
         rsObj.Execute("AfterUpdate", pParams, 0)

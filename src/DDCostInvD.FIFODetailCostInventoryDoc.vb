@@ -16,7 +16,7 @@ Partial Public Class DDCostInvD
     Function CreateFIFODetailCostInventoryDoc(ByRef pParams As ISAFParams) As Object
 #If SAFTRIAL <> 1 Then
         Dim i As Integer
-        Dim l As Boolean
+        Dim CostByStore As Boolean
         Dim sWhereRel As String = ""
         Dim wFlag As Boolean
         Dim CallBack As ISAFCallback = Nothing
@@ -73,9 +73,9 @@ Partial Public Class DDCostInvD
             GoTo err_
         End If
 
-        ' l switches between costing per article and per article and store. It decides the
-        ' grouping, the joins and which flow parts are used.
-        l = CBool(mSAFConnect.GetOption(0, "CostCounting", "CostByStore", 0, False))
+        ' CostByStore switches between costing per article and per article and store. It
+        ' decides the grouping, the joins and which flow parts are used.
+        CostByStore = CBool(mSAFConnect.GetOption(0, "CostCounting", "CostByStore", 0, False))
         wStartDate = Date.FromOADate(CDbl(mSAFConnect.GetOption(0, "DateFixed", "Store", 0, False)))
 
         ' The temp table names carry the user ID, so runs by different users do not share tables.
@@ -206,7 +206,7 @@ Partial Public Class DDCostInvD
         ' out here, and wSQL_4 and wSQL_5 take them instead.
         wSQL_3 = vbTab & vbTab & "SELECT D.DocDate, D.TS, R.IDGRArticle, R.IDReceiverStore AS IDDRStore, R.ArticleType, R.Cost, R.CostRef, R.BaseQuantity" & vbCrLf &
             vbTab & vbTab & "FROM DDStoreDRow R INNER JOIN GDocument D ON D.ID = R.IDDoc" & vbCrLf &
-            vbTab & vbTab & "WHERE R.ArticleType <> 'S' AND R.DealState = '' AND R.IDReceiverStore IS NOT NULL" & wWhere & wWhere2 & If(l, "", " AND R.IDSenderStore IS NULL")
+            vbTab & vbTab & "WHERE R.ArticleType <> 'S' AND R.DealState = '' AND R.IDReceiverStore IS NOT NULL" & wWhere & wWhere2 & If(CostByStore, "", " AND R.IDSenderStore IS NULL")
         ' With a fixed date, stock before that date enters as one aggregated layer from
         ' DBalanceStore. Its DocDate lies before the period, so it sorts as the oldest flow.
         If wStartDate <> #12/30/1899# Then
@@ -226,9 +226,9 @@ Partial Public Class DDCostInvD
         ' as layers.
         wSQL_0 = vbTab & vbTab & "UNION ALL SELECT D.DocDate, D.TS, R.IDGRArticle, R.IDSenderStore, R.ArticleType, -R.Cost, -R.CostRef, -R.BaseQuantity" & vbCrLf &
             vbTab & vbTab & "FROM DDStoreDRow R INNER JOIN GDocument D ON D.ID = R.IDDoc" & vbCrLf &
-            vbTab & vbTab & "WHERE R.ArticleType <> 'S' AND R.DealState <> 'P' AND R.IDSenderStore IS NOT NULL AND R.BaseQuantity < 0 AND D.DocName <> 'DDCostInvD'" & wWhere & wWhere3 & If(l, "", " AND R.IDReceiverStore IS NULL")
+            vbTab & vbTab & "WHERE R.ArticleType <> 'S' AND R.DealState <> 'P' AND R.IDSenderStore IS NOT NULL AND R.BaseQuantity < 0 AND D.DocName <> 'DDCostInvD'" & wWhere & wWhere3 & If(CostByStore, "", " AND R.IDReceiverStore IS NULL")
 
-        If Not l Then
+        If Not CostByStore Then
             rsObj2 = mSAFConnect.Parent.InitObject("SELECT R.IDGRArticle, NULL AS IDDRStore, SUM(R.AmountBase) AS AmountBase, SUM(R.AmountRef) AS AmountRef, SUM(R.Quantity) AS Quantity" & vbCrLf &
                 "FROM DPInventoryBRow R INNER JOIN GRArticle A ON A.ID = R.IDGRArticle" & vbCrLf &
                 "WHERE R.IDDPInventoryB = " & id & vbCrLf &
@@ -251,7 +251,7 @@ Partial Public Class DDCostInvD
                 idArt = CInt(.Field("IDGRArticle"))
                 ' Without costing by store, idSkl is 0 and the flow query is not filtered by
                 ' store.
-                idSkl = If(l, CInt(.Field("IDDRStore")), 0)
+                idSkl = If(CostByStore, CInt(.Field("IDDRStore")), 0)
                 wAmount = CType(.Field("AmountBase"), Decimal)
                 wAmountRef = CType(.Field("AmountRef"), Decimal)
                 wQuantityRem = CType(.Field("Quantity"), Decimal)
@@ -272,10 +272,10 @@ Partial Public Class DDCostInvD
                         "FROM (" & vbCrLf &
                         wSQL_3 & vbCrLf &
                         wSQL_2 & vbCrLf &
-                        If(l, "", wSQL_4) & vbCrLf &
-                        If(l, "", wSQL_5) & vbCrLf &
+                        If(CostByStore, "", wSQL_4) & vbCrLf &
+                        If(CostByStore, "", wSQL_5) & vbCrLf &
                         wSQL_0 & ") X" & vbCrLf &
-                        "WHERE X.IDGRArticle = " & idArt & If(l, " AND X.IDDRStore=" & idSkl, "") & vbCrLf &
+                        "WHERE X.IDGRArticle = " & idArt & If(CostByStore, " AND X.IDDRStore=" & idSkl, "") & vbCrLf &
                         "ORDER BY X.DocDate DESC, X.TS DESC"
 
                     rsObj3 = mSAFConnect.Parent.InitObject(sFlows, "", "", "", SAFRecordSetType.SAFOpenForwardOnly)
@@ -322,7 +322,7 @@ Partial Public Class DDCostInvD
                 ' later.
                 If wAmount <> 0 Or wAmountRef <> 0 Then
                     mSAFConnect.ExecuteSQL("INSERT INTO " & wTT & " (IDGRArticle, IDSenderStore, Cost, CostRef)" & vbCrLf &
-                        "VALUES (" & idArt & ", " & If(l, CStr(idSkl), "NULL") & ", " & SQLDouble(wAmount) & ", " & SQLDouble(wAmountRef) & ")", SQLExecuteEnum.SQLExecuteRunOnLocalServer)
+                        "VALUES (" & idArt & ", " & If(CostByStore, CStr(idSkl), "NULL") & ", " & SQLDouble(wAmount) & ", " & SQLDouble(wAmountRef) & ")", SQLExecuteEnum.SQLExecuteRunOnLocalServer)
                 End If
                 .NextRec()
             Loop
@@ -332,7 +332,7 @@ Partial Public Class DDCostInvD
             CallBack.Notify(1001, enuSAFNotifies.SAFNotifiesMsgText_Update, "", Nothing)
         End If
 
-        SpreadDifferences(idSAFUser, wDate, wID, wWhere3, l, wTT, wTT2, CallBack)
+        SpreadDifferences(idSAFUser, wDate, wID, wWhere3, CostByStore, wTT, wTT2, CallBack)
         rsObj2 = Nothing
 
         mSAFConnect.ExecuteSQL("UPDATE L_DDCostInvD SET DocType=N'FD' WHERE IDRef=" & idSAFUser, SQLExecuteEnum.SQLExecuteRunOnLocalServer)
@@ -368,10 +368,10 @@ err_:
     End Function
 
 #If SAFTRIAL <> 1 Then
-    ''' <summary>Spreads the differences in wTT (per article, or per article and store when l) over
+    ''' <summary>Spreads the differences in wTT (per article, or per article and store when CostByStore) over
     ''' the period's issues that wID and wWhere3 pick, as rows of the cost inventory document
     ''' idSAFUser dated wDate; zero rows are then deleted. wTT2 holds the issues meanwhile.</summary>
-    Private Sub SpreadDifferences(ByVal idSAFUser As Integer, ByVal wDate As Date, ByVal wID As String, ByVal wWhere3 As String, ByVal l As Boolean, ByVal wTT As String, ByVal wTT2 As String, ByVal CallBack As ISAFCallback)
+    Private Sub SpreadDifferences(ByVal idSAFUser As Integer, ByVal wDate As Date, ByVal wID As String, ByVal wWhere3 As String, ByVal CostByStore As Boolean, ByVal wTT As String, ByVal wTT2 As String, ByVal CallBack As ISAFCallback)
         Dim i As Integer
         Dim rsObj3 As ISAFObject
 
@@ -400,7 +400,7 @@ err_:
             CallBack.Notify(1001, enuSAFNotifies.SAFNotifiesMsgText_Update, "", Nothing)
         End If
 
-        If Not l Then
+        If Not CostByStore Then
             ' Each issue row gets difference * its quantity / the article's total issued quantity,
             ' rounded to two decimals. Example: 100 over issues of 30 and 70 gives 30.00 and
             ' 70.00. Over three equal issues it gives 33.33 each, so rounded shares need not add

@@ -26,7 +26,7 @@ Dim rs As SAFTypeLibNET.ISAFObject
 Dim GRTermPaymentParams As SAFParamsTypeLib.ISAFParams
 Dim sPromptDate As String
 Dim sDocDate As String
-Dim d As Date
+Dim ChosenDocDate As Date
 Dim sSourceDocNo As String
 Dim sDateTypes() As String
 Dim lDocTypeID As Integer
@@ -145,9 +145,9 @@ Dim bAudit As Boolean
             SAFServFunctions.ParamsValue(DocParams, "PromptDate", "DefaultValue") = mSAFConnect.Parent.Translate(sPromptDate)
             If mNotify.InputBox(1001, DocParams) Then
                 sDocDate = UCase(CStr(SAFServFunctions.ParamsValue(DocParams, "DocDate")))
-                ' If no valid date comes back, d keeps its default value, which fails the d >
-                ' #12/30/1899# test, so the document date falls back to Today.
-                If IsDate(SAFServFunctions.ParamsValue(DocParams, "DocDateValue")) Then d = SAFServFunctions.ParamsValue(DocParams, "DocDateValue")
+                ' If no valid date comes back, ChosenDocDate keeps its default value, which fails
+                ' the ChosenDocDate > #12/30/1899# test, so the document date falls back to Today.
+                If IsDate(SAFServFunctions.ParamsValue(DocParams, "DocDateValue")) Then ChosenDocDate = SAFServFunctions.ParamsValue(DocParams, "DocDateValue")
                 sSourceDocNo = UCase(CStr(SAFServFunctions.ParamsValue(DocParams, "SourceDocNo")))
                 sPromptDate = UCase(CStr(SAFServFunctions.ParamsValue(DocParams, "PromptDate")))
             Else
@@ -326,9 +326,9 @@ For Each DocParams In SAFServFunctions.ParamsObject(Params, "ID")
                     If IsDate(SAFServFunctions.ParamsValue(Params, "DocDate")) Then
                         .Field("DocDate") = SAFServFunctions.ParamsValue(Params, "DocDate")
                         .Field("DealDate") = .Field("DocDate")
-                    ElseIf sDocDate = "" And d > #12/30/1899# Then
-                        .Field("DocDate") = d
-                        .Field("DealDate") = d
+                    ElseIf sDocDate = "" And ChosenDocDate > #12/30/1899# Then
+                        .Field("DocDate") = ChosenDocDate
+                        .Field("DealDate") = ChosenDocDate
                     ElseIf sDocDate = "DELIVERYDATE" Then
                         .Field("DocDate") = .Field("DeliveryDate")
                         .Field("DealDate") = .Field("DocDate")

@@ -45,9 +45,8 @@ Imports Mellaria.SAF.ServFunctions
     ''' using a temporary table of per-store, per-article totals.
     ''' </summary>
     Public Function ComputeBalance(ByRef Params As ISAFParams)
-        ' Any failure jumps to EndProc. This skips the temporary-table drop and the balance-mode
-        ' reset, so the temporary table can be left behind. The function returns Nothing whether
-        ' it succeeds or fails.
+        ' Any failure jumps to EndProc, which rolls back the delete and the new rows, and hands
+        ' the error on to the caller. The function returns Nothing when it succeeds.
         On Error GoTo EndProc
         Dim Flt As String
         Dim rs As ISAFObject
@@ -79,6 +78,7 @@ Imports Mellaria.SAF.ServFunctions
             tmpTable = "tmpBalanceStore_" & Int((10000 * Rnd()) + 1)
 
             '2.5.3 -- Delete before creating
+            .BeginTrans()
             .ExecuteSQL("DELETE FROM DBalanceStore WHERE DocDate >= " & SQLDate(ParamsValue(Params, "Date"), False, False))
 
             ' Snapshots on or after the date have already been deleted, so running this again for
@@ -107,6 +107,7 @@ Imports Mellaria.SAF.ServFunctions
             ' This adds pairs that only sent and never received, such as a store that only sent 3.
             ' Their debit columns stay unset, and no pair gets two rows.
             .ExecuteSQL("INSERT INTO DBalanceStore (DocDate, CreditQFlow, CreditAltQFlow, CreditFlowBase, CreditFlowRef, IDGRArticle, IDDRStore) SELECT " & SQLDate(ParamsValue(Params, "Date"), False, False) & ", A.Q, A.AltQ, A.C, A.CRef, A.IDGRArticle, A.IDDRStore FROM " & tmpTable & " A WHERE IsDB=0 AND Not Exists (SELECT * FROM " & tmpTable & " X WHERE A.IDGRArticle=X.IDGRArticle AND A.IDDRStore=X.IDDRStore AND X.IsDB=1)")
+            .CommitTrans()
 
             ' The drop runs only if the table still exists, so a missing table is not an error.
             If Trim(tmpTable) <> "" Then
@@ -123,6 +124,9 @@ Imports Mellaria.SAF.ServFunctions
 
         Exit Function
 EndProc:
+        Dim Failure As Exception = Err.GetException()
+        mSAFConnect.Rollback()
+        Throw Failure
     End Function
 
     ''' <summary>

@@ -1033,6 +1033,8 @@ LError:
 205:
         Err.Clear()
         On Error Resume Next
+        ' A failure inside one of the transactions above leaves it open: roll it back.
+        If Not vOK Then mSAFConnect.Rollback()
 206:
         If Trim(vDocsTable) <> "" Then ' Cancello la tabella temporanea
             mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & vDocsTable & "', N'U') IS NOT NULL DROP TABLE " & vDocsTable)
